@@ -1,0 +1,14 @@
+''' <summary>
+''' Declares only the form field and gives no base type or Load handler in this class.
+''' </summary>
+Public Class ProductTrans
+
+    '''<summary>
+    '''form1 control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents form1 As Global.System.Web.UI.HtmlControls.HtmlForm
+End Class
