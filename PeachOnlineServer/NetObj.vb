@@ -1,0 +1,2 @@
+Public Module NetObj
+End Module

@@ -1,0 +1,2 @@
+Public Class PeachOnlineServer
+End Class
