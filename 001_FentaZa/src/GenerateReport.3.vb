@@ -24,6 +24,7 @@ Partial Public Class GenerateReport
     ''' method works only on the DataSet passed to it.
     ''' </summary>
     Dim dsRpt As DataSet
+    Dim rw_details, rw_grp1, rw_grp2, rw_summ1, rw_summ2 As Boolean
 
     ''' <summary>
     ''' Rebuilds each supplier's aged prior balance as at dxDate. The Prior columns are cleared,

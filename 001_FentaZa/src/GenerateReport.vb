@@ -7,7 +7,7 @@ Imports System.CodeDom.Compiler
 
 Partial Public Class GenerateReport
 
-    Public Function b(ByVal sqlOnly As Boolean, _
+    Public Function GenerateReportData(ByVal sqlOnly As Boolean, _
         ByVal rptFile As String, _
         ByVal WhereSQL As String, _
         ByVal DBLocation As String, _
@@ -218,7 +218,7 @@ Partial Public Class GenerateReport
 
                         If singleTblName = "pbstrans" And LCase(rptFile) = "t_trdsum.rdl" Then
                             reportText = "24 Month Business Analysis"
-                            dt_Full = CalcTradingSummary(DBLocation, dt_Full, tradDate1, "pbstrans")
+                            dt_Full = CalcTradingSummary(DBLocation, dt_Full, tradDate1, "pbstrans", "")
                             If Mid(dt_Full.TableName, 1, 1) = "!" Then
                                 dsRpt.DataSetName = (dt_Full.TableName)
                                 Throw New Exception(dt_Full.TableName)
@@ -226,7 +226,7 @@ Partial Public Class GenerateReport
                         End If
 
                         If singleTblName = "stktrans" And LCase(rptFile) = "t_trdsum.rdl" Then
-                            dt_Full = CalcTradingSummary(DBLocation, dt_Full, tradDate1, "stktrans")
+                            dt_Full = CalcTradingSummary(DBLocation, dt_Full, tradDate1, "stktrans", "")
                             If Mid(dt_Full.TableName, 1, 1) = "!" Then
                                 dsRpt.DataSetName = (dt_Full.TableName)
                                 Throw New Exception(dt_Full.TableName)

@@ -207,7 +207,7 @@ Partial Public Class PeachReportServer
             strOutputFilename = Nothing
             serverRoot = AppDomain.CurrentDomain.BaseDirectory
 
-            ds1 = GenRpt.b(False, rptFile, WhereSQL, DBLocation, RptFormat, grp1, grp2, summ1, summ2, rptExtraOptions, wizardSQL)
+            ds1 = GenRpt.GenerateReportData(False, rptFile, WhereSQL, DBLocation, RptFormat, grp1, grp2, summ1, summ2, rptExtraOptions, wizardSQL)
             If Mid(ds1.DataSetName, 1, 1) = "!" Then
                 Throw New ArgumentException(ds1.DataSetName)
             End If

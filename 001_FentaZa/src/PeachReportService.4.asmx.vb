@@ -217,7 +217,7 @@ Partial Public Class PeachReportService
 
                 xlBytes = Nothing
                 Using _xlStream As New MemoryStream
-                    XL.xEF.Save(_xlStream, SaveOptions.XlsxDefault)
+                    XL.xEF.Save(_xlStream, GemBox.Spreadsheet.SaveOptions.XlsxDefault)
                     xlBytes = _xlStream.ToArray
                     _xlStream.Flush()
                     _xlStream.Close()

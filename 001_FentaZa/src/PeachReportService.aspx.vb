@@ -22,7 +22,7 @@ Partial Public Class PeachReportService
     Dim ErrorMsgFromGenStmt As String = ""
     Dim CSVAttachmentFileName As String = ""
     Public Sub New()
-        System.Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-AU")
+        System.Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("en-AU")
     End Sub
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load

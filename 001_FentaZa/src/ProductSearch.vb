@@ -1,8 +1,9 @@
 ''' <summary>
 ''' Holds the page head and form as protected WithEvents fields, so handlers in this class can
-''' attach to their events with Handles; the class names no base type.
+''' attach to their events with Handles; it is a Page.
 ''' </summary>
 Public Class ProductSearch
+    Inherits System.Web.UI.Page
 
     '''<summary>
     '''Head1 control.

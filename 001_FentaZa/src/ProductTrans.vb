@@ -1,7 +1,8 @@
 ''' <summary>
-''' Declares only the form field and gives no base type or Load handler in this class.
+''' Declares only the form field and no Load handler in this class.
 ''' </summary>
 Public Class ProductTrans
+    Inherits System.Web.UI.Page
 
     '''<summary>
     '''form1 control.

@@ -1,9 +1,10 @@
 ''' <summary>
 ''' Holds the head, the form named frmProductReports and a ScriptManager, all protected and
 ''' WithEvents. The ScriptManager is the control that ASP.NET AJAX features such as UpdatePanel
-''' need, and a page allows only one. This class names no base type or Load handler.
+''' need, and a page allows only one. This class has no Load handler.
 ''' </summary>
 Public Class ReportSearch
+    Inherits System.Web.UI.Page
 
     '''<summary>
     '''Head1 control.

@@ -91,7 +91,7 @@ Partial Class PeachAPI
                                     ' leading digits only, so "3x" gives 3 and text with no digits
                                     ' gives 0. The invariant culture keeps the decimal point as
                                     ' ".".
-                                    filts = filts & "product." & thisField & "=" & Val(thisCriteria).ToString(Globalization.CultureInfo.InvariantCulture)
+                                    filts = filts & "product." & thisField & "=" & Val(thisCriteria).ToString(System.Globalization.CultureInfo.InvariantCulture)
                                 ElseIf UCase(thisField) = "LASTMODIFIED" Then
                                     ' A LASTMODIFIED value whose text is not a date once <, > and
                                     ' = are removed adds no filter at all.

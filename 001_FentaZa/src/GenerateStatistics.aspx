@@ -1,0 +1,6 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.GenerateStatistics" %>
+<!DOCTYPE html>
+<html>
+<head><title>GenerateStatistics</title></head>
+<body><form id="form1" runat="server"></form></body>
+</html>
