@@ -48,10 +48,6 @@ Partial Public Class PeachOnlineServer
         End Try
     End Function
 
-    Public Function UpdateTransactionDXobj(ByVal ParamArray values() As Object) As String
-        Throw New NotImplementedException()
-    End Function
-
     Public Function updateFileDataDelimitedOBJ(ByVal values() As Object) As String
         Try
             Dim folder As String = LocalPath(values(0) & "")

@@ -202,7 +202,7 @@ Partial Public Class GenerateXLReport
             If tbls.Contains("pbo-stktrans") Or tbls.Contains("pbo-pbstrans") Then sqlStr = sql999(sqlStr)
 
             If SQLOnly Then
-                xItem.xResult = sqlStr
+                xItem.xEF = New ExcelFile : xItem.xResult = sqlStr
                 Return xItem
             End If
 

@@ -269,7 +269,7 @@ Partial Public Class PeachAPI
                 dt.TableName = "options"
                 Dim jsonString As String
                 jsonString = convertDatatableToJSON(dt)
-                Dim jsonHeader As String = "{" & fnQ("logodate") & ":" & fnQ(lastapiDate) & ","
+                Dim jsonHeader As String = "{" & fnQ("logodate") & ":" & fnQ(logoDate) & ","
                 Dim jsonResult As String = jsonHeader & Mid(jsonString, 2, jsonString.Length)
                 Return jsonResult
             End If
@@ -319,7 +319,7 @@ Partial Public Class PeachAPI
             sBuilder.Append("{""" & jTable & """:")
             Dim serializer As New Script.Serialization.JavaScriptSerializer
             serializer.MaxJsonLength = 999999999
-            JsonString = serializer.Serialize(From dtRow As DataRow In dt.Rows Select dt.Columns.Cast(Of DataColumn)().ToDictionary(Function(col) col.ColumnName, Function(col) CStr(dtRow(col))))
+            JsonString = serializer.Serialize(From dtRow As DataRow In dt.Rows Select dt.Columns.Cast(Of DataColumn)().ToDictionary(Function(col) col.ColumnName, Function(col) dtRow(col) & ""))
             sBuilder.Append(cleanText(JsonString))
             sBuilder.Append("}")
             Return sBuilder.ToString

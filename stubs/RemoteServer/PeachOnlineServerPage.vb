@@ -35,6 +35,8 @@ Public Class PeachOnlineServerPage
                 reply = If(Mid(ds.DataSetName, 1, 1) = "!", ds.DataSetName, CreateDXFromDataSet(ds))
             Case "getfilelistdx"
                 reply = GetFileListDX(p(1), p(2), True)
+            Case "updatetransactiondx"
+                reply = srv.UpdateTransactionDXobj(p(1), p(2), p(3), p(4))
             Case "refreshpbsdate"
                 reply = srv.RefreshPbsDateObj({p(1)})
             Case "updatefiledatadelimited"
