@@ -8,8 +8,8 @@ Friend Module CustomerPricing
                         ByVal PricingDate As String, ByVal FuturePricing As Boolean) As DataTable
         Try
             If ServerIP > "" Then
-                Dim ds As DataSet = GetServerData(ServerIP, "f=getcustomerpricingdx&dxproduct=" & CreateDXFromDataTable(dt).Replace("&", "^").Replace("<", "`") &
-                    "&lcn=" & DBLocation & "&custcode=" & CustCode & "&PricingDate=" & PricingDate & "&FuturePricing=" & FuturePricing)
+                Dim ds As DataSet = GetServerData(ServerIP, "f=getcustomerpricingdx&dxproduct=" & fnWeb(CreateDXFromDataTable(dt)) & "&lcn=" & DBLocation &
+                    "&custcode=" & CustCode & "&rebate=false&promoyn=false&F8Only=false&ServerIP=&showQtyPriceYN=false&PricingDate=" & PricingDate & "&FuturePricing=" & FuturePricing)
                 If Mid(ds.DataSetName, 1, 1) = "!" Then Throw New Exception(Mid(ds.DataSetName, 2))
                 Return ds.Tables(0)
             End If
@@ -22,7 +22,7 @@ Friend Module CustomerPricing
             Dim onDate As Date = Today
             If IsDate(PricingDate) Then onDate = CDate(PricingDate)
 
-            Dim specials As DataTable = Query("select * from custprce where custcode = ? or custcode = ?", "CustPrce", DBLocation, "pbs.mdb", 0, CustCode, Trim(cust("PriceAs") & ""))
+            Dim specials As DataTable = Query("select * from custprce where custcode = ? or custcode = ?", "CustPrce", DBLocation, "pbs.mdb", 0, CustCode, If(Trim(cust("PriceAs") & "") > "", Trim(cust("PriceAs")), CustCode))
             Dim flds As New List(Of String)({"TaxCode", "GrpCode", "SubGroup", "ProStDate", "ProFinDate", "FutStartDt"})
             For n As Integer = 1 To 6
                 flds.AddRange({"Price" & n, "Promo" & n, "Future" & n, "PQty" & n})
@@ -71,8 +71,7 @@ Friend Module CustomerPricing
             Next
             Return dt
         Catch ex As Exception
-            Dim e As New DataTable("!" & ex.Message)
-            Return e
+            Return New DataTable("!" & ex.Message)
         End Try
     End Function
 

@@ -41,52 +41,26 @@ Partial Public Class PeachOnlineServer
                 If Not dt.Columns.Contains(c) Then dt.Columns.Add(c)
             Next
             For i As Integer = 0 To dtIn.Rows.Count - 1
-                Dim r As DataRow = dt.NewRow, p As DataRow = prod.Rows(i)
+                Dim r As DataRow = dt.NewRow
                 For Each c As DataColumn In dtIn.Columns
                     r(c.ColumnName) = dtIn.Rows(i)(c)
                 Next
-                For Each f As String In flds
-                    r(f) = p(f)
-                Next
-                r("UID") = p("UID")
                 r("Part") = parts(i)
-                If Trim(p("UID") & "") = "" Then r("Descr") = "Not Found"
                 If dtIn.Columns.Contains("Qty") Then r("OrderQty") = dtIn.Rows(i)("Qty")
-                r("Price") = p("Price1")
                 dt.Rows.Add(r)
             Next
-            If area > "" Then
-                Dim areas(parts.Count - 1) As String
-                For i As Integer = 0 To areas.Length - 1
-                    areas(i) = area
-                Next
-                Dim csgn As DataTable = Lookup(lcn, "ProdCsgn", "Part", "Area", AreaFields.Split(","c), parts.ToArray, areas)
-                For i As Integer = 0 To dt.Rows.Count - 1
-                    For Each f As String In AreaFields.Split(","c)
-                        dt.Rows(i)(f) = csgn.Rows(i)(f)
-                    Next
-                Next
-            End If
-            If supp > "" Then
-                Dim supps(parts.Count - 1) As String
-                For i As Integer = 0 To supps.Length - 1
-                    supps(i) = supp
-                Next
-                Dim alt As DataTable = Lookup(lcn, "ProdAlt", "SuppProd", "SuppCode", {"SuppPart", "SuppCost", "SuppFOB"}, parts.ToArray, supps)
-                For i As Integer = 0 To dt.Rows.Count - 1
-                    For Each f As String In {"SuppPart", "SuppCost", "SuppFOB"}
-                        dt.Rows(i)(f) = alt.Rows(i)(f)
-                    Next
-                Next
-            End If
+            CopyCols(dt, prod, flds.Concat({"UID"}))
+            CopyCols(dt, prod, {"Price1"}, "Price")
+            For Each r As DataRow In dt.Select("IsNull(UID, '') = ''")
+                r("Descr") = "Not Found"
+            Next
+            If area > "" Then CopyCols(dt, Lookup(lcn, "ProdCsgn", "Part", "Area", AreaFields.Split(","c), parts.ToArray, Enumerable.Repeat(area, parts.Count).ToArray), AreaFields.Split(","c))
+            If supp > "" Then CopyCols(dt, Lookup(lcn, "ProdAlt", "SuppProd", "SuppCode", {"SuppPart", "SuppCost", "SuppFOB"}, parts.ToArray, Enumerable.Repeat(supp, parts.Count).ToArray), {"SuppPart", "SuppCost", "SuppFOB"})
             If cust > "" Then
                 Dim prc As DataTable = PriceTable(dt.DefaultView.ToTable(False, "Part"), lcn, cust, "", Arg(values, 7), fnTrue(Arg(values, 8)))
                 If Mid(prc.TableName, 1, 1) = "!" Then Return prc.TableName
-                For i As Integer = 0 To dt.Rows.Count - 1
-                    dt.Rows(i)("CustomerPrice") = prc.Rows(i)("CustomerPrice")
-                    dt.Rows(i)("Price") = prc.Rows(i)("CustomerPrice")
-                    dt.Rows(i)("PricingLevels") = prc.Rows(i)("PricingLevels")
-                Next
+                CopyCols(dt, prc, {"CustomerPrice", "PricingLevels"})
+                CopyCols(dt, prc, {"CustomerPrice"}, "Price")
             End If
             Return CreateDXFromDataTable(dt)
         Catch ex As Exception
@@ -136,11 +110,8 @@ Partial Public Class PeachOnlineServer
                 Next
             End If
             If supp > "" And found.Rows.Count > 0 Then
-                Dim parts As New List(Of String), supps As New List(Of String)
-                For Each r As DataRow In found.Rows
-                    parts.Add(r("part") & "") : supps.Add(supp)
-                Next
-                Dim alt As DataTable = Lookup(lcn, "ProdAlt", "SuppProd", "SuppCode", {"SuppPart"}, parts.ToArray, supps.ToArray)
+                Dim parts() As String = found.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("part") & "")).ToArray
+                Dim alt As DataTable = Lookup(lcn, "ProdAlt", "SuppProd", "SuppCode", {"SuppPart"}, parts, Enumerable.Repeat(supp, parts.Length).ToArray)
                 For Each r As DataRow In alt.Rows
                     If Trim(r("SuppPart") & "") > "" Then sup.Rows.Add(r("SuppProd"), supp, r("SuppPart"))
                 Next
@@ -236,6 +207,15 @@ Partial Public Class PeachOnlineServer
             Return "!" & ex.Message
         End Try
     End Function
+
+    ' Row by row, src's columns into dt's (into one column named into, when given).
+    Private Sub CopyCols(ByVal dt As DataTable, ByVal src As DataTable, ByVal cols As IEnumerable(Of String), Optional ByVal into As String = "")
+        For i As Integer = 0 To dt.Rows.Count - 1
+            For Each f As String In cols
+                dt.Rows(i)(If(into = "", f, into)) = src.Rows(i)(f)
+            Next
+        Next
+    End Sub
 
     Private Function Arg(ByVal values() As Object, ByVal i As Integer) As String
         If values Is Nothing OrElse i >= values.Length OrElse values(i) Is Nothing Then Return ""

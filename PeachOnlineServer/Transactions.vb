@@ -28,6 +28,7 @@ Partial Public Class PeachOnlineServer
             If Not v.ContainsKey("TransactionType") Then v("TransactionType") = typ
             If v.ContainsKey("SalesTax") Then v("GST") = v("SalesTax")
             If v.ContainsKey("PayMethod") Then v("PmtMethod") = v("PayMethod")
+            If v.ContainsKey("SupplierOrdNo") Then v("SupplierOrdNo") = Mid(id, 3)
             If typ = "IE" Then v("Paid") = fnVal(v("InvPaid")) : v("UnPaid") = fnVal(v("Total")) - fnVal(v("InvPaid"))
             Insert(mdb, "Pbstrans", v)
 

@@ -23,7 +23,7 @@ Partial Public Class GenerateReport
     ''' Inside calc24mthReport this field is shadowed by the parameter of the same name, so that
     ''' method works only on the DataSet passed to it.
     ''' </summary>
-    Dim dsRpt As DataSet
+    Dim dsRpt As New DataSet
     Dim rw_details, rw_grp1, rw_grp2, rw_summ1, rw_summ2 As Boolean
 
     ''' <summary>

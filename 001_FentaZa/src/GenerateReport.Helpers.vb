@@ -3,10 +3,10 @@ Option Compare Text
 Partial Public Class GenerateReport
 
     ''' <summary>
-    ''' Adds a join to a FROM clause, bracketing what is there as Access needs for a chain of joins.
+    ''' Adds a join to a " from ..." clause, bracketing the tables already there as Access needs for a chain of joins.
     ''' </summary>
     Private Function addJoin(ByVal fromClause As String, ByVal joinText As String) As String
-        Return "(" & Trim(fromClause) & " " & joinText & ")"
+        Return Replace(fromClause, " from ", " from (", 1, 1, CompareMethod.Text) & " " & joinText & ")"
     End Function
 
     ''' <summary>
@@ -15,7 +15,8 @@ Partial Public Class GenerateReport
     ''' </summary>
     Private Function GetProductPriceDS(ByVal sql As String, ByVal tableName As String, ByVal DBLocation As String, ByVal CustCode As String, ByVal maxRecords As Integer) As DataSet
         Dim ds As DataSet = GetPBSData(sql, tableName, DBLocation, "", maxRecords, True)
-        If Mid(ds.DataSetName, 1, 1) = "!" Or Trim(CustCode) = "" Then Return ds
+        If Mid(ds.DataSetName, 1, 1) = "!" Then Throw New Exception(ds.DataSetName)
+        If Trim(CustCode) = "" Then Return ds
         Dim dt As DataTable = NetObj.GetCustomerPricingDT(ds.Tables(0), DBLocation, CustCode, False, False)
         If Mid(dt.TableName, 1, 1) = "!" Then Throw New Exception(dt.TableName)
         dt.TableName = tableName

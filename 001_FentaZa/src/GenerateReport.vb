@@ -508,7 +508,9 @@ endCommandSQL:
                         dt2 = GetProductPriceDS(qrySQL, singleTblName, DBLocation, strSmmSup, 0).Tables(0)
                     Else
                         sqlcmd = sqlcmd.Replace("prodcsgn.avecost", "product.avecost")
-                        dt2 = GetPBSData(qrySQL, singleTblName, DBLocation, , , , , , , ).Tables(0)
+                        Dim ds_q As DataSet = GetPBSData(qrySQL, singleTblName, DBLocation, , , , , , , )
+                        If Mid(ds_q.DataSetName, 1, 1) = "!" Then Throw New Exception(ds_q.DataSetName)
+                        dt2 = ds_q.Tables(0)
 
                         ' DATE HANDLING - CALC RANGES TY & LY
                         If singleTblName = "pbstrans" Or singleTblName = "stktrans" Then

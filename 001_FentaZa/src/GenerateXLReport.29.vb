@@ -439,7 +439,7 @@ Partial Public Class GenerateXLReport
             If r > 0 Then
                 For c = 0 To colCount - 1
                     colName = xTrim(ws.Cells(0, c).Value)
-                    If colName > "" Then
+                    If colName = "" Then
                         colName = "col" & c
                     End If
                     If dt.Columns.Contains(colName) Then

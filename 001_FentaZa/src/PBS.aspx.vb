@@ -200,7 +200,6 @@ Partial Public Class PeachReportService
                 aba_streamWriter.Flush()
                 aba_streamWriter.Close()
             End Using
-            Process.Start(System.IO.Path.GetDirectoryName(FullFileName))
             result = "Success~" & FullFileName
 
         Catch i_excError As Exception

@@ -369,7 +369,6 @@ Partial Public Class PeachReportService
             ' A result beginning with "!" is an error. It is only stored as the table name, which
             ' leaves warehouseRef empty.
             Dim wareParams As String = getNetoWareHouses("~" & netoURL & "~" & netoKey)
-            Dim wareHouseData As New DataTable
             If Mid(wareParams, 1, 1) = "!" Then
                 wareHouseData.TableName = wareParams
             Else

@@ -522,7 +522,7 @@ Partial Public Class PeachReportService
 
         rtnString2 = NetObj.CreateDXFromDataTable(smsResultTable, 0)
 
-        Return rtnString1
+        Return rtnString2
     End Function
 
     Private Function smsGetAccountInfo(ByVal params As String) As String

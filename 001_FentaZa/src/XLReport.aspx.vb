@@ -356,7 +356,7 @@ Public Class XLReport
                     Response.ContentType = "html"
                     Response.AddHeader("Access-Control-Allow-Origin", "*")
                     Response.Clear()
-                    Response.WriteFile(".\reportempty.aspx")
+                    Response.WriteFile(".\reportEmpty.aspx")
                     divXLS.Visible = False
                     Response.End()
                 Else

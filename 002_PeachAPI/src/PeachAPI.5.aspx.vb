@@ -237,7 +237,7 @@ Partial Public Class PeachAPI
                 strRawDetails = Share.ReplaceTxt(strRawDetails, "vbcrlf", vbCrLf)
             End If
             RemoteLogFolder = RemoteLogFolder.Replace("./db", strDBLcn)
-            If InStr(RemoteLogFolder, "./") = 0 And InStr(RemoteLogFolder, ":\") = 0 Then
+            If InStr(RemoteLogFolder, "./") = 0 And InStr(RemoteLogFolder, ":\") = 0 And Mid(RemoteLogFolder, 1, 1) <> "/" Then
                 RemoteLogFolder = ""
             End If
             If RemoteLogFolder = "" Then

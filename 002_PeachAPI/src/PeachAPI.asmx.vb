@@ -288,7 +288,7 @@ Partial Public Class PeachAPI
     Private Function getAPIVersion() As String
         Dim verStr As String = ""
         Try
-            Dim dllPath As String = myAppFld & "bin\peachapi.dll"
+            Dim dllPath As String = myAppFld & "bin\PeachAPI.dll"
             If File.Exists(dllPath) Then
                 Dim verInfo As FileVersionInfo = FileVersionInfo.GetVersionInfo(dllPath)
                 verStr = verInfo.FileVersion
@@ -315,7 +315,7 @@ Partial Public Class PeachAPI
             Dim destFile As String = ""
             Dim fileExt As String = ""
             For i As Integer = 0 To updFiles.Length - 1
-                Dim nameParts() As String = updFiles(i).Split("\"c)
+                Dim nameParts() As String = updFiles(i).Split("\"c, "/"c)
                 destFile = binFld & "\" & nameParts(nameParts.Count - 1)
                 fileExt = Path.GetExtension(destFile)
                 If File.Exists(destFile) Then

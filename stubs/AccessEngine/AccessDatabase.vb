@@ -253,9 +253,10 @@ Public Module AccessDatabase
         Return DateTime.FromOADate(Convert.ToDouble(v, Inv))
     End Function
 
-    ' Access reads a date as month/day/year when it can, otherwise as day/month/year.
+    ' Access reads a date as month/day/year when it can, otherwise as day/month/year; "Jun." (Mono's en-AU MMM) reads as "Jun".
     Friend Function ParseDate(s As String) As DateTime
         Dim d As DateTime
+        s = Regex.Replace(s, "(?<=[A-Za-z])\.", "")
         If DateTime.TryParseExact(s.Trim(), DateFormats, Inv, DateTimeStyles.AllowWhiteSpaces, d) Then Return d
         If DateTime.TryParse(s, Inv, DateTimeStyles.AllowWhiteSpaces, d) Then Return d
         Throw New Exception("Syntax error in date in query expression '#" & s & "#'.")

@@ -41,6 +41,17 @@ Public Class PeachOnlineServerPage
                 reply = srv.RefreshPbsDateObj({p(1)})
             Case "updatefiledatadelimited"
                 reply = srv.updateFileDataDelimitedOBJ({p(1), p(2), p(3), p(4)})
+            Case "getproductmultisearchdx"
+                reply = srv.GetProductMultiSearchDXObj(p.Skip(1).Take(12).ToArray)
+            Case "getproductdetailsdx"
+                reply = srv.GetProductDetailsDXObj(p.Skip(1).ToArray)
+            Case "getproductdatadx"
+                reply = srv.GetProductDataDXObj(p.Skip(1).ToArray)
+            Case "getstktransproductdx"
+                reply = srv.GetStktransProductDXObj(p.Skip(1).ToArray)
+            Case "getcustomerpricingdx"
+                Dim dt As DataTable = GetCustomerPricingDT(CreateDataTableFromDX(p(1)), p(2), p(3), fnTrue(p(4)), fnTrue(p(5)), fnTrue(p(6)), p(7), fnTrue(p(8)), p(9), fnTrue(p(10)))
+                reply = If(Mid(dt.TableName, 1, 1) = "!", dt.TableName, CreateDXFromDataTable(dt))
             Case Else
                 reply = "!Function Not Found: " & p(0)
         End Select

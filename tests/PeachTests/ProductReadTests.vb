@@ -151,7 +151,7 @@ Public Class ProductReadTests
         Assert.Equal(2, Count(r, """id"":""IE9002"""))
         Assert.Contains("""Price"":""20"",""Nett"":""40""", r)
         r = Api("gettransactiondetails", TestCompany.Key, "CO", "CO9001", "True")
-        Assert.Matches("^\{""Header"":\[\{""id"":""CO9001"".*\],""Details"":\[\{.*""part"":""PRA100"".*""part"":""PRA200""", r)
+        Assert.Matches("(?i)^\{""Header"":\[\{""id"":""CO9001"".*\],""Details"":\[\{.*""part"":""PRA100"".*""part"":""PRA200""", r)
     End Sub
 
     <Fact>

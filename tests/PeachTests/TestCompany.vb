@@ -11,29 +11,53 @@ Public Class TestCompany
     Public ReadOnly ConnFile As String = Path.Combine(Root, "002_PeachAPI", "src", "PeachAPIConn.txt")
 
     Public Sub New()
-        Directory.CreateDirectory(Path.Combine(Folder, "reports"))
-        For Each script In Directory.GetFiles(Path.Combine(Root, "PeachOnlineServer"), "*.sql")
-            Dim name = Path.GetFileNameWithoutExtension(script).ToLower()
-            Dim db = Path.Combine(Folder, If(name = "peachrpt", "reports/", "") & name & ".mdb")
-            Run("sqlite3", """" & db & """", File.ReadAllText(script))
-        Next
-        ' The code names the main file in several cases (Pbs.mdb, PBS.mdb) on a case-sensitive file system.
-        For Each link In {"Pbs.mdb", "PBS.mdb"}
-            Run("ln", "-s pbs.mdb """ & Path.Combine(Folder, link) & """")
-        Next
+        MakeCompany(Folder)
+        ' The report site's own store, ./reports/peachrpt.mdb under the site.
+        Dim rpt = Path.Combine(Root, "001_FentaZa", "src", "reports", "peachrpt.mdb")
+        If Not File.Exists(rpt) Then
+            Directory.CreateDirectory(Path.GetDirectoryName(rpt))
+            Sql(rpt, File.ReadAllText(Path.Combine(Root, "PeachOnlineServer", "peachrpt.sql")))
+        End If
         File.WriteAllText(ConnFile, Key & "|" & Folder & vbLf)
     End Sub
 
-    Public Shared Sub Run(cmd As String, args As String, Optional input As String = "")
-        Dim psi As New ProcessStartInfo(cmd, args) With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardError = True}
+    Private Sub MakeCompany(dir As String)
+        Directory.CreateDirectory(Path.Combine(dir, "reports"))
+        For Each script In Directory.GetFiles(Path.Combine(Root, "PeachOnlineServer"), "*.sql")
+            Dim name = Path.GetFileNameWithoutExtension(script).ToLower()
+            Sql(Path.Combine(dir, If(name = "peachrpt", "reports/", "") & name & ".mdb"), File.ReadAllText(script))
+        Next
+        ' The code names the main file in several cases (Pbs.mdb, PBS.mdb) on a case-sensitive file system.
+        For Each link In {"Pbs.mdb", "PBS.mdb"}
+            Run("ln", "-s pbs.mdb """ & Path.Combine(dir, link) & """")
+        Next
+    End Sub
+
+    ' One more company, in a folder of its own under Folder, named in PeachAPIConn.txt as `key|folder[|serverIP]`.
+    Public Function AddCompany(companyKey As String, Optional serverIP As String = "") As String
+        Dim dir = Path.Combine(Folder, companyKey.ToLower())
+        MakeCompany(dir)
+        File.AppendAllText(ConnFile, companyKey & "|" & dir & If(serverIP = "", "", "|" & serverIP) & vbLf)
+        Return dir
+    End Function
+
+    ' Runs SQL on a company's database file with sqlite3; returns what it prints.
+    Public Shared Function Sql(dbFile As String, text As String) As String
+        Return Run("sqlite3", """" & dbFile & """", text)
+    End Function
+
+    Public Shared Function Run(cmd As String, args As String, Optional input As String = "") As String
+        Dim psi As New ProcessStartInfo(cmd, args) With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardError = True, .RedirectStandardOutput = True}
         Using p = Process.Start(psi)
+            Dim out = p.StandardOutput.ReadToEndAsync()
             p.StandardInput.Write(input)
             p.StandardInput.Close()
             Dim err = p.StandardError.ReadToEnd()
             p.WaitForExit()
             If p.ExitCode <> 0 Then Throw New Exception(cmd & " " & args & ": " & err)
+            Return out.Result
         End Using
-    End Sub
+    End Function
 
     ' GET (body Nothing) or form POST to a path under the sites' address; returns the status code and the reply text.
     Public Function Fetch(path As String, Optional body As String = Nothing) As Tuple(Of Integer, String)
