@@ -225,6 +225,71 @@ Partial Public Class GenerateXLReport
             If dsMain.Tables(0).Rows.Count = 0 Then Throw New Exception("No Data to View...")
             dt = dsMain.Tables(0)
 
+            '---------------------------------------------------
+            ' Report-specific step, chosen by the report's name (README lists them) and rptExtraOptions
+            '---------------------------------------------------
+            Dim kind As String = reportName, opt As String = rptExtraOptions
+            Dim grpKey As String = If(nGrp > 0, colArray(0).Field, GrpByFld)
+            Dim asAt As String = getReportParam(opt, "asat")
+            Dim recFrom As String = getReportParam(opt, "fromdate"), recTo As String = getReportParam(opt, "todate")
+            If recFrom = "" Then recFrom = Format(CDate(pbsDate), "01/MMM/yyyy")
+            If recTo = "" Then recTo = Format(CDate(pbsDate), "dd/MMM/yyyy")
+            isProfitLoss = reportType = "G" And InStr(kind, "Profit") > 0
+            isBalanceSheet = reportType = "G" And InStr(kind, "Balance Sheet") > 0
+            isTrialBalance = reportType = "G" And InStr(kind, "Trial Balance") > 0
+            is12MonthGLRpt = reportType = "G" And InStr(kind, "12 Month") > 0
+            isDetailedGLRpt = reportType = "G" And InStr(kind, "Detailed") > 0
+            isBankRecReport = reportType = "G" And InStr(kind, "Bank Rec") > 0
+            isProdGrphReport = reportType = "P" And InStr(kind, "Statistics") > 0
+            isCustGrphReport = reportType = "C" And InStr(kind, "Statistics") > 0
+            isCustomerSpecialPriceList = reportType = "P" And InStr(kind, "Price List") > 0
+            isSpecial12MthReport = InStr(kind, "by Month") > 0
+            dailyDocReport = InStr(kind, "Daily Docket") > 0
+            If InStr(kind, "Dangerous Goods") > 0 Then Return exportDGReport(sqlStr, dtInfo, dbLoc, ServerIP, Trim(cleanReportText(WhereSQL) & " " & rptTextOptions), RptFormat)
+            If InStr(kind, "GL Product Reconciliation") > 0 Then
+                dt = GLProductReconciliation(summaryOnly, grpKey, dbLoc, dt, FormName, ServerIP, recFrom, recTo)
+            ElseIf InStr(kind, "GL Customer Reconciliation") > 0 Then
+                dt = GLCustomerReconciliation(summaryOnly, grpKey, dbLoc, dt, FormName, ServerIP, recFrom, recTo)
+            ElseIf InStr(kind, "GL Supplier Reconciliation") > 0 Then
+                dt = GLSupplierReconciliation(summaryOnly, grpKey, dbLoc, dt, FormName, ServerIP, recFrom, recTo)
+            ElseIf InStr(kind, "Reconciliation") > 0 And reportType = "P" Then
+                dt = ProductReconciliation(summaryOnly, grpKey, getReportParam(opt, "area"), reportName, dbLoc, dt, FormName, ServerIP)
+            ElseIf InStr(kind, "Reconciliation") > 0 And reportType = "C" Then
+                dt = CustomerReconciliation(summaryOnly, grpKey, dbLoc, dt, FormName, ServerIP)
+            ElseIf InStr(kind, "Reconciliation") > 0 And reportType = "S" Then
+                dt = SupplierReconciliation(summaryOnly, grpKey, dbLoc, dt, FormName, ServerIP)
+            ElseIf asAt > "" And reportType = "C" Then
+                dt = RebalanceCustomers(asAt, dbLoc, dt, FormName, ServerIP)
+            ElseIf asAt > "" And reportType = "S" Then
+                dt = RebalanceSuppliers(asAt, dbLoc, dt, FormName, ServerIP)
+            ElseIf asAt > "" And reportType = "P" Then
+                dt = RebalanceProducts(asAt, dbLoc, dt, WhereSQL, FormName, ServerIP)
+            ElseIf InStr(kind, "Budget") > 0 Then
+                dt = GenerateCustomerBudget(summaryOnly, grpKey, If(nGrp > 1, colArray(1).Field, GrpFld2), WhereSQL, dbLoc, dt, FormName, ServerIP, xTrue(getReportParam(opt, "rolling12")))
+            ElseIf InStr(kind, "Warehouse Reorder") > 0 Then
+                dt = GenerateWarehouseReorder(dbLoc, dt, ServerIP, opt)
+            ElseIf InStr(kind, "Warehouse Transfer") > 0 Then
+                dt = GenerateWarehouseTransfer(dbLoc, dt, ServerIP, opt)
+            ElseIf InStr(kind, "Till Totals") > 0 Then
+                dt = calculateTillTotals(dbLoc, dt, ServerIP, opt)
+            ElseIf isCustomerSpecialPriceList Then
+                dt = GenerateCustomerPricing(dbLoc, getReportParam(opt, "custcode"), dt, FormName, xTrue(getReportParam(opt, "f8only")), xTrue(getReportParam(opt, "qtybreaks")),
+                                             xTrue(getReportParam(opt, "multirow")), ServerIP, getReportParam(opt, "pricingdate"), xTrue(getReportParam(opt, "future")), xTrue(getReportParam(opt, "gst")))
+            ElseIf isProdGrphReport Then
+                dt = GenerateProdGrphStats(dbLoc, dt, sqlStr, GrpByFld, GrpFld2, reportName, opt, FormName, ServerIP)
+            ElseIf isCustGrphReport Then
+                dt = GenerateCustGrphStats(dbLoc, dt, sqlStr, GrpByFld, GrpFld2, reportName, opt, FormName, ServerIP)
+            ElseIf isSpecial12MthReport Then
+                dt = GetDataByMonth(sqlStr, dbLoc, opt, fieldAlias(grpKey), If(nGrp > 1, fieldAlias(colArray(1).Field), ""), ServerIP).Tables(0)
+            ElseIf dailyDocReport Then
+                dt = GetDailyDocReport(sqlStr, pbsDate, dbLoc, grpKey, If(nGrp > 1, colArray(1).Field, ""), ServerIP).Tables(0)
+            ElseIf InStr(kind, "Ranking") > 0 Then
+                dt = generateRankingAUReport(dt, sqlStr, pbsDate, dbLoc, grpKey, If(nGrp > 1, colArray(1).Field, ""), ServerIP)
+            ElseIf InStr(kind, "Sales by Item") > 0 Then
+                dt = generateSalesByItem(dt, sqlStr, pbsDate, dbLoc, grpKey, If(nGrp > 1, colArray(1).Field, ""), ServerIP)
+            End If
+            If Mid(dt.TableName, 1, 1) = "!" Then Throw New Exception(Mid(dt.TableName, 2))
+
             loadColArrays()
             ReDim GPTotal(colCount) : ReDim NPTotal(colCount) : ReDim WCTotal(colCount) : ReDim NATotal(colCount) : ReDim NBTotal(colCount)
             ReDim GLINTotal(colCount) : ReDim GLDETotal(colCount) : ReDim GLOETotal(colCount) : ReDim GLCRTotal(colCount)
@@ -262,6 +327,25 @@ Partial Public Class GenerateXLReport
             If nGrp > 0 And (nGrp > 1 Or Not summaryOnly) Then addTotalRow(dtOut, "T:Total " & p1, SubTotalValue)
             If colTotal.Contains(True) Then addTotalRow(dtOut, "G:Report Total", TotalValue)
             dt = dtOut
+            If isProfitLoss Or isBalanceSheet Or isTrialBalance Or is12MonthGLRpt Then
+                insertGLCalculations(dt)
+                If isProfitLoss Then dt = calcProfitLossPerc(dt, opt)
+                For Each dr In dt.Rows
+                    If xTrim(dr(captionColumn)) = "" Then dr(captionColumn) = Mid(xTrim(dr("Comments")), 3)
+                Next
+            End If
+            If isDetailedGLRpt Then dt = GLDetailedListing(dt)
+            If isBankRecReport Then dt = GLBankRecView(dt, GrpByFld, opt)
+            If InStr(kind, "Bank Deposit") > 0 Then
+                For i = 1 To 4
+                    ChangeDataTableColumnDataType(dt, dt.Columns(i).ColumnName, GetType(System.String))
+                Next
+                Dim dtDep As DataTable = dt.Clone
+                dtDep.Columns.Remove("Comments")
+                For Each dr In AddBankDepositSummary(dtDep, Mid(WhereSQL, 7), getReportParam(opt, "cash"), dbLoc, "pbstrans", ServerIP).Rows
+                    dt.ImportRow(dr)
+                Next
+            End If
 
             '---------------------------------------------------
             ' Workbook
@@ -351,6 +435,9 @@ Partial Public Class GenerateXLReport
                     End If
                 End If
             Next
+            If totals Is SubTotalValue And reportType = "G" Then
+                tallyGLTotals(dt, dr) : calcProfitLoss(0, dt, dr) : calcBalanceSheet(0, dt, dr) : calcTrialBalance(0, dt, dr)
+            End If
             If Not totals Is TotalValue Then Array.Clear(totals, 0, totals.Length)
         End If
         dt.Rows.Add(dr)

@@ -147,7 +147,7 @@ Public Class XLReport
                 FormName = rsSplit.GetValue(15)
                 ServerIP = rsSplit.GetValue(16)
 
-                OrderBySQL = rsSplit.GetValue(17)
+                If rsSplit.Count <= 18 Then OrderBySQL = rsSplit.GetValue(17)
                 If summ1 Then summaryonly = True
 
                 If rsSplit.Count > 18 Then

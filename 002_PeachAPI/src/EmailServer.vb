@@ -343,7 +343,7 @@ Public Class EmailServer
         Dim emailSubject As String = getDatatableRowValue(dt, "eSubject", "")
         Dim incCSV As String = xTrue(getDatatableRowValue(dt, "incCSV", ""))
         Dim port As String = getDatatableRowValue(dt, "port", "")
-        Dim tlsauth As String = getDatatableRowValue(dt, "tlsauth", "")
+        Dim tlsauth As String = xTrue(getDatatableRowValue(dt, "tlsauth", ""))
         Dim attachments As String = ""
         Dim filePath As String = ""
         Dim tlsMode As String = xTrue(getDatatableRowValue(dt, "tlsMode", ""))

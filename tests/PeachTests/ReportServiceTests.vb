@@ -109,6 +109,17 @@ Public Class ReportServiceTests
         Assert.Contains("(Report Total  110) '", pdf)
     End Sub
 
+    ' Mode rdlreport opens the report named by field 0, Reports/rdlreport.rdl (a product list), and mails it as a PDF.
+    <Fact>
+    Public Sub SendEmailRdlReport()
+        Dim subj = "Products " & Guid.NewGuid().ToString("N")
+        Assert.Equal("Success", Svc("prs_sendemail", X("rdlreport~where product.grpcode = 'GW'~" & CoDir & "~1~~~False~False~~acme@example.test~~~shop@example.test~The Shop~127.0.0.1~~~False~" &
+            "Products attached~Products.pdf~" & subj & "~~" & (Port + 2) & "~False~~~")))
+        Dim pdf = Attachment(Mail(subj), "Products.pdf")
+        Assert.StartsWith("%PDF", pdf)
+        Assert.Contains(" P100 Widget GW 9) ' (     P200 Gadget GW 5) ' ET", pdf)
+    End Sub
+
     <Fact>
     Public Sub SendEmailInvalidAddress()
         Assert.Equal("!Invalid Email Address", Svc("prs_sendemail", X("msgonly~~nobody~~~shop@example.test~The Shop~127.0.0.1~~~False~Hi~~Hi~~" & (Port + 2) & "~False~~~")))

@@ -1,10 +1,12 @@
 ' PeachAPI's write jobs, posted as its clients post them, on a company of their own (key WJCO, branch system on,
-' areas WH1 and WH2, one part per job) and the rows they write; WJOFF has the branch system off.
+' areas WH1 and WH2, one part per job) and the rows they write; WJOFF has the branch system off. Mailed orders and
+' transfers use the company's email profile and the layouts copied from 001_FentaZa/src/PeachReports to peachonline/reports.
 <Collection("sites")>
 Public Class WriteJobTests
     Private Const Key As String = "WJCO"
     Private Shared CoDir As String
     Private ReadOnly co As TestCompany
+    Private ReadOnly RunDir As String = If(Environment.GetEnvironmentVariable("PEACH_RUN"), "/tmp/peach-run")
 
     Public Sub New(co As TestCompany)
         Me.co = co
@@ -14,9 +16,15 @@ Public Class WriteJobTests
             TestCompany.Sql(Path.Combine(co.AddCompany("WJOFF"), "pbs.mdb"), "insert into Info (Name, PbsDate) values ('Off', '2024-06-30 00:00:00'); insert into PbsInfo (TaxRateG) values (10); insert into BusInfo (LastMthUID) values (0); insert into GLInfo (GLYN) values (0);")
             Q("pbs.mdb", "insert into Info (Name, PbsDate) values ('WJ Company', '2024-06-30 00:00:00'); insert into PbsInfo (TaxRateG, CsgnYN, CsgnWH) values (10, 1, 'WH1');" &
               "insert into BusInfo (LastMthUID) values (0); insert into GLInfo (GLYN) values (0); insert into CsgnArea (Area, Name) values ('WH1', 'Main'), ('WH2', 'Branch');" &
-              "insert into Product (Part, Descr, TaxCode, Price1, CurrCost, InStkQty) values ('WJ1', 'One', 'G', 20, 8, 10), ('WJ2', 'Two', 'G', 20, 8, 10), ('WJ3', 'Three', 'G', 20, 8, 10), ('WJ4', 'Four', 'G', 20, 8, 10), ('WJ5', 'Five', 'G', 20, 8, 10);" &
+              "insert into Product (Part, Descr, TaxCode, Price1, CurrCost, InStkQty) values ('WJ1', 'One', 'G', 20, 8, 10), ('WJ2', 'Two', 'G', 20, 8, 10), ('WJ3', 'Three', 'G', 20, 8, 10), ('WJ4', 'Four', 'G', 20, 8, 10), ('WJ5', 'Five', 'G', 20, 8, 10), ('WJ7', 'Seven', 'G', 20, 8, 10);" &
               "insert into ProdCsgn (Part, Area, InStkQty) select Part, 'WH1', 10 from Product; insert into ProdLcn (Part, CustOrdQty) values ('WJ5', 0), ('WJ6', 1);" &
-              "insert into Customer (CustCode, Name) values ('WJC1', 'Cust One'), ('WJC2', 'Cust Two'); insert into Supplier (SuppCode, Name) values ('WJS1', 'Supp One');")
+              "insert into Customer (CustCode, Name) values ('WJC1', 'Cust One'), ('WJC2', 'Cust Two'); insert into Supplier (SuppCode, Name, SalesEmail, EmailSupplierOrderYN) values ('WJS1', 'Supp One', 'supp-" & Path.GetFileName(co.Folder) & "@example.test', 1);" &
+              "insert into UserList (UserName, Field, Value) values ('V12Global', 'option_genemail-displayname', 'WJ Company'), ('V12Global', 'option_genemail-replyemail', 'wj@example.test')," &
+              "('V12Global', 'option_genemail-outgoingserver', '127.0.0.1'), ('V12Global', 'option_genemail-port', '" & (New Uri(co.Url).Port + 2) & "'), ('V12Global', 'option_genemail-allowpeachapi', 'True');")
+            Directory.CreateDirectory(Path.Combine(CoDir, "peachonline", "reports"))
+            For Each f In {"SOLay.rdl", "BTLay.rdl"}
+                File.Copy(Path.Combine(co.Root, "001_FentaZa", "src", "PeachReports", f), Path.Combine(CoDir, "peachonline", "reports", f))
+            Next
             Q("pbo.mdb", "insert into Pbstrans (ID, TrnType, SuppCode, Name, Area) values ('SO900', 'SO', 'WJS1', 'Supp One', 'WH1');" &
               "insert into Stktrans (ID, TrnType, Lne, Part, [Desc], Ord, Supp, Price, Nett) values ('SO900', 'SO', 1, 'WJ3', 'Three', 5, 5, 8, 40);")
         End SyncLock
@@ -72,6 +80,27 @@ Public Class WriteJobTests
         Assert.Equal("4.0", Q("pbs.mdb", "select SuppOrdQty from product where Part = 'WJ3'"))
     End Sub
 
+    ' The one kept message holding every marker, and the text of its attachment named name.
+    Private Function Mail(ParamArray markers() As String) As String
+        Return Directory.GetFiles(Path.Combine(RunDir, "mail", "new")).Select(Function(f) File.ReadAllText(f)).Single(Function(m) markers.All(Function(k) m.Contains(k)))
+    End Function
+
+    Private Shared Function Attachment(m As String, name As String) As String
+        Dim part = m.Substring(m.IndexOf("filename=" & name))
+        part = part.Substring(part.IndexOf(vbLf & vbLf) + 2)
+        Return Encoding.ASCII.GetString(Convert.FromBase64String(part.Substring(0, part.IndexOf("--"))))
+    End Function
+
+    <Fact>
+    Public Sub UpdatePurchaseOrderEmailed()
+        Dim r = Api("updatepurchaseorder", Key, Rows("{""SuppCode"":""WJS1"",""OrderNo"":""P2""}"), Rows("{""Part"":""WJ7"",""Qty"":""2""}"), Rows("{""Send"":""true""}"), "WH1")
+        Assert.Matches("^Purchase Order: SO\d+;Email: Success$", r)
+        Dim id = r.Split(" "c, ";"c)(2)
+        Dim pdf = Attachment(Mail("Subject: Purchase Order: " & id, "To: supp-" & Path.GetFileName(co.Folder)), id & ".pdf")
+        Assert.Contains("(" & id & " WJS1 Supp One ", pdf)
+        Assert.Contains("(1 WJ7 Seven 2 8 16)", pdf)
+    End Sub
+
     <Fact>
     Public Sub CreateDelDktFromSuppOrd()
         Dim r = Api("createdeldktfromsuppord", Key, "SO900", "")
@@ -85,6 +114,17 @@ Public Class WriteJobTests
         Assert.Matches("^Branch Transfer: BT\d+;Email: Not Requested$", r)
         Assert.Equal("WH1|WH2|R|WJ4|3.0", Q("pbs.mdb", "select p.FromArea, p.ToArea, p.Status, s.Part, s.Qty from pbstrans p, stktrans s where p.ID = '" & r.Split(" "c, ";"c)(2) & "' and s.ID = p.ID"))
         Assert.Equal("WH1|7.0" & vbLf & "WH2|3.0", Q("pbs.mdb", "select Area, InStkQty from prodcsgn where Part = 'WJ4' order by Area"))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateBranchTransferEmailed()
+        Dim mailTo = "wh2-" & Guid.NewGuid().ToString("N") & "@example.test"
+        Dim r = Api("updatebranchtransfer", Key, Rows("{""FromArea"":""WH1"",""ToArea"":""WH2"",""EmailTo"":""" & mailTo & """}"), Rows("{""Part"":""WJ7"",""Qty"":""1""}"), Rows("{""Send"":""true""}"))
+        Assert.Matches("^Branch Transfer: BT\d+;Email: Success$", r)
+        Dim id = r.Split(" "c, ";"c)(2)
+        Dim pdf = Attachment(Mail("Subject: Branch Transfer: " & id, "To: " & mailTo), id & ".pdf")
+        Assert.Contains("(" & id & " WH1 WH2 ", pdf)
+        Assert.Contains("(1 WJ7 Seven 1)", pdf)
     End Sub
 
     <Fact>

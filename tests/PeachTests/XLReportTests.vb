@@ -166,6 +166,23 @@ Public Class XLReportTests
         Next
     End Sub
 
+    ' Email mode (fields 17-32 give the message and the SMTP profile): the workbook is mailed; the reply starts "Success".
+    <Fact>
+    Public Sub ColumnReportEmailed()
+        Dim key = Company(), subj = "XL Balances " & Guid.NewGuid().ToString("N")
+        Dim r = Send("/peachonline/XLReport.aspx?x=" & Enc("False", "C|XL Q Balances|", "where customer.custcode like 'XLQ*'", co.Folder, "2", "customer.area", "", "false", "false", "", "false", "false", "false", "false", "false", "", key,
+                                                          "jo@example.test", "", "", "shop@example.test", "The Shop", "127.0.0.1", "", "", "False", "Balances attached", "Balances.xlsx", subj, CStr(New Uri(co.Url).Port + 2), "False", "", ""))
+        Assert.StartsWith("Success", Latin1(r.Item3))
+        Dim m = Directory.GetFiles(Path.Combine(If(Environment.GetEnvironmentVariable("PEACH_RUN"), "/tmp/peach-run"), "mail", "new")).Select(Function(f) File.ReadAllText(f)).Single(Function(t) t.Contains(subj))
+        Assert.Contains("To: jo@example.test", m)
+        Dim part = m.Substring(m.IndexOf("filename=Balances.xlsx"))
+        part = part.Substring(part.IndexOf(vbLf & vbLf) + 2)
+        Dim text = XlsxText(Convert.FromBase64String(part.Substring(0, part.IndexOf("--"))))
+        For Each s In {"Area: QN", "Gamma Q", "Report Total"}
+            Assert.Contains(s, text)
+        Next
+    End Sub
+
     <Fact>
     Public Sub FilterMatchingNothingGivesNoDataPage()
         Dim r = Send("/peachonline/XLReport.aspx?x=" & Column("2", "where customer.custcode like 'NONE*'", Company()))
