@@ -354,14 +354,12 @@ Partial Public Class GenerateXLReport
                 If Not nettProfit Then
                     dr = dt.NewRow()
                     dt.Rows.InsertAt(dr, dt.Rows.Count)
-                    rwCnt += 1
                     dr = dt.NewRow()
                     dr("Comments") = "T:Nett Profit"
                     For i = 0 To colCount - 1
                         If colTotal(i) Then dr(i) = NPTotal(i)
                     Next
                     dt.Rows.InsertAt(dr, dt.Rows.Count)
-                    rwCnt += 1
                     nettProfit = True
                 End If
                 rwCnt += 1
@@ -412,14 +410,12 @@ Partial Public Class GenerateXLReport
                 If Not nettAssets Then
                     dr = dt.NewRow()
                     dt.Rows.InsertAt(dr, dt.Rows.Count)
-                    rwCnt += 1
                     dr = dt.NewRow()
                     dr("Comments") = "T:Nett Assets"
                     For i = 0 To colCount - 1
                         If colTotal(i) Then dr(i) = NATotal(i)
                     Next
                     dt.Rows.InsertAt(dr, dt.Rows.Count)
-                    rwCnt += 1
                     nettAssets = True
                 End If
                 rwCnt += 1

@@ -520,6 +520,7 @@ Partial Public Class GenerateXLReport
                 End If
             End If
 
+            sSQL = sSQL.Replace("<> null", "is not null")
             If ServerIP = "" Then
                 dsProdGrphResults = NetObj.GetPBSData(sSQL, "ProdGrph", dbLocation, "", 0, False, "", "", False, "")
             Else

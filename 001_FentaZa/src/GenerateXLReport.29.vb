@@ -111,6 +111,9 @@ Partial Public Class GenerateXLReport
                 dt.Rows.Add(newRow)
             End If
 
+            For Each c As DataColumn In dt.Columns
+                ChangeDataTableColumnDataType(nds2.Tables(0), c.ColumnName, c.DataType)
+            Next
             dt.Merge(nds2.Tables(0))
             Dim x As Integer = 0
             Dim dr As DataRow

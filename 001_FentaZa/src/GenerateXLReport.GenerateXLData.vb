@@ -150,7 +150,7 @@ Partial Public Class GenerateXLReport
                 fld = cols.Field.Replace("pbo-stktrans.", "stktrans.").Replace("pbo-pbstrans.", "pbstrans.")
                 If Mid(fld, 1, 1) = "@" Then
                     expr = cols.Formula
-                    If expr = "" Then expr = "0"
+                    If expr = "" Then expr = "0.0"
                     expr = Regex.Replace(expr, "@\w+", Function(m As Match) If(exprs.ContainsKey(m.Value), "(" & exprs(m.Value) & ")", m.Value))
                     If summaryOnly And Not Regex.IsMatch(cols.Formula, "@\w") Then expr = If(cols.Total, "sum(", "first(") & expr & ")"
                     cols.Formula = expr
@@ -229,7 +229,7 @@ Partial Public Class GenerateXLReport
             ' Report-specific step, chosen by the report's name (README lists them) and rptExtraOptions
             '---------------------------------------------------
             Dim kind As String = reportName, opt As String = rptExtraOptions
-            Dim grpKey As String = If(nGrp > 0, colArray(0).Field, GrpByFld)
+            Dim grpKey As String = If(nGrp > 0, colArray(0).Field, ""), grp2 As String = If(nGrp > 1, colArray(1).Field, "")
             Dim asAt As String = getReportParam(opt, "asat")
             Dim recFrom As String = getReportParam(opt, "fromdate"), recTo As String = getReportParam(opt, "todate")
             If recFrom = "" Then recFrom = Format(CDate(pbsDate), "01/MMM/yyyy")
@@ -245,7 +245,8 @@ Partial Public Class GenerateXLReport
             isCustomerSpecialPriceList = reportType = "P" And InStr(kind, "Price List") > 0
             isSpecial12MthReport = InStr(kind, "by Month") > 0
             dailyDocReport = InStr(kind, "Daily Docket") > 0
-            If InStr(kind, "Dangerous Goods") > 0 Then Return exportDGReport(sqlStr, dtInfo, dbLoc, ServerIP, Trim(cleanReportText(WhereSQL) & " " & rptTextOptions), RptFormat)
+            Dim bareSql As String = sqlStr.Replace(" as formula_", " as ")
+            If InStr(kind, "Dangerous Goods") > 0 Then Return exportDGReport(bareSql, dtInfo, dbLoc, ServerIP, Trim(cleanReportText(WhereSQL) & " " & rptTextOptions), RptFormat)
             If InStr(kind, "GL Product Reconciliation") > 0 Then
                 dt = GLProductReconciliation(summaryOnly, grpKey, dbLoc, dt, FormName, ServerIP, recFrom, recTo)
             ElseIf InStr(kind, "GL Customer Reconciliation") > 0 Then
@@ -265,7 +266,7 @@ Partial Public Class GenerateXLReport
             ElseIf asAt > "" And reportType = "P" Then
                 dt = RebalanceProducts(asAt, dbLoc, dt, WhereSQL, FormName, ServerIP)
             ElseIf InStr(kind, "Budget") > 0 Then
-                dt = GenerateCustomerBudget(summaryOnly, grpKey, If(nGrp > 1, colArray(1).Field, GrpFld2), WhereSQL, dbLoc, dt, FormName, ServerIP, xTrue(getReportParam(opt, "rolling12")))
+                dt = GenerateCustomerBudget(summaryOnly, grpKey, grp2, Mid(WhereSQL, 7), dbLoc, dt, FormName, ServerIP, xTrue(getReportParam(opt, "rolling12")))
             ElseIf InStr(kind, "Warehouse Reorder") > 0 Then
                 dt = GenerateWarehouseReorder(dbLoc, dt, ServerIP, opt)
             ElseIf InStr(kind, "Warehouse Transfer") > 0 Then
@@ -276,17 +277,21 @@ Partial Public Class GenerateXLReport
                 dt = GenerateCustomerPricing(dbLoc, getReportParam(opt, "custcode"), dt, FormName, xTrue(getReportParam(opt, "f8only")), xTrue(getReportParam(opt, "qtybreaks")),
                                              xTrue(getReportParam(opt, "multirow")), ServerIP, getReportParam(opt, "pricingdate"), xTrue(getReportParam(opt, "future")), xTrue(getReportParam(opt, "gst")))
             ElseIf isProdGrphReport Then
-                dt = GenerateProdGrphStats(dbLoc, dt, sqlStr, GrpByFld, GrpFld2, reportName, opt, FormName, ServerIP)
+                dt = GenerateProdGrphStats(dbLoc, dt, sqlStr, grpKey, grp2, reportName, opt, FormName, ServerIP)
             ElseIf isCustGrphReport Then
-                dt = GenerateCustGrphStats(dbLoc, dt, sqlStr, GrpByFld, GrpFld2, reportName, opt, FormName, ServerIP)
+                dt = GenerateCustGrphStats(dbLoc, dt, sqlStr, grpKey, grp2, reportName, opt, FormName, ServerIP)
             ElseIf isSpecial12MthReport Then
-                dt = GetDataByMonth(sqlStr, dbLoc, opt, fieldAlias(grpKey), If(nGrp > 1, fieldAlias(colArray(1).Field), ""), ServerIP).Tables(0)
+                dsMain = GetDataByMonth(Regex.Replace(bareSql, "(sum|first)\(0\.0\) as ", "0 as "), dbLoc, opt, fieldAlias(grpKey), fieldAlias(grp2), ServerIP)
+                If Mid(dsMain.DataSetName, 1, 1) = "!" Then Throw New Exception(Mid(dsMain.DataSetName, 2))
+                dt = dsMain.Tables(0)
             ElseIf dailyDocReport Then
-                dt = GetDailyDocReport(sqlStr, pbsDate, dbLoc, grpKey, If(nGrp > 1, colArray(1).Field, ""), ServerIP).Tables(0)
+                dsMain = GetDailyDocReport(bareSql, pbsDate, dbLoc, grpKey, grp2, ServerIP)
+                If Mid(dsMain.DataSetName, 1, 1) = "!" Then Throw New Exception(Mid(dsMain.DataSetName, 2))
+                dt = dsMain.Tables(0)
             ElseIf InStr(kind, "Ranking") > 0 Then
-                dt = generateRankingAUReport(dt, sqlStr, pbsDate, dbLoc, grpKey, If(nGrp > 1, colArray(1).Field, ""), ServerIP)
+                dt = generateRankingAUReport(dt, sqlStr, pbsDate, dbLoc, grpKey, grp2, ServerIP)
             ElseIf InStr(kind, "Sales by Item") > 0 Then
-                dt = generateSalesByItem(dt, sqlStr, pbsDate, dbLoc, grpKey, If(nGrp > 1, colArray(1).Field, ""), ServerIP)
+                dt = generateSalesByItem(dt, sqlStr, pbsDate, dbLoc, grpKey, grp2, ServerIP)
             End If
             If Mid(dt.TableName, 1, 1) = "!" Then Throw New Exception(Mid(dt.TableName, 2))
 
@@ -335,7 +340,12 @@ Partial Public Class GenerateXLReport
                 Next
             End If
             If isDetailedGLRpt Then dt = GLDetailedListing(dt)
-            If isBankRecReport Then dt = GLBankRecView(dt, GrpByFld, opt)
+            If isBankRecReport Then
+                For r = dt.Rows.Count - 1 To 0 Step -1
+                    If Mid(xTrim(dt.Rows(r)("Comments")), 1, 8) = "T:Total " Then dt.Rows.InsertAt(dt.NewRow, r + 1) : dt.Rows(r + 1)("Comments") = "T:"
+                Next
+                dt = GLBankRecView(dt, GrpByFld, opt)
+            End If
             If InStr(kind, "Bank Deposit") > 0 Then
                 For i = 1 To 4
                     ChangeDataTableColumnDataType(dt, dt.Columns(i).ColumnName, GetType(System.String))
