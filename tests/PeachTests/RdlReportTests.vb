@@ -23,13 +23,8 @@ Public Class RdlReportTests
         End SyncLock
     End Sub
 
-    ' The query-string form the clients send (numericX): each character as the last two digits of its code plus 70.
-    Private Shared Function X(s As String) As String
-        Return String.Concat(s.Select(Function(c) (AscW(c) + 70).ToString().Substring(1, 2)))
-    End Function
-
     Private Function Report(fields As String, Optional postBack As Boolean = False) As String
-        Dim page = "/peachonline/PeachReportServer.aspx?x=" & X(fields)
+        Dim page = "/peachonline/PeachReportServer.aspx?x=" & TestCompany.NumericX(fields)
         Dim r = co.Fetch(page).Item2
         If Not postBack Then Return r
         Dim vs = RegularExpressions.Regex.Match(r, "id=""__VIEWSTATE"" value=""([^""]*)""").Groups(1).Value
@@ -158,7 +153,7 @@ Public Class RdlReportTests
 
     <Fact>
     Public Sub StatementPreview()
-        Dim r = Service("prs_emailstatement", X("statement~RDC1~rdc1@example.com~" & co.Folder & "~false~true~true~true~~~~~~~~~~~~~false~~~false~~true"))
+        Dim r = Service("prs_emailstatement", TestCompany.NumericX("statement~RDC1~rdc1@example.com~" & co.Folder & "~false~true~true~true~~~~~~~~~~~~~false~~~false~~true"))
         Assert.StartsWith("%PDF", r)
         Assert.Contains("(Opening Balance    40.00)", r)
         Assert.Matches("\(10 Jan\.? 2024 8101 \\\(O/N: PO-81\\\)", r)

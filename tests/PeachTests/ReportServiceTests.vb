@@ -31,26 +31,9 @@ Public Class ReportServiceTests
         End SyncLock
     End Sub
 
-    ' The clients' numericX: each character as the last two digits of its code plus 70.
-    Private Shared Function X(s As String) As String
-        Return String.Concat(s.Select(Function(c) (AscW(c) + 70).ToString().Substring(1, 2)))
-    End Function
-
     Private Function Svc(fn As String, ParamArray values() As String) As String
         Dim body = "f=" & fn & String.Concat(values.Select(Function(v, i) "&p" & i & "=" & Uri.EscapeDataString(v)))
         Return co.Fetch("/peachonline/PeachReportService.aspx", body).Item2
-    End Function
-
-    ' The one message in the stand-in's mailbox whose text holds marker.
-    Private Function Mail(marker As String) As String
-        Return Directory.GetFiles(Path.Combine(RunDir, "mail", "new")).Select(Function(f) File.ReadAllText(f)).Single(Function(m) m.Contains(marker))
-    End Function
-
-    ' The text of the message's attachment named name (base64 in the kept message).
-    Private Shared Function Attachment(m As String, name As String) As String
-        Dim part = m.Substring(m.IndexOf("filename=" & name))
-        part = part.Substring(part.IndexOf(vbLf & vbLf) + 2)
-        Return Encoding.ASCII.GetString(Convert.FromBase64String(part.Substring(0, part.IndexOf("--"))))
     End Function
 
     Private Function Store() As String
@@ -69,20 +52,20 @@ Public Class ReportServiceTests
             "'Customer':[{'ID':'7','Username':'amy','EmailAddress':'amy@example.test'},{'ID':'8','Username':'bob','EmailAddress':'bob@example.test'}]," &
             "'Warehouse':[{'WarehouseID':'1','WarehouseReference':'MAIN','WarehouseName':'Main Store','IsPrimary':'True'}," &
             "{'WarehouseID':'2','WarehouseReference':'NTH','WarehouseName':'North','IsPrimary':'False'}]}").Replace("'", """"))
-        Return Svc("prs_netowebservice", X(String.Join("~", values)))
+        Return Svc("prs_netowebservice", TestCompany.NumericX(String.Join("~", values)))
     End Function
 
     Private Function Sms(balance As String, ParamArray values() As String) As String
         File.WriteAllText(Gateway(), "{""username"":""shop"",""key"":""S1"",""balance"":" & balance & ",""price"":0.08,""messages"":[]}")
-        Return Svc("prs_smswebservice", X(String.Join("~", values)))
+        Return Svc("prs_smswebservice", TestCompany.NumericX(String.Join("~", values)))
     End Function
 
     <Fact>
     Public Sub SendEmailMessageOnly()
         Dim subj = "Hello " & Guid.NewGuid().ToString("N")
-        Assert.Equal("Success", Svc("prs_sendemail", X("msgonly~~jo@example.test~~~shop@example.test~The Shop~127.0.0.1~~~False~Line one{crlf}Line two~~" &
+        Assert.Equal("Success", Svc("prs_sendemail", TestCompany.NumericX("msgonly~~jo@example.test~~~shop@example.test~The Shop~127.0.0.1~~~False~Line one{crlf}Line two~~" &
             subj & "~~" & (Port + 2) & "~False~~~")))
-        Dim m = Mail(subj)
+        Dim m = TestCompany.Mail(subj)
         Assert.Contains("To: jo@example.test", m)
         Assert.Contains("From: ""The Shop"" <shop@example.test>", m)
         Assert.Contains("Line one<br>Line two", m)
@@ -92,9 +75,9 @@ Public Class ReportServiceTests
     <Fact>
     Public Sub SendEmailTransaction()
         Dim subj = "Invoice " & Guid.NewGuid().ToString("N")
-        Assert.Equal("Success", Svc("prs_sendemail", X("rdltrans~PBSDefault~IE1001~RSC1~1~" & CoDir & "~acme@example.test~~~shop@example.test~The Shop~127.0.0.1~~~False~" &
+        Assert.Equal("Success", Svc("prs_sendemail", TestCompany.NumericX("rdltrans~PBSDefault~IE1001~RSC1~1~" & CoDir & "~acme@example.test~~~shop@example.test~The Shop~127.0.0.1~~~False~" &
             "Your invoice~IE1001.pdf~" & subj & "~False~" & (Port + 2) & "~False~~~")))
-        Dim pdf = Attachment(Mail(subj), "IE1001.pdf")
+        Dim pdf = TestCompany.Attachment(TestCompany.Mail(subj), "IE1001.pdf")
         Assert.StartsWith("%PDF", pdf)
         Assert.Contains("(RS Company 20/05/2026", pdf)
     End Sub
@@ -102,9 +85,9 @@ Public Class ReportServiceTests
     <Fact>
     Public Sub SendEmailXLReport()
         Dim subj = "Balances " & Guid.NewGuid().ToString("N")
-        Assert.Equal("Success", Svc("prs_sendemail", X("xlsreport~False~C|RS Balances|~where customer.custcode like 'RS*'~" & CoDir & "~1~~~false~false~~false~false~false~false~false~~" &
+        Assert.Equal("Success", Svc("prs_sendemail", TestCompany.NumericX("xlsreport~False~C|RS Balances|~where customer.custcode like 'RS*'~" & CoDir & "~1~~~false~false~~false~false~false~false~false~~" &
             "@RS Company@1234~CustCode_|Ascending~acme@example.test~~~shop@example.test~The Shop~127.0.0.1~~~False~Balances attached~Balances.pdf~" & subj & "~~" & (Port + 2) & "~False~~~")))
-        Dim pdf = Attachment(Mail(subj), "Balances.pdf")
+        Dim pdf = TestCompany.Attachment(TestCompany.Mail(subj), "Balances.pdf")
         Assert.Contains("(RSC1 Acme Pty Ltd 110) '", pdf)
         Assert.Contains("(Report Total  110) '", pdf)
     End Sub
@@ -113,16 +96,16 @@ Public Class ReportServiceTests
     <Fact>
     Public Sub SendEmailRdlReport()
         Dim subj = "Products " & Guid.NewGuid().ToString("N")
-        Assert.Equal("Success", Svc("prs_sendemail", X("rdlreport~where product.grpcode = 'GW'~" & CoDir & "~1~~~False~False~~acme@example.test~~~shop@example.test~The Shop~127.0.0.1~~~False~" &
+        Assert.Equal("Success", Svc("prs_sendemail", TestCompany.NumericX("rdlreport~where product.grpcode = 'GW'~" & CoDir & "~1~~~False~False~~acme@example.test~~~shop@example.test~The Shop~127.0.0.1~~~False~" &
             "Products attached~Products.pdf~" & subj & "~~" & (Port + 2) & "~False~~~")))
-        Dim pdf = Attachment(Mail(subj), "Products.pdf")
+        Dim pdf = TestCompany.Attachment(TestCompany.Mail(subj), "Products.pdf")
         Assert.StartsWith("%PDF", pdf)
         Assert.Contains(" P100 Widget GW 9) ' (     P200 Gadget GW 5) ' ET", pdf)
     End Sub
 
     <Fact>
     Public Sub SendEmailInvalidAddress()
-        Assert.Equal("!Invalid Email Address", Svc("prs_sendemail", X("msgonly~~nobody~~~shop@example.test~The Shop~127.0.0.1~~~False~Hi~~Hi~~" & (Port + 2) & "~False~~~")))
+        Assert.Equal("!Invalid Email Address", Svc("prs_sendemail", TestCompany.NumericX("msgonly~~nobody~~~shop@example.test~The Shop~127.0.0.1~~~False~Hi~~Hi~~" & (Port + 2) & "~False~~~")))
     End Sub
 
     ' Invoice IE1001 through PeachReports/POLInvoice.rdl, mailed with the userlist email profile.
@@ -130,21 +113,21 @@ Public Class ReportServiceTests
     Public Sub ProcessEmailDX()
         Dim subj = "Invoice " & Guid.NewGuid().ToString("N")
         Assert.Equal("Success", Svc("prs_processemaildx", "IE1001", "", CoDir, "amy@example.test", "", "Your invoice", subj))
-        Dim m = Mail(subj)
+        Dim m = TestCompany.Mail(subj)
         Assert.Contains("To: amy@example.test", m)
         Assert.Contains("Your invoice<br><br>Regards, The Shop", m)
-        Assert.Contains("(IE1001 RSC1 ", Attachment(m, "IE1001.PDF"))
+        Assert.Contains("(IE1001 RSC1 ", TestCompany.Attachment(m, "IE1001.PDF"))
     End Sub
 
     <Fact>
     Public Sub EmailStatement()
         Dim subj = "Statement " & Guid.NewGuid().ToString("N")
-        Assert.Equal("Success", Svc("prs_emailstatement", X("statement~RSC1~acme@example.test~" & CoDir & "~False~True~False~False~~~shop@example.test~The Shop~127.0.0.1~~~False~" &
+        Assert.Equal("Success", Svc("prs_emailstatement", TestCompany.NumericX("statement~RSC1~acme@example.test~" & CoDir & "~False~True~False~False~~~shop@example.test~The Shop~127.0.0.1~~~False~" &
             "Your statement~Stmt_RSC1.pdf~" & subj & "~" & (Port + 2) & "~False~~~False~~False")))
-        Dim m = Mail(subj)
+        Dim m = TestCompany.Mail(subj)
         Assert.Contains("To: acme@example.test", m)
         Assert.Contains("filename=Stmt_RSC1.pdf", m)
-        Assert.StartsWith("%PDF", Attachment(m, "Stmt_RSC1.pdf"))
+        Assert.StartsWith("%PDF", TestCompany.Attachment(m, "Stmt_RSC1.pdf"))
     End Sub
 
     <Fact>
@@ -157,7 +140,7 @@ Public Class ReportServiceTests
         Finally
             File.Delete(ini)
         End Try
-        Dim m = Mail(subj)
+        Dim m = TestCompany.Mail(subj)
         Assert.Contains("To: help@example.test", m)
         Assert.Contains("Printer is jammed", m)
     End Sub
@@ -240,7 +223,7 @@ Public Class ReportServiceTests
     <Fact>
     Public Sub SmsGetStats()
         Sms("1.0", "sendsms", "http://127.0.0.1:" & (Port + 4), "shop", "S1", "0400000001,0400000002", "", "REPLY-NUM", "Hi", "", "", "RS")
-        Dim r = Svc("prs_smswebservice", X("getstats~http://127.0.0.1:" & (Port + 4) & "~shop~S1"))
+        Dim r = Svc("prs_smswebservice", TestCompany.NumericX("getstats~http://127.0.0.1:" & (Port + 4) & "~shop~S1"))
         Assert.StartsWith("1~_httpcoderaw~_httpcodeclean~_respcoderaw~_respcodeclean~_defaultmsg~_carrierstatus~_totalprice~_accbalance~|1~_200~_Completed Successfully.~_SUCCESS~_", r)
         Assert.Contains("""total_count"": 2", r)
         Assert.EndsWith("~_~_0.16~_", r)
@@ -257,14 +240,14 @@ Public Class ReportServiceTests
 
     <Fact>
     Public Sub AddMessageToLogFile()
-        Assert.Equal("", Svc("prs_addmessagetologfile", X(CoDir & "^0400000001^Hello, world")))
+        Assert.Equal("", Svc("prs_addmessagetologfile", TestCompany.NumericX(CoDir & "^0400000001^Hello, world")))
         Assert.EndsWith(",0400000001,Hello- world" & vbLf, File.ReadAllText(Path.Combine(CoDir, "PBSv12Message.log")))
     End Sub
 
     <Fact>
     Public Sub AddToEmailLogFile()
         Dim details = "sent " & Guid.NewGuid().ToString("N")
-        Assert.Equal("Success", Svc("prs_addtoemaillogfile", X("Statement^" & details)))
+        Assert.Equal("Success", Svc("prs_addtoemaillogfile", TestCompany.NumericX("Statement^" & details)))
         Dim logs = Directory.GetFiles(Path.Combine(co.Root, "001_FentaZa", "src", "EmailLogs"), "*.txt").Select(Function(f) File.ReadAllText(f))
         Assert.Contains(logs, Function(t) t.Contains(" *** Statement--" & details))
     End Sub

@@ -61,6 +61,12 @@ Public Class TestCompany
 
     ' GET (body Nothing) or form POST to a path under the sites' address; returns the status code and the reply text.
     Public Function Fetch(path As String, Optional body As String = Nothing) As Tuple(Of Integer, String)
+        Dim r = FetchBytes(path, body)
+        Return Tuple.Create(r.Item1, Encoding.UTF8.GetString(r.Item3))
+    End Function
+
+    ' The same, returning the status code, the content type and the reply's bytes.
+    Public Function FetchBytes(path As String, Optional body As String = Nothing) As Tuple(Of Integer, String, Byte())
         Dim req = CType(WebRequest.Create(Url & path), HttpWebRequest)
         req.Timeout = 300000
         If body IsNot Nothing Then
@@ -77,11 +83,42 @@ Public Class TestCompany
         Catch ex As WebException When ex.Response IsNot Nothing
             resp = CType(ex.Response, HttpWebResponse)
         End Try
+        Dim ms As New MemoryStream
         Using resp
-            Using r As New StreamReader(resp.GetResponseStream())
-                Return Tuple.Create(CInt(resp.StatusCode), r.ReadToEnd())
-            End Using
+            resp.GetResponseStream().CopyTo(ms)
+            Return Tuple.Create(CInt(resp.StatusCode), resp.ContentType, ms.ToArray())
         End Using
+    End Function
+
+    ' The clients' numericX transport encoding: each character as two digits, its code less 30.
+    Public Shared Function NumericX(s As String) As String
+        Return String.Concat(s.Select(Function(c) (AscW(c) + 70).ToString().Substring(1, 2)))
+    End Function
+
+    ' The text of every part of an XLSX package.
+    Public Shared Function XlsxText(b As Byte()) As String
+        If b.Length < 2 OrElse b(0) <> 80 OrElse b(1) <> 75 Then Throw New Exception("not a workbook: " & Encoding.UTF8.GetString(b))
+        Dim text As New StringBuilder
+        Dim zip As Object = Activator.CreateInstance(Type.GetType("System.IO.Compression.ZipArchive, System.IO.Compression, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089"), New MemoryStream(b))
+        For Each entry In zip.Entries
+            Using r As New StreamReader(CType(entry.Open(), Stream))
+                text.Append(r.ReadToEnd())
+            End Using
+        Next
+        Return text.ToString()
+    End Function
+
+    ' The one message in the SMTP stand-in's mailbox holding every marker.
+    Public Shared Function Mail(ParamArray markers() As String) As String
+        Dim runDir = If(Environment.GetEnvironmentVariable("PEACH_RUN"), "/tmp/peach-run")
+        Return Directory.GetFiles(Path.Combine(runDir, "mail", "new")).Select(Function(f) File.ReadAllText(f)).Single(Function(m) markers.All(Function(k) m.Contains(k)))
+    End Function
+
+    ' The text of the message's attachment named name (base64 in the kept message).
+    Public Shared Function Attachment(m As String, name As String) As String
+        Dim part = m.Substring(m.IndexOf("filename=" & name))
+        part = part.Substring(part.IndexOf(vbLf & vbLf) + 2)
+        Return Encoding.ASCII.GetString(Convert.FromBase64String(part.Substring(0, part.IndexOf("--"))))
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

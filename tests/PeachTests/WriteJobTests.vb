@@ -6,7 +6,6 @@ Public Class WriteJobTests
     Private Const Key As String = "WJCO"
     Private Shared CoDir As String
     Private ReadOnly co As TestCompany
-    Private ReadOnly RunDir As String = If(Environment.GetEnvironmentVariable("PEACH_RUN"), "/tmp/peach-run")
 
     Public Sub New(co As TestCompany)
         Me.co = co
@@ -80,23 +79,12 @@ Public Class WriteJobTests
         Assert.Equal("4.0", Q("pbs.mdb", "select SuppOrdQty from product where Part = 'WJ3'"))
     End Sub
 
-    ' The one kept message holding every marker, and the text of its attachment named name.
-    Private Function Mail(ParamArray markers() As String) As String
-        Return Directory.GetFiles(Path.Combine(RunDir, "mail", "new")).Select(Function(f) File.ReadAllText(f)).Single(Function(m) markers.All(Function(k) m.Contains(k)))
-    End Function
-
-    Private Shared Function Attachment(m As String, name As String) As String
-        Dim part = m.Substring(m.IndexOf("filename=" & name))
-        part = part.Substring(part.IndexOf(vbLf & vbLf) + 2)
-        Return Encoding.ASCII.GetString(Convert.FromBase64String(part.Substring(0, part.IndexOf("--"))))
-    End Function
-
     <Fact>
     Public Sub UpdatePurchaseOrderEmailed()
         Dim r = Api("updatepurchaseorder", Key, Rows("{""SuppCode"":""WJS1"",""OrderNo"":""P2""}"), Rows("{""Part"":""WJ7"",""Qty"":""2""}"), Rows("{""Send"":""true""}"), "WH1")
         Assert.Matches("^Purchase Order: SO\d+;Email: Success$", r)
         Dim id = r.Split(" "c, ";"c)(2)
-        Dim pdf = Attachment(Mail("Subject: Purchase Order: " & id, "To: supp-" & Path.GetFileName(co.Folder)), id & ".pdf")
+        Dim pdf = TestCompany.Attachment(TestCompany.Mail("Subject: Purchase Order: " & id, "To: supp-" & Path.GetFileName(co.Folder)), id & ".pdf")
         Assert.Contains("(" & id & " WJS1 Supp One ", pdf)
         Assert.Contains("(1 WJ7 Seven 2 8 16)", pdf)
     End Sub
@@ -122,7 +110,7 @@ Public Class WriteJobTests
         Dim r = Api("updatebranchtransfer", Key, Rows("{""FromArea"":""WH1"",""ToArea"":""WH2"",""EmailTo"":""" & mailTo & """}"), Rows("{""Part"":""WJ7"",""Qty"":""1""}"), Rows("{""Send"":""true""}"))
         Assert.Matches("^Branch Transfer: BT\d+;Email: Success$", r)
         Dim id = r.Split(" "c, ";"c)(2)
-        Dim pdf = Attachment(Mail("Subject: Branch Transfer: " & id, "To: " & mailTo), id & ".pdf")
+        Dim pdf = TestCompany.Attachment(TestCompany.Mail("Subject: Branch Transfer: " & id, "To: " & mailTo), id & ".pdf")
         Assert.Contains("(" & id & " WH1 WH2 ", pdf)
         Assert.Contains("(1 WJ7 Seven 1)", pdf)
     End Sub

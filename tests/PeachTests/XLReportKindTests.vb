@@ -32,16 +32,8 @@ Public Class XLReportKindTests
                         "insert into UserList (Field, Value) select 'option_reportpincode', '1234' where not exists (select * from UserList where Field = 'option_reportpincode'); " & sql)
         Dim key = "@" & Left(TestCompany.Sql(Pbs, "select Name from Info limit 1").Trim(), 20) & "@" & TestCompany.Sql(Pbs, "select Value from UserList where Field = 'option_reportpincode' limit 1").Trim()
         Dim q = String.Join("~", {"False", rptName, where, Folder, "2", grp, "", summ.ToString(), "false", opts, "false", "false", "false", "false", "false", "", key, order})
-        Dim b = New WebClient().DownloadData(co.Url & "/peachonline/XLReport.aspx?x=" & String.Concat(q.Select(Function(c) (AscW(c) + 70).ToString().Substring(1, 2))))
-        If b.Length < 2 OrElse b(0) <> 80 OrElse b(1) <> 75 Then Throw New Exception("not a workbook: " & Encoding.UTF8.GetString(b))
-        Dim text As New StringBuilder
-        Dim zip As Object = Activator.CreateInstance(Type.GetType("System.IO.Compression.ZipArchive, System.IO.Compression, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089"), New MemoryStream(b))
-        For Each entry In zip.Entries
-            Using r As New StreamReader(CType(entry.Open(), Stream))
-                text.Append(r.ReadToEnd())
-            End Using
-        Next
-        Return text.ToString()
+        Dim b = New WebClient().DownloadData(co.Url & "/peachonline/XLReport.aspx?x=" & TestCompany.NumericX(q))
+        Return TestCompany.XlsxText(b)
     End Function
 
     Private Shared Sub Has(text As String, ParamArray parts As String())

@@ -8,14 +8,7 @@ Public Class XLReportTests
     End Sub
 
     Private Shared Function Sqlite(db As String, sql As String) As String
-        Dim psi As New ProcessStartInfo("sqlite3", """" & db & """") With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
-        Using p = Process.Start(psi)
-            p.StandardInput.Write(sql)
-            p.StandardInput.Close()
-            Dim out = p.StandardOutput.ReadToEnd()
-            p.WaitForExit()
-            Return out.Trim()
-        End Using
+        Return TestCompany.Sql(db, sql).Trim()
     End Function
 
     <Fact>
@@ -35,7 +28,7 @@ Public Class XLReportTests
 
         Dim q = String.Join("~", {"False", "C|XL Test Balances|", "where customer.custcode like 'XLT*'", co.Folder, "2", "customer.area", "", "false", "false", "",
                                   "false", "false", "false", "false", "false", "", key, "CustCode_|Ascending"})
-        Dim xlsx = New WebClient().DownloadData(co.Url & "/peachonline/XLReport.aspx?x=" & String.Concat(q.Select(Function(c) (AscW(c) + 70).ToString().Substring(1, 2))))
+        Dim xlsx = New WebClient().DownloadData(co.Url & "/peachonline/XLReport.aspx?x=" & TestCompany.NumericX(q))
         Dim text As New StringBuilder
         Dim zip As Object = Activator.CreateInstance(Type.GetType("System.IO.Compression.ZipArchive, System.IO.Compression, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089"), New MemoryStream(xlsx))
         For Each entry In zip.Entries
@@ -82,53 +75,15 @@ Public Class XLReportTests
 
     ' The request's transport encoding (numericX): each character as two digits, its code less 30.
     Private Shared Function Enc(ParamArray fields As String()) As String
-        Return String.Concat(String.Join("~", fields).Select(Function(c) (AscW(c) + 70).ToString().Substring(1, 2)))
+        Return TestCompany.NumericX(String.Join("~", fields))
     End Function
 
     Private Function Column(format As String, where As String, key As String, Optional sqlOnly As String = "False") As String
         Return Enc(sqlOnly, "C|XL Q Balances|", where, co.Folder, format, "customer.area", "", "false", "false", "", "false", "false", "false", "false", "false", "", key, "CustCode_|Ascending")
     End Function
 
-    ' GET (body Nothing) or form POST; the reply's status, content type and bytes.
-    Private Function Send(path As String, Optional body As String = Nothing) As Tuple(Of Integer, String, Byte())
-        Dim req = CType(WebRequest.Create(co.Url & path), HttpWebRequest)
-        req.Timeout = 300000
-        If body IsNot Nothing Then
-            req.Method = "POST"
-            req.ContentType = "application/x-www-form-urlencoded"
-            Dim bytes = Encoding.ASCII.GetBytes(body)
-            Using s = req.GetRequestStream()
-                s.Write(bytes, 0, bytes.Length)
-            End Using
-        End If
-        Dim resp As HttpWebResponse
-        Try
-            resp = CType(req.GetResponse(), HttpWebResponse)
-        Catch ex As WebException When ex.Response IsNot Nothing
-            resp = CType(ex.Response, HttpWebResponse)
-        End Try
-        Dim ms As New MemoryStream
-        Using resp
-            resp.GetResponseStream().CopyTo(ms)
-            Return Tuple.Create(CInt(resp.StatusCode), resp.ContentType, ms.ToArray())
-        End Using
-    End Function
-
     Private Shared Function Latin1(b As Byte()) As String
         Return Encoding.GetEncoding(28591).GetString(b)
-    End Function
-
-    ' The text of every part of an XLSX package.
-    Private Shared Function XlsxText(b As Byte()) As String
-        Dim text As New StringBuilder
-        If Latin1(b.Take(2).ToArray()) <> "PK" Then Throw New Exception("not a workbook: " & Latin1(b))
-        Dim zip As Object = Activator.CreateInstance(Type.GetType("System.IO.Compression.ZipArchive, System.IO.Compression, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089"), New MemoryStream(b))
-        For Each entry In zip.Entries
-            Using r As New StreamReader(CType(entry.Open(), Stream))
-                text.Append(r.ReadToEnd())
-            End Using
-        Next
-        Return text.ToString()
     End Function
 
     ' A one-sheet XLSX with inline-string cells, row by row.
@@ -157,7 +112,7 @@ Public Class XLReportTests
 
     <Fact>
     Public Sub ColumnReportAsPdf()
-        Dim r = Send("/peachonline/XLReport.aspx?x=" & Column("1", "where customer.custcode like 'XLQ*'", Company()))
+        Dim r = co.FetchBytes("/peachonline/XLReport.aspx?x=" & Column("1", "where customer.custcode like 'XLQ*'", Company()))
         Dim pdf = Latin1(r.Item3)
         Assert.Equal("application/pdf", r.Item2)
         Assert.StartsWith("%PDF", pdf)
@@ -170,14 +125,14 @@ Public Class XLReportTests
     <Fact>
     Public Sub ColumnReportEmailed()
         Dim key = Company(), subj = "XL Balances " & Guid.NewGuid().ToString("N")
-        Dim r = Send("/peachonline/XLReport.aspx?x=" & Enc("False", "C|XL Q Balances|", "where customer.custcode like 'XLQ*'", co.Folder, "2", "customer.area", "", "false", "false", "", "false", "false", "false", "false", "false", "", key,
+        Dim r = co.FetchBytes("/peachonline/XLReport.aspx?x=" & Enc("False", "C|XL Q Balances|", "where customer.custcode like 'XLQ*'", co.Folder, "2", "customer.area", "", "false", "false", "", "false", "false", "false", "false", "false", "", key,
                                                           "jo@example.test", "", "", "shop@example.test", "The Shop", "127.0.0.1", "", "", "False", "Balances attached", "Balances.xlsx", subj, CStr(New Uri(co.Url).Port + 2), "False", "", ""))
         Assert.StartsWith("Success", Latin1(r.Item3))
         Dim m = Directory.GetFiles(Path.Combine(If(Environment.GetEnvironmentVariable("PEACH_RUN"), "/tmp/peach-run"), "mail", "new")).Select(Function(f) File.ReadAllText(f)).Single(Function(t) t.Contains(subj))
         Assert.Contains("To: jo@example.test", m)
         Dim part = m.Substring(m.IndexOf("filename=Balances.xlsx"))
         part = part.Substring(part.IndexOf(vbLf & vbLf) + 2)
-        Dim text = XlsxText(Convert.FromBase64String(part.Substring(0, part.IndexOf("--"))))
+        Dim text = TestCompany.XlsxText(Convert.FromBase64String(part.Substring(0, part.IndexOf("--"))))
         For Each s In {"Area: QN", "Gamma Q", "Report Total"}
             Assert.Contains(s, text)
         Next
@@ -185,7 +140,7 @@ Public Class XLReportTests
 
     <Fact>
     Public Sub FilterMatchingNothingGivesNoDataPage()
-        Dim r = Send("/peachonline/XLReport.aspx?x=" & Column("2", "where customer.custcode like 'NONE*'", Company()))
+        Dim r = co.FetchBytes("/peachonline/XLReport.aspx?x=" & Column("2", "where customer.custcode like 'NONE*'", Company()))
         Assert.Contains("No Data to View", Latin1(r.Item3))
         Assert.Contains("<html", Latin1(r.Item3))
     End Sub
@@ -195,14 +150,14 @@ Public Class XLReportTests
     <InlineData(False, "!Validation Pin failed")>
     Public Sub WrongKeyOrPinIsRefused(wrongKey As Boolean, message As String)
         Dim key = Company().Split("@"c)
-        Dim r = Send("/peachonline/XLReport.aspx?x=" & Column("2", "where customer.custcode like 'XLQ*'", If(wrongKey, "@Other Company@" & key(2), "@" & key(1) & "@9999")))
+        Dim r = co.FetchBytes("/peachonline/XLReport.aspx?x=" & Column("2", "where customer.custcode like 'XLQ*'", If(wrongKey, "@Other Company@" & key(2), "@" & key(1) & "@9999")))
         Assert.Equal(message, Latin1(r.Item3))
     End Sub
 
     <Fact>
     Public Sub SqlOutputAsXlsx()
-        Dim r = Send("/peachonline/XLReport.aspx?x=" & Enc("SQL_OUTPUT", "Customer List", "select custcode, name, total from customer where custcode like 'XLQ*' order by custcode", co.Folder, "false", "2", Company()))
-        Dim text = XlsxText(r.Item3)
+        Dim r = co.FetchBytes("/peachonline/XLReport.aspx?x=" & Enc("SQL_OUTPUT", "Customer List", "select custcode, name, total from customer where custcode like 'XLQ*' order by custcode", co.Folder, "false", "2", Company()))
+        Dim text = TestCompany.XlsxText(r.Item3)
         For Each s In {"Customer List", "Alpha Q", "Beta Q", "Gamma Q"}
             Assert.Contains(s, text)
         Next
@@ -210,8 +165,8 @@ Public Class XLReportTests
 
     <Fact>
     Public Sub StringOutputMinMaxProfiles()
-        Dim r = Send("/peachonline/XLReport.aspx?x=" & Enc("STRING_OUTPUT", "Min / Max Profiles", "select field, value from userlist where field like 'MinMax*'", co.Folder, "false", "", Company()))
-        Dim text = XlsxText(r.Item3)
+        Dim r = co.FetchBytes("/peachonline/XLReport.aspx?x=" & Enc("STRING_OUTPUT", "Min / Max Profiles", "select field, value from userlist where field like 'MinMax*'", co.Folder, "false", "", Company()))
+        Dim text = TestCompany.XlsxText(r.Item3)
         For Each s In {"MinMax Fast", "Min Weeks", ">Yes<"}
             Assert.Contains(s, text)
         Next
@@ -222,8 +177,8 @@ Public Class XLReportTests
         Dim key = Company()
         Dim dx = Convert.ToBase64String(Encoding.ASCII.GetBytes("2~_Mobile~_Sent~|1~_0400111222~_Yes~|2~_0400333444~_No"))
         Sqlite(Rpt, "insert into Store (ReportText) values ('" & dx & "');")
-        Dim r = Send("/peachonline/XLReport.aspx?x=" & Enc("STRING_OUTPUT", "Bulk Email Results", "Bulk Email", co.Folder, "false", "", key))
-        Dim text = XlsxText(r.Item3)
+        Dim r = co.FetchBytes("/peachonline/XLReport.aspx?x=" & Enc("STRING_OUTPUT", "Bulk Email Results", "Bulk Email", co.Folder, "false", "", key))
+        Dim text = TestCompany.XlsxText(r.Item3)
         Assert.Contains("0400111222", text)
         Assert.Contains("0400333444", text)
         Assert.Equal("0", Sqlite(Rpt, "select count(*) from Store"))
@@ -231,7 +186,7 @@ Public Class XLReportTests
 
     <Fact>
     Public Sub StringOutputUnknownHeading()
-        Dim r = Send("/peachonline/XLReport.aspx?x=" & Enc("STRING_OUTPUT", "Nothing Known", "x", co.Folder, "false", "", Company()))
+        Dim r = co.FetchBytes("/peachonline/XLReport.aspx?x=" & Enc("STRING_OUTPUT", "Nothing Known", "x", co.Folder, "false", "", Company()))
         Assert.Equal("!No Routine detected", Latin1(r.Item3))
     End Sub
 
@@ -243,8 +198,8 @@ Public Class XLReportTests
     <InlineData(5, "Branch Transfers", "From: QN")>
     Public Sub MobileReportThroughRemoteServer(n As Integer, title As String, value As String)
         Company()
-        Dim r = Send("/peachonline/XLReport.aspx?x=" & Enc("MOBILEREPORT", n.ToString(), "2024-03-01", "2024-03-31", "", "false", Remote, co.Folder, "false"))
-        Dim text = XlsxText(r.Item3)
+        Dim r = co.FetchBytes("/peachonline/XLReport.aspx?x=" & Enc("MOBILEREPORT", n.ToString(), "2024-03-01", "2024-03-31", "", "false", Remote, co.Folder, "false"))
+        Dim text = TestCompany.XlsxText(r.Item3)
         Assert.Contains(title, text)
         Assert.Contains(value, text)
     End Sub
@@ -252,14 +207,14 @@ Public Class XLReportTests
     <Fact>
     Public Sub MobileReportUnknownNumber()
         Company()
-        Dim r = Send("/peachonline/XLReport.aspx?x=" & Enc("MOBILEREPORT", "9", "2024-03-01", "2024-03-31", "", "false", Remote, co.Folder, "false"))
+        Dim r = co.FetchBytes("/peachonline/XLReport.aspx?x=" & Enc("MOBILEREPORT", "9", "2024-03-01", "2024-03-31", "", "false", Remote, co.Folder, "false"))
         Assert.Equal(500, r.Item1)
     End Sub
 
     <Fact>
     Public Sub ReportCountMatchesRows()
         Dim q = Enc("True", "C|XL Q Balances|", "where customer.custcode like 'XLQ*'", co.Folder, "2", "customer.area", "", "false", "false", "", "false", "false", "false", "false", "false", "", Company())
-        Dim r = Send("/peachonline/PeachReportService.aspx", "f=prs_getreportcountdx&q=" & q)
+        Dim r = co.FetchBytes("/peachonline/PeachReportService.aspx", "f=prs_getreportcountdx&q=" & q)
         Assert.Equal("3", Latin1(r.Item3))
     End Sub
 
@@ -267,7 +222,7 @@ Public Class XLReportTests
     Public Sub CustomerOrderPdf()
         Company()
         Dim q = Enc("3 Months", co.Folder, "S", "select part, 6 as qty from product where part like 'XLP*' order by part", "Reorder Test")
-        Dim r = Send("/peachonline/PeachReportService.aspx", "f=prs_custgenorderpdf&q=" & q)
+        Dim r = co.FetchBytes("/peachonline/PeachReportService.aspx", "f=prs_custgenorderpdf&q=" & q)
         Dim pdf = Latin1(r.Item3)
         Assert.StartsWith("%PDF", pdf)
         For Each s In {"Generate Stock Re-Order", "Reorder Test", "XLP-A", "Widget B"}
@@ -279,7 +234,7 @@ Public Class XLReportTests
     Public Sub UploadedXlsxComesBackAsDx()
         Dim xlsx = MakeXlsx({"Part", "Qty"}, {"XLP-A", "6"}, {"XLP-B", "7"})
         Dim body = "f=prs_saveandconvertxlsfiletodx&d=" & Uri.EscapeDataString("xltest.xlsx;data:application/vnd.openxmlformats-officedocument.spreadsheetml.sheet;base64," & Convert.ToBase64String(xlsx))
-        Dim dx = Latin1(Send("/peachonline/PeachReportService.aspx", body).Item3)
+        Dim dx = Latin1(co.FetchBytes("/peachonline/PeachReportService.aspx", body).Item3)
         Assert.Equal("2~_Part~_Qty~|1~_XLP-A~_6~|2~_XLP-B~_7", dx)
     End Sub
 
@@ -288,8 +243,8 @@ Public Class XLReportTests
         Company()
         Dim text = "Calendar Test~~Test Company~~15/03/2024~~All events~~false~~select duedate as taskdate, name as tasksumm, id as taskdetail, salesman as username from pbstrans where id like 'XLI*'~~ ~~ "
         Sqlite(Rpt, "insert into Store (ReportText) values ('" & Convert.ToBase64String(Encoding.ASCII.GetBytes(text)) & "');")
-        Dim r = Send("/peachonline/PeachReportService.aspx", "f=prs_opencalendarreport&s=&l=" & Uri.EscapeDataString(co.Folder))
-        Dim xlsx = XlsxText(r.Item3)
+        Dim r = co.FetchBytes("/peachonline/PeachReportService.aspx", "f=prs_opencalendarreport&s=&l=" & Uri.EscapeDataString(co.Folder))
+        Dim xlsx = TestCompany.XlsxText(r.Item3)
         For Each s In {"Calendar Test", "Alpha Q", "XLI2"}
             Assert.Contains(s, xlsx)
         Next
