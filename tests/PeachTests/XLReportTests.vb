@@ -29,15 +29,9 @@ Public Class XLReportTests
         Dim q = String.Join("~", {"False", "C|XL Test Balances|", "where customer.custcode like 'XLT*'", co.Folder, "2", "customer.area", "", "false", "false", "",
                                   "false", "false", "false", "false", "false", "", key, "CustCode_|Ascending"})
         Dim xlsx = New WebClient().DownloadData(co.Url & "/peachonline/XLReport.aspx?x=" & TestCompany.NumericX(q))
-        Dim text As New StringBuilder
-        Dim zip As Object = Activator.CreateInstance(Type.GetType("System.IO.Compression.ZipArchive, System.IO.Compression, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089"), New MemoryStream(xlsx))
-        For Each entry In zip.Entries
-            Using r As New StreamReader(CType(entry.Open(), Stream))
-                text.Append(r.ReadToEnd())
-            End Using
-        Next
+        Dim text = TestCompany.XlsxText(xlsx)
         For Each s In {"Area: XN", "Total XN", "Total XS", "Report Total", ">300.5<", ">375.75<"}
-            Assert.Contains(s, text.ToString())
+            Assert.Contains(s, text)
         Next
     End Sub
     ' The other jobs of XLReport.aspx and PeachReportService.aspx, on customers XLQ1-3 (areas QN, QS), products XLP-A/B,
