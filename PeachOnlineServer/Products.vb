@@ -124,7 +124,7 @@ Partial Public Class PeachOnlineServer
 
     ' values: fields ("[productcontrolfields]" for all; "x as y" gives a column named xasy), part, navigate, buffer,
     ' DBLocation, db, Area, ProdAlt, ProdCsgn, ProdGrph, dxUpdate, dxTable, filterSQL.
-    ' Eight counted DX tables joined by "~~": product, prodalt, prodcsgn, prodgrph, prodlcn, pdf, pack, kit.
+    ' Eight counted DX tables joined by "~~": product, prodalt, prodcsgn, prodgrph, prodlcn, pdf (empty), pack, kit.
     Public Function GetProductDataDXObj(ByVal values() As Object) As String
         Try
             Dim part As String = Arg(values, 1), lcn As String = Arg(values, 4), db As String = Arg(values, 5)
@@ -149,12 +149,10 @@ Partial Public Class PeachOnlineServer
             sqls.Add(If(fnTrue(Arg(values, 8)), "select * from prodcsgn where part = ?" & If(area > "", " and area = ?", "") & " order by area", ""))
             sqls.Add(If(fnTrue(Arg(values, 9)), "select * from prodgrph where part = ? order by [year], [month]", ""))
             sqls.Add("select * from prodlcn where part = ?")
+            sqls.AddRange({"", "select * from prodpack where part = ?", "select * from kit where kitcode = ?"})
             Dim dx As New List(Of String)
             For Each sql As String In sqls
                 dx.Add(CreateDXFromDataTable(If(sql > "", Query(sql, "Product", lcn, db, 0, part, area), New DataTable)))
-            Next
-            For i As Integer = 1 To 3
-                dx.Add(CreateDXFromDataTable(New DataTable))
             Next
             Return String.Join("~~", dx)
         Catch ex As Exception

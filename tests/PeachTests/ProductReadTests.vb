@@ -29,7 +29,7 @@ Public Class ProductReadTests
             "insert into ProdCsgn (Part, Area, InStkQty, Location) values ('PRA100', 'PRW1', 3, 'A1'), ('PRA200', 'PRW1', 4, 'A2');" &
             "insert into ProdAlt (SuppProd, SuppCode, SuppPart, SuppCost) values ('PRA100', 'PRSUP1', 'SA-100', 7.5), ('PRA200', 'PRSUP1', 'SA-200', 11);" &
             "insert into ProdGrph (Part, Year, Month, SalesQty) values ('PRA100', 2024, 5, 3), ('PRA100', 2024, 6, 4);" &
-            "insert into ProdLcn (Part, CustOrdQty) values ('PRA100', 2);" &
+            "insert into ProdLcn (Part, CustOrdQty) values ('PRA100', 2); insert into ProdPack (Part) values ('PRA100'); insert into Kit (KitCode, KitPart) values ('PRA100', 'PRB300');" &
             "insert into Customer (CustCode, Name, PriceLvl, Days, Total, ChkCredit) values ('PRCUST1', 'PR Customer One', '2', 0, 0, 0)," &
             "('PRCUST2', 'PR Customer Two', '1', 0, 0, 0), ('PRGOOD', 'PR Good', '1', 30, 100, 0), ('PRWARN', 'PR Warn', '1', 30, 500, 0), ('PRSTOP', 'PR Stop', '1', 0, 0, 1);" &
             "insert into CustPrce (CustCode, Part, Price) values ('PRCUST1', 'PRA200', 25);" &
@@ -95,6 +95,7 @@ Public Class ProductReadTests
         Assert.Matches("""prodalt"":\[\{[^]]*""SuppPart"":""SA-100""", r)
         Assert.Equal(2, Count(r, """Part"":""PRA100"",""Year"":""2024"""))
         Assert.Matches("""prodlcn"":\[\{[^]]*""CustOrdQty"":""2""", r)
+        Assert.Contains("""prodpdf"":[],""prodpack"":[{""Part"":""PRA100""}],""prodkit"":[{""KitCode"":""PRA100"",""KitPart"":""PRB300""}]}}", r)
     End Sub
 
     <Fact>
