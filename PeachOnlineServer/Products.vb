@@ -2,7 +2,7 @@
 ' tables, the lines of a transaction, and the mobile user login.
 Partial Public Class PeachOnlineServer
 
-    Private Const DetailFields As String = "Descr,BarCode,GrpCode,SubGroup,TaxCode,Price1,Price2,Price3,Price4,Price5,Price6,CurrCost,LastCost,AveCost,UnitQty,PackSize,Markup,PrefSupp,InStkQty,CustOrdQty,SuppOrdQty,BkOrdQty,Location,MinLvlQty,MaxLvlQty"
+    Private Const DetailFields As String = "Descr,BarCode,GrpCode,SubGroup,TaxCode,Price1,Price2,Price3,Price4,Price5,Price6,CurrCost,LastCost,AveCost,UnitQty,PackSize,Markup,PrefSupp,InStkQty,CustOrdQty,SuppOrdQty,BkOrdQty,Location,MinLvlQty,MaxLvlQty,picturefile"
     Private Const AreaFields As String = "InStkQty,CustOrdQty,SuppOrdQty,BkOrdQty,Location,MinLvlQty,MaxLvlQty"
 
     Public Function GetCustomerPricingDTObj(ByVal values() As Object) As DataTable
@@ -11,7 +11,8 @@ Partial Public Class PeachOnlineServer
     End Function
 
     ' values: parts DX (Part first or named, Qty, anything else passed through), WHArea, CustCode, SuppCode, DBLocation,
-    ' rebate, extra product fields, pricing date, future pricing, alternate supplier. One row per part, in order.
+    ' rebate, extra product fields, pricing date, future pricing, alternate supplier. One row per part, in order; the
+    ' product's picturefile is always a column, and each extra field a column under the name asked (PictureFile too).
     Public Function GetProductDetailsDXObj(ByVal values() As Object) As String
         Try
             Dim dtIn As DataTable = ReadDX(Arg(values, 0))
@@ -22,7 +23,7 @@ Partial Public Class PeachOnlineServer
             Dim partCol As String = If(dtIn.Columns.Contains("Part"), "Part", dtIn.Columns(0).ColumnName)
             Dim flds As New List(Of String)(DetailFields.Split(","c))
             For Each f As String In Arg(values, 6).Split(","c)
-                If Trim(f) > "" AndAlso Not flds.Contains(Trim(f), StringComparer.OrdinalIgnoreCase) Then flds.Add(FieldName(f))
+                If Trim(f) > "" AndAlso Not flds.Contains(Trim(f)) Then flds.Add(FieldName(f))
             Next
             Dim parts As New List(Of String)
             For Each r As DataRow In dtIn.Rows
@@ -38,7 +39,7 @@ Partial Public Class PeachOnlineServer
                 If c.ColumnName <> partCol And Not dt.Columns.Contains(c.ColumnName) Then dt.Columns.Add(c.ColumnName)
             Next
             For Each c As String In flds.Concat({"OrderQty", "SuppPart", "SuppCost", "SuppFOB", "Price", "CustomerPrice", "PricingLevels"})
-                If Not dt.Columns.Contains(c) Then dt.Columns.Add(c)
+                If Not dt.Columns.Contains(c) OrElse dt.Columns(c).ColumnName <> c Then dt.Columns.Add(c)
             Next
             For i As Integer = 0 To dtIn.Rows.Count - 1
                 Dim r As DataRow = dt.NewRow

@@ -76,7 +76,12 @@ Public Class ProductReadTests
     <Fact>
     Public Sub GetProductDetailsList()
         Dim parts = "{""p"":[{""part"":""PRA100""},{""part"":""NOSUCH""},{""part"":""PRA200""}]}"
+        Dim pic = Path.Combine(co.Folder, "peachonline", "pics", "PRA100.jpg")
+        Directory.CreateDirectory(Path.GetDirectoryName(pic))
+        File.WriteAllText(pic, "")
+        File.SetLastWriteTime(pic, New Date(2024, 1, 2, 3, 4, 5))
         Dim r = Api("getproductdetailslist", TestCompany.Key, parts, "PRW1", "PRCUST1", "", "", "", "False", "")
+        Assert.Contains("""picturefilelist"":""PRA100.jpg?v=20240102030405""", r)
         Assert.Matches("""Part"":""PRA100"",""Descr"":""Widget alpha"".*""Part"":""NOSUCH"",""Descr"":""Not Found"".*""Part"":""PRA200""", r)
         Assert.Contains("""InStkQty"":""4""", r)
         Assert.Contains("""CustomerPrice"":""25""", r)
