@@ -1,5 +1,7 @@
 ' UpdateTransactionDXobj: saves a transaction PeachAPI builds (header DX "~~" lines DX, with or without the count
-' cell) as pbstrans and stktrans rows under a new ID (type and the next number; pbo.mdb for CO and SO), and moves stock.
+' cell) as pbstrans and stktrans rows under a new ID (type and the next number; pbo.mdb for CO and SO), and moves stock
+' for the lines with a part. An invoice (IE) adds its UnPaid to the bill-to customer's (BillTo, else CustCode) Current
+' and Total.
 Partial Public Class PeachOnlineServer
 
     ' values: fnWeb("headerDX~~linesDX"), IE/CO/SO/GI/BT/ST, DBLocation, for ST "prodlcn~~DX" or nothing.
@@ -31,6 +33,8 @@ Partial Public Class PeachOnlineServer
             If v.ContainsKey("SupplierOrdNo") Then v("SupplierOrdNo") = Mid(id, 3)
             If typ = "IE" Then v("Paid") = fnVal(v("InvPaid")) : v("UnPaid") = fnVal(v("Total")) - fnVal(v("InvPaid"))
             Insert(mdb, "Pbstrans", v)
+            If typ = "IE" Then AccessEngine.AccessDatabase.Execute(pbs, "update customer set [Current] = [Current] + ?, Total = Total + ? where custcode = ?",
+                                                                   v("UnPaid"), v("UnPaid"), If(Col(h, "BillTo") > "", Col(h, "BillTo"), Col(h, "CustCode")))
 
             For Each r As DataRow In lines.Rows
                 v = RowValues(r)
@@ -38,6 +42,7 @@ Partial Public Class PeachOnlineServer
                 v("FromArea") = Col(h, "FromArea") : v("ToArea") = Col(h, "ToArea")
                 Insert(mdb, "Stktrans", v)
                 Dim part As String = Col(r, "Part")
+                If part = "" Then Continue For
                 Select Case typ
                     Case "IE"
                         If Col(h, "AdjustStock") <> "0" Then Move(pbs, "InStkQty", part, area, -fnVal(Col(r, "Supp")))

@@ -17,7 +17,8 @@ Public Class WriteJobTests
               "insert into BusInfo (LastMthUID) values (0); insert into GLInfo (GLYN) values (0); insert into CsgnArea (Area, Name) values ('WH1', 'Main'), ('WH2', 'Branch');" &
               "insert into Product (Part, Descr, TaxCode, Price1, CurrCost, InStkQty) values ('WJ1', 'One', 'G', 20, 8, 10), ('WJ2', 'Two', 'G', 20, 8, 10), ('WJ3', 'Three', 'G', 20, 8, 10), ('WJ4', 'Four', 'G', 20, 8, 10), ('WJ5', 'Five', 'G', 20, 8, 10), ('WJ7', 'Seven', 'G', 20, 8, 10);" &
               "insert into ProdCsgn (Part, Area, InStkQty) select Part, 'WH1', 10 from Product; insert into ProdLcn (Part, CustOrdQty) values ('WJ5', 0), ('WJ6', 1);" &
-              "insert into Customer (CustCode, Name) values ('WJC1', 'Cust One'), ('WJC2', 'Cust Two'); insert into Supplier (SuppCode, Name, SalesEmail, EmailSupplierOrderYN) values ('WJS1', 'Supp One', 'supp-" & Path.GetFileName(co.Folder) & "@example.test', 1);" &
+              "insert into Customer (CustCode, Name) values ('WJC1', 'Cust One'), ('WJC2', 'Cust Two'); insert into Customer (CustCode, Name, BillTo, CrdLmt) values ('WJC3', 'Three', '', 30), ('WJC4', 'Four', 'WJC3', 0);" &
+              "insert into Supplier (SuppCode, Name, SalesEmail, EmailSupplierOrderYN) values ('WJS1', 'Supp One', 'supp-" & Path.GetFileName(co.Folder) & "@example.test', 1);" &
               "insert into UserList (UserName, Field, Value) values ('V12Global', 'option_genemail-displayname', 'WJ Company'), ('V12Global', 'option_genemail-replyemail', 'wj@example.test')," &
               "('V12Global', 'option_genemail-outgoingserver', '127.0.0.1'), ('V12Global', 'option_genemail-port', '" & (New Uri(co.Url).Port + 2) & "'), ('V12Global', 'option_genemail-allowpeachapi', 'True');")
             Directory.CreateDirectory(Path.Combine(CoDir, "peachonline", "reports"))
@@ -58,6 +59,18 @@ Public Class WriteJobTests
         Assert.Equal("1.0|WJ1|2.0|20.0|40.0", Q("pbs.mdb", "select Lne, Part, Supp, Price, Nett from stktrans where ID = '" & id & "'"))
         Assert.Equal("8.0|8.0", Q("pbs.mdb", "select p.InStkQty, c.InStkQty from product p, prodcsgn c where p.Part = 'WJ1' and c.Part = 'WJ1' and c.Area = 'WH1'"))
         Assert.Contains("""ID"":""" & id & """", Api("gettransactiondetails", Key, "IE", id))
+    End Sub
+
+    ' On account (PmtMethod 9) the bill-to customer's balance grows by each invoice; a note line moves no stock.
+    <Fact>
+    Public Sub UpdateInvoiceOnAccount()
+        Dim lines = Rows("{""Part"":""WJ7"",""Qty"":""1"",""Price"":""20"",""Note"":""""},{""Part"":"""",""Qty"":""0"",""Price"":""0"",""Note"":""Memo""}")
+        For Each o In {"A1", "A2"}
+            Assert.StartsWith("Invoice Created: IE", Api("updateinvoice", Key, Rows("{""CustCode"":""WJC4"",""OrderNo"":""" & o & """,""PmtMethod"":""9""}"), lines, "WH1", "X"))
+        Next
+        Assert.Equal("WJC3|44.0|44.0" & vbLf & "WJC4|0.0|0.0", Q("pbs.mdb", "select CustCode, [Current], Total from customer where CustCode in ('WJC3', 'WJC4') order by CustCode"))
+        Assert.Equal("CREDITWARN=BillTo over credit limit...", Api("getcustomercreditstatus", Key, "WJC4"))
+        Assert.Equal("0", Q("pbs.mdb", "select count(*) from prodcsgn where Part = ''"))
     End Sub
 
     <Fact>
