@@ -8,6 +8,9 @@ Public Module AccessDatabase
     Private ReadOnly FromRx As New Regex("\G\bfrom\b", RegexOptions.IgnoreCase)
     Private ReadOnly IsoRx As New Regex("^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d(\.\d+)?$")
     Private ReadOnly DateFormats As String() = MakeDateFormats()
+    ' A balanced (...) and an operand of & (a name, literal, call, (...) or ?): Access's & reads Null as ''.
+    Private Const Parens As String = "\((?>[^()]+|\((?<d>)|\)(?<-d>))*(?(d)(?!))\)"
+    Private Const Operand As String = "(?<![\w.\x02])(?:(?:\x01\d+\x02|\w+)(?:\s*\.\s*(?:\x01\d+\x02|\w+))*(?:\s*" & Parens & ")?|" & Parens & "|\?)"
     Private Registered As Boolean
 
     Public Function Fill(mdbFile As String, sql As String, tableName As String, Optional maxRecords As Integer = 0, Optional args As Object() = Nothing) As DataTable
@@ -64,9 +67,9 @@ Public Module AccessDatabase
         t = Regex.Replace(t, "\btrue\b", "1", I)
         t = Regex.Replace(t, "\bfalse\b", "0", I)
         t = Regex.Replace(t, "\bmod\b", "%", I)
+        t = Regex.Replace(t, "(?<=&\s*)" & Operand & "|" & Operand & "(?=\s*&)", "ifnull($0, '')").Replace("&", "||")
         t = Regex.Replace(t, "\b(left|right)\s*\(", "[$1](", I)
-        t = t.Replace("&", "||")
-        t = Regex.Replace(t, "(?:<>|<=|>=|=|<|>)\s*(?:\x01(\d+)\x02|\?)", Function(m) If(m.Groups(1).Success AndAlso Not lits(CInt(m.Groups(1).Value)).StartsWith("'"), m.Value, m.Value & " COLLATE NOCASE"))
+        t = Regex.Replace(t, "(?:<>|<=|>=|=|<|>)\s*(?:\x01(\d+)\x02|\?|\w+\s*" & Parens & ")", Function(m) If(m.Groups(1).Success AndAlso Not lits(CInt(m.Groups(1).Value)).StartsWith("'"), m.Value, m.Value & " COLLATE access"))
         t = Regex.Replace(t, "(?<![\w.\x02])([A-Za-z_]\w*)\s*\.(?=\s*[A-Za-z_\x01])", Function(m)
                                                                                          Dim p As String = m.Groups(1).Value
                                                                                          If String.Equals(p, ownName, StringComparison.OrdinalIgnoreCase) Then Return "main."

@@ -106,6 +106,22 @@ End Class
 <SqliteFunction(Name:="cstr", Arguments:=-1, FuncType:=FunctionType.Scalar)> Public Class FnCStr : Inherits AccessFunction : End Class
 <SqliteFunction(Name:="int", Arguments:=-1, FuncType:=FunctionType.Scalar)> Public Class FnInt : Inherits AccessFunction : End Class
 
+' The collation of compared literals and function results: Access compares a date with a date text as dates, other text
+' without case.
+<SqliteFunction(Name:="access", FuncType:=FunctionType.Collation)>
+Public Class FnAccessCompare
+    Inherits SqliteFunction
+    Public Overrides Function Compare(a As String, b As String) As Integer
+        If IsIsoDate(a) Xor IsIsoDate(b) Then
+            Try
+                Return ToDate(a).CompareTo(ToDate(b))
+            Catch ex As Exception
+            End Try
+        End If
+        Return String.Compare(a, b, StringComparison.OrdinalIgnoreCase)
+    End Function
+End Class
+
 ' First and Last: the group's value from its first or last row.
 <SqliteFunction(Name:="first", Arguments:=1, FuncType:=FunctionType.Aggregate)>
 Public Class FnFirst

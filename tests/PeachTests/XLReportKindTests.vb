@@ -290,17 +290,25 @@ Public Class XLReportKindTests
     End Sub
     <Fact>
     Public Sub DailyDockets()
-        Dim t = Report("T|XK Daily Dockets|", {"customer.customertype|Type", "product.dgcode|Section", "@dailynett|Today|1|iif(stktrans.duedate >= #2024-03-14#, stktrans.nett, 0)",
-                       "@mtdnett|MTD|1|iif(month(stktrans.duedate) = 3, stktrans.nett, 0)", "@ytdnett|YTD|1|stktrans.nett", "@dailyprofit|Today GP|1|iif(stktrans.duedate >= #2024-03-14#, stktrans.profit, 0)",
+        Dim t = Report("T|XK Daily Dockets|", {"customer.customertype|Type", "product.dgcode|Section", "@dailynett|Today|1|iif(stktrans.duedate = #2024-03-15#, stktrans.nett, 0)",
+                       "@mtdnett|MTD|1|iif(month(stktrans.duedate) = 3, stktrans.nett, 0)", "@ytdnett|YTD|1|stktrans.nett", "@dailyprofit|Today GP|1|iif(stktrans.duedate = #2024-03-15#, stktrans.profit, 0)",
                        "@mtdprofit|MTD GP|1|iif(month(stktrans.duedate) = 3, stktrans.profit, 0)", "@ytdprofit|YTD GP|1|stktrans.profit", "@dailygp|Today %|0|", "@mtdgp|MTD %|0|", "@ytdgp|YTD %|0|"},
                        "insert into Customer (CustCode, Name, CustomerType) values ('XKDC1', 'Docket One', 'Retail'), ('XKDC2', 'Docket Two', 'Trade'); " &
-                       "insert into Pbstrans (ID, TrnType, CustCode, BillTo, EnteredFrom, DueDate, Labour) values ('XKDD1', 'IE', 'XKDC1', 'XKDC1', 'IE', '2024-03-14 00:00:00', 0), " &
-                       "('XKDD2', 'IE', 'XKDC2', 'XKDC2', 'IE', '2024-02-10 00:00:00', 0), ('XKDD3', 'IE', 'XKDC1', 'XKDC1', 'WI', '2024-03-15 00:00:00', 25); " &
-                       "insert into Stktrans (ID, TrnType, Part, EnteredFrom, DueDate, Nett, Profit) values ('XKDD1', 'IE', 'XKDP', 'IE', '2024-03-14 00:00:00', 100, 30), " &
-                       "('XKDD2', 'IE', 'XKDP', 'IE', '2024-02-10 00:00:00', 60, 20), ('XKDD3', 'IE', 'XKDP', 'WI', '2024-03-15 00:00:00', 40, 10);",
+                       "insert into Pbstrans (ID, TrnType, CustCode, BillTo, EnteredFrom, DueDate, Labour) values ('XKDD1', 'IE', 'XKDC1', 'XKDC1', 'IE', '2024-03-15 00:00:00', 0), " &
+                       "('XKDD2', 'IE', 'XKDC2', 'XKDC2', 'IE', '2024-02-10 00:00:00', 0), ('XKDD3', 'IE', 'XKDC1', 'XKDC1', 'WI', '2024-03-15 00:00:00', 80), ('XKDD4', 'IE', 'XKDC1', 'XKDC1', 'WI', '2024-03-12 00:00:00', 15); " &
+                       "insert into Stktrans (ID, TrnType, Part, EnteredFrom, DueDate, Nett, Profit) values ('XKDD1', 'IE', 'XKDP', 'IE', '2024-03-15 00:00:00', 200, 40), " &
+                       "('XKDD2', 'IE', 'XKDP', 'IE', '2024-02-10 00:00:00', 60, 20), ('XKDD3', 'IE', 'XKDP', 'WI', '2024-03-15 00:00:00', 100, 20);",
                        "where stktrans.duedate >= datevalue(#01/Jan/2024#) and stktrans.duedate <= datevalue(#31/Mar/2024#) and stktrans.enteredfrom <> 'WI' and pbstrans.id like 'XKDD*'",
                        "customer.customertype", True)
-        Has(t, "Sales", "Workshop", "Labour Only", "Retail", "Trade", ">100<", ">60<", ">40<", ">25<", ">140<", ">225<")
+        Has(t, "Sales", "Workshop", "Labour Only", "Retail", "Trade", ">200<", ">60<", ">100<", ">80<", ">95<", ">455<", ">175<", ">380<", ">140<")
+    End Sub
+    ' Summary grouped on product.grpcode with no [group] row: each code keeps its own row ("FRUIT - ").
+    <Fact>
+    Public Sub SummaryByGroupWithoutGroupRow()
+        Dim t = Report("P|XK Group Summary|", {"product.part|Part", "product.instkval|Stock Value|1"},
+                       "insert into Product (Part, Descr, GrpCode, InStkVal) values ('XKJ-A', 'Apple', 'FRUIT', 12), ('XKJ-B', 'Pear', 'FRUIT', 8), ('XKJ-C', 'Saw', 'TOOLS', 45);",
+                       "where product.part like 'XKJ*'", "product.grpcode", True)
+        Has(t, "FRUIT -", "TOOLS -", ">20<", ">45<", ">65<")
     End Sub
 
     <Fact>
