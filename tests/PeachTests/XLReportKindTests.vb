@@ -290,8 +290,8 @@ Public Class XLReportKindTests
     End Sub
     <Fact>
     Public Sub DailyDockets()
-        Dim t = Report("T|XK Daily Dockets|", {"customer.customertype|Type", "product.dgcode|Section", "@dailynett|Today|1|iif(stktrans.duedate = #2024-03-15#, stktrans.nett, 0)",
-                       "@mtdnett|MTD|1|iif(month(stktrans.duedate) = 3, stktrans.nett, 0)", "@ytdnett|YTD|1|stktrans.nett", "@dailyprofit|Today GP|1|iif(stktrans.duedate = #2024-03-15#, stktrans.profit, 0)",
+        Dim t = Report("T|XK Daily Dockets|", {"customer.customertype|Type", "product.dgcode|Section", "@dailynett|Today|1|iif(stktrans.duedate = #15/03/2024#, stktrans.nett, 0)",
+                       "@mtdnett|MTD|1|iif(month(stktrans.duedate) = 3, stktrans.nett, 0)", "@ytdnett|YTD|1|stktrans.nett", "@dailyprofit|Today GP|1|iif(stktrans.duedate = #15/03/2024#, stktrans.profit, 0)",
                        "@mtdprofit|MTD GP|1|iif(month(stktrans.duedate) = 3, stktrans.profit, 0)", "@ytdprofit|YTD GP|1|stktrans.profit", "@dailygp|Today %|0|", "@mtdgp|MTD %|0|", "@ytdgp|YTD %|0|"},
                        "insert into Customer (CustCode, Name, CustomerType) values ('XKDC1', 'Docket One', 'Retail'), ('XKDC2', 'Docket Two', 'Trade'); " &
                        "insert into Pbstrans (ID, TrnType, CustCode, BillTo, EnteredFrom, DueDate, Labour) values ('XKDD1', 'IE', 'XKDC1', 'XKDC1', 'IE', '2024-03-15 00:00:00', 0), " &
