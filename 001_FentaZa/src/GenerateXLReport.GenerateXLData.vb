@@ -5,7 +5,8 @@ Partial Public Class GenerateXLReport
 
     ''' <summary>
     ''' Builds a column report: the SQL from the report's column definitions (PeachRpt RptCols), the rows,
-    ''' group and total rows, and the workbook. SQLOnly returns the SQL text in xResult.
+    ''' group and total rows, and the workbook. SQLOnly returns the SQL text in xResult and in a one-cell workbook
+    ''' (XLReport.aspx streams the workbook).
     ''' </summary>
     Public Function GenerateXLData(ByVal SQLOnly As Boolean, ByVal RptName As String, ByVal WhereSQL As String, ByVal DBLocation As String,
                                    ByVal RptFormat As Integer, ByVal GrpByFld As String, ByVal GrpFld2 As String, ByVal summ1 As Boolean,
@@ -150,14 +151,15 @@ Partial Public Class GenerateXLReport
                 fld = cols.Field.Replace("pbo-stktrans.", "stktrans.").Replace("pbo-pbstrans.", "pbstrans.")
                 If Mid(fld, 1, 1) = "@" Then
                     expr = cols.Formula
-                    If expr = "" Then expr = "0.0"
+                    If expr = "" Then expr = If(fld = "@custpartno", "''", "0.0")
                     expr = Regex.Replace(expr, "@\w+", Function(m As Match) If(exprs.ContainsKey(m.Value), "(" & exprs(m.Value) & ")", m.Value))
                     If summaryOnly And Not Regex.IsMatch(cols.Formula, "@\w") Then expr = If(cols.Total, "sum(", "first(") & expr & ")"
                     cols.Formula = expr
                     exprs(fld) = expr
                 ElseIf i < nGrp Then
                     expr = fld
-                    If summaryOnly And AddGrouping(fld) > "" Then expr = Trim(AddGrouping(fld))
+                    ' the reconciliation kinds find their rows by the raw group code, so theirs stays unlabelled
+                    If summaryOnly And AddGrouping(fld) > "" And InStr(reportName, "Reconciliation") = 0 Then expr = Trim(AddGrouping(fld))
                     grpFlds(i) = expr
                 ElseIf summaryOnly Then
                     expr = If(cols.Total, "sum(", "first(") & fld & ")"
@@ -203,12 +205,15 @@ Partial Public Class GenerateXLReport
 
             If SQLOnly Then
                 xItem.xEF = New ExcelFile : xItem.xResult = sqlStr
+                xItem.xEF.Worksheets.Add("SQL").Cells(0, 0).Value = sqlStr
                 Return xItem
             End If
 
             '---------------------------------------------------
             ' Rows
             '---------------------------------------------------
+            ' sales by month (GetDataByMonth) reads its rows from velvatix.mdb
+            If InStr(reportName, "by Month") > 0 And InStr(LCase(DBLocation), ".mdb") = 0 Then db = "velvatix.mdb"
             dsMain = getXLData(sqlStr, "data", dbLoc, db, ServerIP)
             If Mid(dsMain.DataSetName, 1, 1) = "!" Or dsMain.Tables.Count = 0 Then Throw New Exception(Mid(dsMain.DataSetName, 2))
             Dim pbsDate As String = xTrim(dtInfo.Rows(0)("PbsDate"))
@@ -239,6 +244,7 @@ Partial Public Class GenerateXLReport
             isTrialBalance = reportType = "G" And InStr(kind, "Trial Balance") > 0
             is12MonthGLRpt = reportType = "G" And InStr(kind, "12 Month") > 0
             isDetailedGLRpt = reportType = "G" And InStr(kind, "Detailed") > 0
+            If isDetailedGLRpt Then captionColumn = nGrp
             isBankRecReport = reportType = "G" And InStr(kind, "Bank Rec") > 0
             isProdGrphReport = reportType = "P" And InStr(kind, "Statistics") > 0
             isCustGrphReport = reportType = "C" And InStr(kind, "Statistics") > 0
@@ -430,16 +436,22 @@ Partial Public Class GenerateXLReport
         Next
     End Sub
 
-    ' adds a H:/S:/T:/G: row: the caption in captionColumn, the totals (ratio formulas recomputed), then clears them
+    ' adds a H:/S:/T:/G: row: the caption in captionColumn, the totals (a ratio of two @ columns recomputed from their totals,
+    ' the rest summed), then clears them; the GL detailed listing's S:/T: rows name their group field ("T:glcode")
     Private Sub addTotalRow(ByVal dt As DataTable, ByVal comments As String, ByVal totals() As Double)
         Dim dr As DataRow = dt.NewRow
         dr("Comments") = comments
         dr(captionColumn) = Mid(comments, 3)
+        If isDetailedGLRpt And (totals Is SubTotalValue Or totals Is SubGroupTotalValue) Then
+            Dim grpFld As String = colField(If(totals Is SubGroupTotalValue, 1, 0))
+            dr("Comments") = Mid(comments, 1, 2) & Mid(grpFld, InStrRev(grpFld, ".") + 1)
+        End If
         If Not IsNothing(totals) Then
             For i = 0 To colCount - 1
                 If colTotal(i) And i <> captionColumn Then
-                    If Mid(colField(i), 1, 1) = "@" And InStr(colOrgFormula(i), "/") > 0 Then
-                        dr(i) = getSubTotalPercentage("", totals, i)
+                    If Mid(colField(i), 1, 1) = "@" And Regex.IsMatch(colOrgFormula(i), "^[\d\s.()*+/-]*@\w+\s*/\s*@\w+[\d\s.()*+/-]*$") Then
+                        Dim ratio As String = getSubTotalPercentage("", totals, i).ToString("0.###############", Globalization.CultureInfo.InvariantCulture)
+                        dr(i) = CDbl(New DataTable().Compute(Regex.Replace(colOrgFormula(i), "@\w+\s*/\s*@\w+", "(" & ratio & ")"), ""))
                     Else
                         dr(i) = totals(i)
                     End If

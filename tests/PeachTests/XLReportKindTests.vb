@@ -56,17 +56,20 @@ Public Class XLReportKindTests
                        "where product.part like 'XKR*'", order:="Part_|Ascending")
         Has(t, "XKR-A", "XKR-B", ">20<", ">15<", "Report Total", ">150<", ">-5<")
     End Sub
-    <Fact>
-    Public Sub CustomerReconciliation()
+    ' Also as a summary grouped by a field that AddGrouping labels (customer.area): the step finds each bucket by the raw area.
+    <Theory>
+    <InlineData("XKC", "")>
+    <InlineData("XKV", "customer.area")>
+    Public Sub CustomerReconciliation(p As String, grp As String)
         Dim f = Function(n As String) "@" & n & "|" & n & "|1|"
         Dim t = Report("C|XK Customer Reconciliation|", {"customer.custcode|Code", "customer.openbal|Open|1", f("invgenmtd"), f("invdatedmtd"), f("invpriormtd"), f("invfwdmtd"),
                        f("recgenmtd"), f("recdatedmtd"), f("custrcptprior"), f("cashsalemtd"), f("priorfwd"), f("fwddated"), "customer.total|Balance|1", f("variance")},
-                       "insert into Customer (CustCode, Name, OpenBal, Total) values ('XKC1', 'Recon One', 100, 120), ('XKC2', 'Recon Two', 0, 45); " &
+                       ("insert into Customer (CustCode, Name, Area, OpenBal, Total) values ('XKC1', 'Recon One', 'XKC', 100, 120), ('XKC2', 'Recon Two', 'XKC', 0, 45); " &
                        "insert into Pbstrans (ID, TrnType, CustCode, BillTo, PmtMethod, Date, DueDate, Total, Received) values " &
                        "('XKCI1', 'IE', 'XKC1', 'XKC1', '9', '2024-03-05 00:00:00', '2024-03-05 00:00:00', 50, 0), ('XKCR1', 'CR', 'XKC1', 'XKC1', '1', '2024-03-06 00:00:00', '2024-03-06 00:00:00', 0, 30), " &
-                       "('XKCI2', 'IE', 'XKC2', 'XKC2', '9', '2024-03-07 00:00:00', '2024-03-07 00:00:00', 40, 0);",
-                       "where customer.custcode like 'XKC*'", order:="CustCode_|Ascending")
-        Has(t, "XKC1", "XKC2", ">90<", ">30<", ">165<", ">-5<")
+                       "('XKCI2', 'IE', 'XKC2', 'XKC2', '9', '2024-03-07 00:00:00', '2024-03-07 00:00:00', 40, 0);").Replace("XKC", p),
+                       "where customer.custcode like '" & p & "*'", grp, grp > "", order:="CustCode_|Ascending")
+        Has(t, If(grp = "", p & "2", p), ">90<", ">30<", ">165<", ">-5<")
     End Sub
 
     <Fact>
@@ -188,7 +191,7 @@ Public Class XLReportKindTests
     End Sub
     <Fact>
     Public Sub CustomerPriceList()
-        Dim t = Report("P|XK Customer Price List|", {"product.part|Part", "product.descr|Description", "product.price1|List Price", "@custspecialprice|Your Price|0|"},
+        Dim t = Report("P|XK Customer Price List|", {"product.part|Part", "product.descr|Description", "product.price1|List Price", "@custspecialprice|Your Price|0|", "@custpartno|Your Part|0|"},
                        "insert into PbsInfo (GSTIncPrice, TaxRateG) select 0, 10 where not exists (select * from PbsInfo); insert into Customer (CustCode, Name, PriceLvl) values ('XKPL1', 'Price List Co', '2'); " &
                        "insert into Product (Part, Descr, Price1, Price2) values ('XKL-A', 'List A', 10, 8), ('XKL-B', 'List B', 20, 0); " &
                        "insert into CustPrce (CustCode, Part, Price, CustomerPart) values ('XKPL1', 'XKL-B', 17.5, 'MY-B');",
@@ -202,7 +205,7 @@ Public Class XLReportKindTests
                     "('XKM3', 'IE', 'XKM-A', 'MA', '2024-03-10 00:00:00', 1, 50);"
         TestCompany.Sql(Path.Combine(Folder, "velvatix.mdb"), sales)
         Dim t = Report("T|XK Sales by Month|", {"stktrans.part|Part", "stktrans.grpcode|Group", "stktrans.subgroup|Sub Group", "stktrans.location|Location", "@m1|Mar|1|", "@m2|Feb|1|", "@m3|Jan|1|", "@totytd|Total|1|"},
-                       sales,
+                       "",
                        "where pbstrans.duedate >= #01/Jan/2024# and pbstrans.duedate <= #31/Mar/2024# and stktrans.part like 'XKM*'", "stktrans.part", True, "$ Sales,12 Month,")
         Has(t, "XKM-A", "XKM-B", ">50<", ">70<", ">100<", ">150<", ">220<")
     End Sub
@@ -348,6 +351,9 @@ Public Class XLReportKindTests
                        "('XKE1', 'J1', 'GJ', 'Sale', '2024-03-02 00:00:00', 50, 0), ('XKE1', 'J2', 'GJ', 'Refund', '2024-03-03 00:00:00', 0, 20), ('XKE2', 'J3', 'GJ', 'Fee', '2024-03-02 00:00:00', 7, 0);",
                        "where gledger.glcode like 'XKE*'", "gledger.glcode", order:="gltrn.duedate|Ascending")
         Has(t, "Opening Balance", ">150<", ">130<", ">DR<", ">7<")
+        ' XKE1's total line holds its balance as its last line does; no line of these debit-side accounts is CR.
+        Assert.Equal(2, RegularExpressions.Regex.Matches(t, "<v>130</v>").Count)
+        Assert.DoesNotContain(">CR<", t)
     End Sub
     ' rptExtraOptions "true", grouped by glcode: after each account the statement and calculated balances and the variance.
     <Fact>

@@ -132,6 +132,22 @@ Public Class XLReportTests
         Next
     End Sub
 
+    ' Formula columns' group and report totals: a ratio of two @ columns is the ratio of their totals; the rest
+    ' (a "/" by a number, a date) are sums. QN: gp 22 of 30 (73.33%), half 15, dated 90; all: 23 of 35 (65.71%), 17.5, 105.
+    <Fact>
+    Public Sub FormulaColumnTotals()
+        Dim key = Company()
+        Sqlite(Rpt, "delete from RptCols where RptName = 'XL Q Margins'; insert into RptCols (RptName, ColOrder, Field, Text, Total, Formula) values " &
+               "('XL Q Margins', 1, 'customer.custcode', 'Code', 0, ''), ('XL Q Margins', 2, '@bal', 'Balance', 1, 'customer.total'), ('XL Q Margins', 3, '@gp', 'GP', 1, 'customer.total - 4'), " &
+               "('XL Q Margins', 4, '@pct', 'GP %', 1, '@gp / @bal * 100'), ('XL Q Margins', 5, '@half', 'Half', 1, 'customer.total / 2'), " &
+               "('XL Q Margins', 6, '@dated', 'Dated', 1, 'iif(#20/Jun/2025# > #01/Jan/2025#, customer.total * 3, 0)');")
+        Dim text = TestCompany.XlsxText(co.FetchBytes("/peachonline/XLReport.aspx?x=" & Enc("False", "C|XL Q Margins|", "where customer.custcode like 'XLQ*'", co.Folder, "2", "customer.area", "", "false", "false", "",
+                                                                                            "false", "false", "false", "false", "false", "", key, "CustCode_|Ascending")).Item3)
+        For Each s In {">73.33", ">65.71", ">15<", ">17.5<", ">90<", ">105<"}
+            Assert.Contains(s, text)
+        Next
+    End Sub
+
     <Fact>
     Public Sub FilterMatchingNothingGivesNoDataPage()
         Dim r = co.FetchBytes("/peachonline/XLReport.aspx?x=" & Column("2", "where customer.custcode like 'NONE*'", Company()))
@@ -203,6 +219,13 @@ Public Class XLReportTests
         Company()
         Dim r = co.FetchBytes("/peachonline/XLReport.aspx?x=" & Enc("MOBILEREPORT", "9", "2024-03-01", "2024-03-31", "", "false", Remote, co.Folder, "false"))
         Assert.Equal(500, r.Item1)
+    End Sub
+
+    ' SQL-only (field 0 True): the page streams the workbook, which holds the report's SELECT.
+    <Fact>
+    Public Sub SqlOnlyGivesTheSelect()
+        Dim text = TestCompany.XlsxText(co.FetchBytes("/peachonline/XLReport.aspx?x=" & Column("2", "where customer.custcode like 'XLQ*'", Company(), "True")).Item3)
+        Assert.Contains("customer.total as customertotal", text)
     End Sub
 
     <Fact>
