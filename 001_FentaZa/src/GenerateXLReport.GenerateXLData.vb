@@ -280,7 +280,7 @@ Partial Public Class GenerateXLReport
             ElseIf InStr(kind, "Till Totals") > 0 Then
                 dt = calculateTillTotals(dbLoc, dt, ServerIP, opt)
             ElseIf isCustomerSpecialPriceList Then
-                dt = GenerateCustomerPricing(dbLoc, getReportParam(opt, "custcode"), dt, FormName, xTrue(getReportParam(opt, "f8only")), xTrue(getReportParam(opt, "qtybreaks")),
+                dt = GenerateCustomerPricing(dbLoc, If(InStr(Split(opt, ",")(0), "=") > 0, getReportParam(opt, "custcode"), Split(opt, ",")(0)), dt, FormName, xTrue(getReportParam(opt, "f8only")), xTrue(getReportParam(opt, "qtybreaks")),
                                              xTrue(getReportParam(opt, "multirow")), ServerIP, getReportParam(opt, "pricingdate"), xTrue(getReportParam(opt, "future")), xTrue(getReportParam(opt, "gst")))
             ElseIf isProdGrphReport Then
                 dt = GenerateProdGrphStats(dbLoc, dt, sqlStr, grpKey, grp2, reportName, opt, FormName, ServerIP)

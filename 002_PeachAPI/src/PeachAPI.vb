@@ -408,12 +408,12 @@ Partial Class PeachAPI
                 Next
                 If UIDReq Then
                     If HostIP = "" Then
-                        daGet2 = GetXDS(daGet2, DBLcn & "\Pbs.mdb", "ProdCsgn", "Part", "")
+                        daGet2 = GetXDS(daGet2, DBLcn & "\Pbs.mdb", "ProdCsgn", "Part", "Area")
                     Else
                         Dim dx2 As String = CreateDXFromDataTable(daGet2.Tables(0), 0, False)
                         Dim tbl2 As String = "ProdCsgn"
                         Dim idx21 As String = "Part"
-                        Dim idx22 As String = ""
+                        Dim idx22 As String = "Area"
                         Dim params2 As String = "f=GetXDX&dxData=" & fnWeb(dx2) & "&lcn=" & DBLcn & "\\pbs.mdb"
                         params2 = params2 & "&tablename=" & tbl2 & "&index1=" & idx21 & "&index2=" & idx22
                         daGet2 = GetServerData(HostIP, params2)

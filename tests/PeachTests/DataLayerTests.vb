@@ -57,7 +57,7 @@ Public Class DataLayerTests
 
     <Fact>
     Public Sub GetBusInfo()
-        Assert.Matches("^\{""Company"":\[\{""Name"":""DL Company"",""SysDate"":""30/06/2024"",""PrimaryWH"":""DLW2"",""APIVersion"":""\d+(\.\d+)*""\}\]\}$",
+        Assert.Matches("^\{""Company"":\[\{""Name"":""DL Company"",""SysDate"":""30/06/2024"",""PrimaryWH"":""DLW2"",""APIVersion"":""2\.18\.0\.0""\}\]\}$",
                        Api("getbusinfo", Key))
     End Sub
 

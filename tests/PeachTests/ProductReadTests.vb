@@ -21,12 +21,12 @@ Public Class ProductReadTests
             "update PbsInfo set WarnCustomerDays = 1, ObserveCreditLimit = 0;" &
             "insert into UserList (UserName, Field, Value) select 'global', 'option_reportpincode', '999' where not exists (select 1 from UserList where Field = 'option_reportpincode');" &
             "insert into UserList (UserName, Field, Value) values ('PRMOBILE', 'option_mobilepin', '4321'), ('PRMOBILE', 'option_homearea', 'PRW1');" &
-            "insert into CsgnArea (Area, Name) values ('PRW1', 'PR warehouse');" &
+            "insert into CsgnArea (Area, Name) values ('PRW1', 'PR warehouse'), ('PRW2', 'PR branch');" &
             "insert into Product (Part, Descr, GrpCode, SubGroup, TaxCode, Price1, Price2, Price3, PQty3, CurrCost, InStkQty, OEM, UnitQty, PackSize) values " &
             "('PRA100', 'Widget alpha', 'PRG', 'PRS1', 'G', 20, 18, 15, 10, 8, 5, 'OEMX1', 1, 6)," &
             "('PRA200', 'Widget beta', 'PRG', 'PRS2', 'G', 30, 27, 0, 0, 12, 7, 'OEMX2', 1, 1)," &
             "('PRB300', 'Gadget', 'PRH', '', 'G', 50, 45, 0, 0, 20, 1, '', 1, 1);" &
-            "insert into ProdCsgn (Part, Area, InStkQty, Location) values ('PRA100', 'PRW1', 3, 'A1'), ('PRA200', 'PRW1', 4, 'A2');" &
+            "insert into ProdCsgn (Part, Area, InStkQty, Location) values ('PRA100', 'PRW1', 3, 'A1'), ('PRA200', 'PRW1', 4, 'A2'), ('PRA100', 'PRW2', 6, 'B1');" &
             "insert into ProdAlt (SuppProd, SuppCode, SuppPart, SuppCost) values ('PRA100', 'PRSUP1', 'SA-100', 7.5), ('PRA200', 'PRSUP1', 'SA-200', 11);" &
             "insert into ProdGrph (Part, Year, Month, SalesQty) values ('PRA100', 2024, 5, 3), ('PRA100', 2024, 6, 4);" &
             "insert into ProdLcn (Part, CustOrdQty) values ('PRA100', 2); insert into ProdPack (Part) values ('PRA100'); insert into Kit (KitCode, KitPart) values ('PRA100', 'PRB300');" &
@@ -41,6 +41,8 @@ Public Class ProductReadTests
             "insert into Pbstrans (ID, TrnType, CustCode, SuppCode, Name, Total) values ('CO9001', 'CO', 'PRCUST1', '', 'PR Customer One', 58), ('SO9001', 'SO', '', 'PRSUP1', 'PR Supplier One', 30);" &
             "insert into Stktrans (ID, Lne, Part, [Desc], Ord, Supp, Price, Nett, SuppPart) values ('CO9001', 1, 'PRA100', 'Widget alpha', 1, 1, 18, 18, ''), ('CO9001', 2, 'PRA200', 'Widget beta', 1, 1, 25, 25, '')," &
             "('SO9001', 1, 'PRA100', 'Widget alpha', 2, 0, 7.5, 15, 'SA-100'), ('SO9001', 2, 'PRA200', 'Widget beta', 1, 0, 11, 11, 'SA-200');")
+        ' The same company reached through the remote-server stand-in.
+        File.AppendAllText(co.ConnFile, "PRREMOTE|" & co.Folder & "|" & If(Environment.GetEnvironmentVariable("PEACH_REMOTE"), "127.0.0.1:8081") & vbLf)
     End Sub
 
     ' Page_Load reads only positions: each value goes after a "name=".
@@ -136,6 +138,16 @@ Public Class ProductReadTests
         Assert.StartsWith("!", Api("getproductpriceavail", TestCompany.Key, "{""p"":[{""part"":""PRA100""}]}", "{""f"":[{""n"":""Descr""}]}", "NOAREA", "", "X"))
     End Sub
 
+    ' PRW2 holds a row for PRA100 only, after its PRW1 row: each part shows PRW2's own row or none, locally and remotely.
+    <Fact>
+    Public Sub GetProductPriceAvailOtherArea()
+        Dim req = {"{""p"":[{""part"":""PRA100""},{""part"":""PRA200""}]}", "{""f"":[{""n"":""InStkQty""},{""n"":""Location""}]}", "PRW2", "", "X"}
+        Dim r = Api({"getproductpriceavail", TestCompany.Key}.Concat(req).ToArray())
+        Assert.Contains("""Part"":""PRA100"",""InStkQty"":""6"",""Location"":""B1""", r)
+        Assert.Contains("""Part"":""PRA200"",""InStkQty"":"""",""Location"":""""", r)
+        Assert.Equal(r, Api({"getproductpriceavail", "PRREMOTE"}.Concat(req).ToArray()))
+    End Sub
+
     <Fact>
     Public Sub GetCustomerDetails()
         Dim r = Api("getcustomerdetails", TestCompany.Key, "PRCUST1", "{""f"":[{""n"":""Name""},{""n"":""PriceLvl""},{""n"":""LSale""}]}")
@@ -162,9 +174,11 @@ Public Class ProductReadTests
 
     <Fact>
     Public Sub FilterTransactionRange()
-        Dim r = Api("filtertransactionrange", TestCompany.Key, "IE", "", "{""f"":[{""n"":""CustCode""},{""n"":""Total""}]}", "{""f"":[{""n"":""Part""}]}", "{""x"":[{""CustCode"":""PRCUST1""}]}", "True")
+        TestCompany.Sql(Path.Combine(co.Folder, "pbs.mdb"), "update Pbstrans set PbsTime = '10:15' where ID = 'IE9002'")
+        Dim r = Api("filtertransactionrange", TestCompany.Key, "IE", "", "{""f"":[{""n"":""CustCode""},{""n"":""Total""},{""n"":""TransTime""}]}", "{""f"":[{""n"":""Part""}]}", "{""x"":[{""CustCode"":""PRCUST1""}]}", "True")
         Assert.Equal(2, Count(r, """id"":""IE900[23]"""))
         Assert.Contains("""Details"":""[{\""Part\"":\""PRA100\""", r)
+        Assert.Contains("""TransTime"":""10:15""", r)
     End Sub
 
     <Fact>
@@ -182,5 +196,17 @@ Public Class ProductReadTests
     Public Sub GetReportUrl()
         Dim r = Api("getreporturl", TestCompany.Key, "unpaid invoices", "", "C", "PRWARN", "True")
         Assert.Matches("^\{""report"":\[\{""recordcount"":""1"",""pdf"":""/peachonline/xlreport.aspx\?x=\d+"",""xls"":""/peachonline/xlreport.aspx\?x=\d+""\}\]\}$", r)
+    End Sub
+
+    ' The price list's options go as getreporturl writes them, a plain list led by the customer: PRCUST1 pays Price2
+    ' (18) for PRA100 and its own 25 for PRA200.
+    <Fact>
+    Public Sub GetReportUrlCustomerPriceList()
+        TestCompany.Sql(Path.Combine(co.Root, "001_FentaZa", "src", "reports", "peachrpt.mdb"), "delete from RptCols where RptName = 'Customer Price List'; insert into RptCols (RptName, ColOrder, Field, Text, Formula) " &
+                        "values ('Customer Price List', 1, 'product.part', 'Part', ''), ('Customer Price List', 2, '@custspecialprice', 'Your Price', '');")
+        Dim r = Api("getreporturl", TestCompany.Key, "customer price list", "where product.part like 'PRA*'", "P", "PRCUST1", "False")
+        Dim t = TestCompany.XlsxText(co.FetchBytes(RegularExpressions.Regex.Match(r, """xls"":""([^""]+)").Groups(1).Value).Item3)
+        Assert.Contains(">18<", t)
+        Assert.Contains(">25<", t)
     End Sub
 End Class

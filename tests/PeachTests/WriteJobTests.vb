@@ -177,9 +177,9 @@ Public Class WriteJobTests
     <Fact>
     Public Sub CheckMinVersion()
         WithUpdate(Sub(f)
-                       Assert.Matches("^[\d.]+$", Api("checkminversion", "0"))
+                       Assert.Equal("2.18.0.0", Api("checkminversion", "2.18"))
                        Assert.False(File.Exists(f))
-                       Assert.Matches("^[\d.]+\*$", Api("checkminversion", "99"))
+                       Assert.Matches("^[\d.]+\*$", Api("checkminversion", "2.19"))
                        Assert.True(File.Exists(f))
                    End Sub)
     End Sub
