@@ -463,7 +463,28 @@ Partial Public Class PeachReportService
 
     'tries to generate the RDL report count using query
     Private Function prs_GetRDLReportCountDX(ByVal rqs As String) As String
-        Return ""
+        Dim sbody() As String = GenRpt.alphaX(rqs).Split("~") ' decrypt the paramters
+        Dim lcn As String = sbody.GetValue(2)
+        Dim pbsdata As DataSet
+        Dim nstr As String = ""
+
+        pbsdata = GenRpt.GenerateReportData(True, sbody.GetValue(0), CStr(sbody.GetValue(1)).Replace("`", "<").Replace("^", "&"), lcn, sbody.GetValue(3),
+        sbody.GetValue(4), sbody.GetValue(5), sbody.GetValue(6), sbody.GetValue(7), sbody.GetValue(8), "")
+        Dim dwstring As String = pbsdata.DataSetName
+        If Mid(dwstring, 1, 1) = "!" Or dwstring = "" Then
+            Return dwstring
+        End If
+
+        pbsdata = NetObj.GetPBSData(dwstring, "", lcn, "", 0, False, "", "", False, "")
+        If Mid(pbsdata.DataSetName, 1, 1) = "!" Then
+            nstr = pbsdata.DataSetName
+        ElseIf InStr(dwstring, "count(*)") = 0 Then
+            nstr = Trim(Str(pbsdata.Tables.Item(0).Rows.Count))
+        Else
+            nstr = Trim(pbsdata.Tables.Item(0).Rows(0).Item(0))
+        End If
+
+        Return nstr
 
     End Function
 

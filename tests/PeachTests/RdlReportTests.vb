@@ -1,5 +1,5 @@
-' RDL report jobs: PeachReportServer.aspx (viewer, PDF, Excel, transaction document, default report) and the PDF jobs of
-' PeachReportService.aspx, requested as their clients request them, on rows added to the test company (codes starting RD).
+' RDL report jobs: PeachReportServer.aspx (viewer, PDF, Excel, transaction document, default report) and the PDF and count
+' jobs of PeachReportService.aspx, requested as their clients request them, on rows added to the test company (codes starting RD).
 <Collection("sites")>
 Public Class RdlReportTests
     Private ReadOnly co As TestCompany
@@ -71,6 +71,13 @@ Public Class RdlReportTests
         Assert.Contains("urn:schemas-microsoft-com:office:spreadsheet", r)
         Assert.Contains("<Data ss:Type=""String"">Rd Beta</Data>", r)
         Assert.Contains("<Data ss:Type=""Number"">220</Data>", r)
+    End Sub
+
+    <Fact>
+    Public Sub RdlReportCount()
+        Dim count = Function(where As String) Service("prs_getrdlreportcountdx", TestCompany.NumericX("c_custlist~where customer.custcode like 'RD*'" & where & "~" & co.Folder & "~0~~~false~false~"))
+        Assert.Equal("2", count(" and customer.area = 'RDN'"))
+        Assert.Equal("3", count(""))
     End Sub
 
     <Fact>

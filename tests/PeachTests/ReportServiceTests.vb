@@ -278,9 +278,4 @@ Public Class ReportServiceTests
         Assert.Contains("<form method=""post"" action=""reportEmpty.aspx?a=1&amp;p1=2"" id=""form1"">",
                         Svc("prs_getwebdata", co.Url & "/peachonline/ReportEmpty.aspx?a=1", "2"))
     End Sub
-
-    <Fact>
-    Public Sub GetRdlReportCountDX()
-        Assert.Equal("", Svc("prs_getrdlreportcountdx", "anything"))
-    End Sub
 End Class
