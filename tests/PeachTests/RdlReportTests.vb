@@ -18,7 +18,9 @@ Public Class RdlReportTests
                     "insert into Collect (CollCust, CollNote, CollDate, CollAction, CollDone) values ('RDC1', 'Rd call about June', '2024-06-01 00:00:00', '2024-06-20 00:00:00', 0)," &
                     "('RDC3', 'Rd sixty days', '2024-06-02 00:00:00', '2024-07-05 00:00:00', 0);" &
                     "insert into Pbstrans (ID, TrnType, CustCode, BillTo, Name, DueDate, InvNo, OrderNo, Total, Paid, UnPaid) values ('IE8101', 'IE', 'RDC1', 'RDC1', 'Rd Alpha', '2024-01-10 00:00:00', '8101', 'PO-81', 110, 0, 110);" &
-                    "insert into Stktrans (ID, Lne, Part, [Desc], Ord, Supp, Price, Nett) values ('IE8101', 1, 'RDP1', 'Rd widget', 2, 2, 50, 100), ('IE8101', 2, 'RDP2', 'Rd gadget', 1, 1, 10, 10);")
+                    "insert into Stktrans (ID, Lne, Part, [Desc], Ord, Supp, Price, Nett) values ('IE8101', 1, 'RDP1', 'Rd widget', 2, 2, 50, 100), ('IE8101', 2, 'RDP2', 'Rd gadget', 1, 1, 10, 10);" &
+                    "insert into Product (Part, Descr, InStkQty, Price1, Price2) values ('RDP1', 'Rd widget', 7, 10, 9), ('RDP2', 'Rd gadget', 3, 20, 18);" &
+                    "insert into CustPrce (CustCode, Part, Price) values ('RDC1', 'RDP2', 15);")
             End If
         End SyncLock
     End Sub
@@ -78,6 +80,14 @@ Public Class RdlReportTests
         Dim count = Function(where As String) Service("prs_getrdlreportcountdx", TestCompany.NumericX("c_custlist~where customer.custcode like 'RD*'" & where & "~" & co.Folder & "~0~~~false~false~"))
         Assert.Equal("2", count(" and customer.area = 'RDN'"))
         Assert.Equal("3", count(""))
+    End Sub
+
+    ' p_splist's extra options are customer@price level (n: none)@stock shown; the customer's own price beside it.
+    <Fact>
+    Public Sub ProductPriceList()
+        Dim list = Function(options As String) Report("p_splist.rdl~where product.part like 'RDP*'~" & co.Folder & "~0~~~false~false~" & options)
+        Assert.Contains("<td>RDP2</td><td>Rd gadget</td><td>3</td><td>18</td><td>15</td>", list("RDC1@2@true"))
+        Assert.Contains("<td>RDP2</td><td>Rd gadget</td><td>3</td><td></td><td>15</td>", list("RDC1@n@true"))
     End Sub
 
     <Fact>
