@@ -484,15 +484,15 @@ Partial Public Class GenerateXLReport
                                 End If
                             End If
                         End If
-                        ' For KM rows the quantity goes into kmgenqty, and only for rows entered
+                        ' For KM rows the quantity goes into ktgenqty, and only for rows entered
                         ' since the boundary.
                         If dtStkTrans.Rows(p).Item("Trntype") = "KM" Then
                             If area = "" Or UCase(dtStkTrans.Rows(p).Item("FromArea") & "") = UCase(area & "") Then
                                 If dtStkTrans.Rows(p).Item("UID") >= baseDay Then
                                     If quantityOnlyReport = True Then
-                                        row("kmgenqty") = Val(row("kmgenqty") & "") + Val(dtStkTrans.Rows(p).Item("supp") & "")
+                                        row("ktgenqty") = Val(row("ktgenqty") & "") + Val(dtStkTrans.Rows(p).Item("supp") & "")
                                     Else
-                                        row("pkmgenval") = Val(row("kmgenval") & "") + Val(dtStkTrans.Rows(p).Item("supp") & "") * Val(dtStkTrans.Rows(p).Item("cost") & "")
+                                        row("ktgenval") = Val(row("ktgenval") & "") + Val(dtStkTrans.Rows(p).Item("supp") & "") * Val(dtStkTrans.Rows(p).Item("cost") & "")
                                     End If
                                 End If
                             End If
@@ -573,13 +573,13 @@ Partial Public Class GenerateXLReport
                         If quantityOnlyReport = True Then
                             .Item("varianceqty") = Val(.Item("prodcsgnopenqty") & "") - Val(.Item("iegenqty") & "") + Val(.Item("iezeroqty") & "") + Val(.Item("gigenqty") & "") + Val(.Item("gisuspendedqty") & "") - Val(.Item("gizeroqty") & "") + Val(.Item("ktgenqty") & "") + Val(.Item("stgenqty") & "") + Val(.Item("scgenqty") & "") + Val(.Item("btgenqty") & "") - Val(.Item("prodcsgninstkqty") & "")
                         Else
-                            .Item("varianceval") = Val(.Item("prodcsgnopenval") & "") - Val(.Item("iegenval") & "") + Val(.Item("iezeroval") & "") + Val(.Item("gigenval") & "") + Val(.Item("gisuspendedval") & "") - Val(.Item("gizeroval") & "") + Val(.Item("ktgenval") & "") + Val(.Item("stgenval") & "") + Val(.Item("scgenval") & "") + Val(.Item("btgenval") & "") - Val(.Item("prodcsgninstkval") & "")
+                            .Item("varianceval") = Val(.Item("prodcsgnopenval") & "") - Val(.Item("iegenval") & "") + Val(.Item("iezeroval") & "") + Val(.Item("gigenval") & "") + Val(.Item("gisuspendedval") & "") - Val(.Item("gizeroval") & "") + Val(.Item("ktgenval") & "") + Val(.Item("stgenval") & "") + Val(.Item("scgenval") & "") + Val(.Item("btval") & "") - Val(.Item("prodcsgninstkval") & "")
                         End If
                     Else
                         If quantityOnlyReport = True Then
                             .Item("varianceqty") = Val(.Item("productopenqty") & "") - Val(.Item("iegenqty") & "") + Val(.Item("iezeroqty") & "") + Val(.Item("gigenqty") & "") + Val(.Item("gisuspendedqty") & "") - Val(.Item("gizeroqty") & "") + Val(.Item("ktgenqty") & "") + Val(.Item("stgenqty") & "") + Val(.Item("scgenqty") & "") + Val(.Item("btgenqty") & "") - Val(.Item("productinstkqty") & "")
                         Else
-                            .Item("varianceval") = Val(.Item("productopenval") & "") - Val(.Item("iegenval") & "") + Val(.Item("iezeroval") & "") + Val(.Item("gigenval") & "") + Val(.Item("gisuspendedval") & "") - Val(.Item("gizeroval") & "") + Val(.Item("ktgenval") & "") + Val(.Item("stgenval") & "") + Val(.Item("scgenval") & "") + Val(.Item("btgenval") & "") - Val(.Item("productinstkval") & "")
+                            .Item("varianceval") = Val(.Item("productopenval") & "") - Val(.Item("iegenval") & "") + Val(.Item("iezeroval") & "") + Val(.Item("gigenval") & "") + Val(.Item("gisuspendedval") & "") - Val(.Item("gizeroval") & "") + Val(.Item("ktgenval") & "") + Val(.Item("stgenval") & "") + Val(.Item("scgenval") & "") + Val(.Item("btval") & "") - Val(.Item("productinstkval") & "")
                             ' In the non-area value variance only, anything within a cent of zero
                             ' is set to 0; for example -0.004 becomes 0, so rounding residue is
                             ' not kept by the variance filter.

@@ -46,15 +46,27 @@ Public Class XLReportKindTests
     Public Sub ProductReconciliation()
         Dim t = Report("P|XK Product Reconciliation|", {"product.part|Part", "product.zerostock|Zero", "product.openval|Open|1", "@iegenval|Sales|1|", "@gigenval|Goods In|1|",
                        "@iedatedval|IE Dated|0|", "@iepriorval|IE Prior|0|", "@iefwdval|IE Fwd|0|", "@iezeroval|IE Zero|0|", "@gisuspendedval|GI Susp|0|", "@gizeroval|GI Zero|0|",
-                       "@gidatedval|GI Dated|0|", "@gipriorval|GI Prior|0|", "@gifwdval|GI Fwd|0|", "@stgenval|ST|0|", "@scgenval|SC|0|", "@ktgenval|KT|0|", "@btgenval|BT|0|",
+                       "@gidatedval|GI Dated|0|", "@gipriorval|GI Prior|0|", "@gifwdval|GI Fwd|0|", "@stgenval|ST|0|", "@scgenval|SC|0|", "@ktgenval|KT|0|", "@btval|BT|0|",
                        "product.instkval|Closing|1", "@varianceval|Variance|1|"},
                        "insert into BusInfo (LastMthUID) select 0 where not exists (select * from BusInfo); " &
-                       "insert into Product (Part, Descr, OpenVal, InStkVal) values ('XKR-A', 'Recon A', 100, 80), ('XKR-B', 'Recon B', 50, 70); " &
+                       "insert into Product (Part, Descr, OpenVal, InStkVal) values ('XKR-A', 'Recon A', 100, 88), ('XKR-B', 'Recon B', 50, 70); " &
                        "insert into Pbstrans (ID, TrnType, DueDate, Suspended) values ('XKRI1', 'IE', '2024-03-05 00:00:00', 0), ('XKRG1', 'GI', '2024-03-06 00:00:00', 0); " &
                        "insert into Stktrans (ID, TrnType, Part, DueDate, Supp, Cost, Nett) values ('XKRI1', 'IE', 'XKR-A', '2024-03-05 00:00:00', 2, 10, 30), " &
-                       "('XKRG1', 'GI', 'XKR-B', '2024-03-06 00:00:00', 3, 5, 15);",
+                       "('XKRG1', 'GI', 'XKR-B', '2024-03-06 00:00:00', 3, 5, 15), ('XKRK1', 'KM', 'XKR-A', '2024-03-07 00:00:00', 2, 4, 0);",
                        "where product.part like 'XKR*'", order:="Part_|Ascending")
-        Has(t, "XKR-A", "XKR-B", ">20<", ">15<", "Report Total", ">150<", ">-5<")
+        Has(t, "XKR-A", "XKR-B", ">20<", ">15<", ">8<", "Report Total", ">150<", ">158<", ">-5<")
+    End Sub
+    ' With area= the area's ProdCsgn opening and closing stand in, and movements out of the area (a BT here) count.
+    <Fact>
+    Public Sub ProductReconciliationArea()
+        Dim t = Report("P|XK Product Reconciliation Area|", {"product.part|Part", "prodcsgn.openval|Open|1", "@iegenval|Sales|1|", "@iezeroval|IE Zero|0|", "@gigenval|Goods In|1|",
+                       "@gisuspendedval|GI Susp|0|", "@gizeroval|GI Zero|0|", "@ktgenval|KT|0|", "@stgenval|ST|0|", "@scgenval|SC|0|", "@btval|BT|1|", "prodcsgn.instkval|Closing|1", "@varianceval|Variance|1|"},
+                       "insert into BusInfo (LastMthUID) select 0 where not exists (select * from BusInfo); " &
+                       "insert into Product (Part, Descr) values ('XKQ-A', 'Area A'); insert into ProdCsgn (Part, Area, OpenVal, InStkVal) values ('XKQ-A', 'XKQA', 100, 70); " &
+                       "insert into Stktrans (ID, TrnType, Part, FromArea, ToArea, DueDate, Supp, Nett) values ('XKQB1', 'BT', 'XKQ-A', 'XKQA', 'XKQB', '2024-03-08 00:00:00', 3, 30);",
+                       "where product.part like 'XKQ*' and prodcsgn.area = 'XKQA'", opts:="area=XKQA")
+        Has(t, "XKQ-A", ">100<", ">-30<", ">70<")
+        Assert.DoesNotContain(">30<", t)
     End Sub
     ' Also as a summary grouped by a field that AddGrouping labels (customer.area): the step finds each bucket by the raw area.
     <Theory>
