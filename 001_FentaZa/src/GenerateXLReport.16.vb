@@ -42,8 +42,8 @@ Partial Public Class GenerateXLReport
             primaryKeyColumn(0) = dtSupplier.Columns("SupplierSuppCode")
             dtSupplier.PrimaryKey = primaryKeyColumn
 
-            ' Only the six bucket, paid and total columns are set to zero here; the invoiced and
-            ' applied columns are accumulated onto whatever they already hold.
+            ' The bucket, paid, total and invoiced columns are set to zero here; the applied
+            ' columns are accumulated onto whatever they already hold.
             For ctr = 0 To dtSupplier.Rows.Count - 1
 
                 dtSupplier.Rows(ctr)("SupplierPriorCurrent") = 0
@@ -52,6 +52,7 @@ Partial Public Class GenerateXLReport
                 dtSupplier.Rows(ctr)("SupplierPriorNinetyDays") = 0
                 dtSupplier.Rows(ctr)("SupplierPriorPaid") = 0
                 dtSupplier.Rows(ctr)("SupplierPriorTotal") = 0
+                dtSupplier.Rows(ctr)("SupplierPriorInvoiced") = 0
 
             Next
 

@@ -145,7 +145,7 @@ Public Class XLReportKindTests
         Dim t = Report("S|XK Supplier Balances|", {"supplier.suppcode|Code", "supplier.priorcurrent|Current|1", "supplier.priorthirtydays|30 Days|1", "supplier.priorsixtydays|60 Days|1",
                        "supplier.priorninetydays|90 Days|1", "supplier.priorpaid|Paid|1", "supplier.priortotal|Total|1", "supplier.priorinvoiced|Invoiced Since|1",
                        "@SupplierPriorApplied|Applied|1|", "@SupplierSinceApplied|Applied Since|1|"},
-                       "insert into Supplier (SuppCode, Name) values ('XKT1', 'Bal Supp One'), ('XKT2', 'Bal Supp Two'); " &
+                       "insert into Supplier (SuppCode, Name, PriorInvoiced) values ('XKT1', 'Bal Supp One', 0), ('XKT2', 'Bal Supp Two', 11); " &
                        "insert into Pbstrans (ID, TrnType, BillTo, DueDate, Total, UnPaid) values ('GIXKT1', 'GI', 'XKT1', '2024-01-05 00:00:00', 50, 50), " &
                        "('GIXKT2', 'GI', 'XKT2', '2023-11-05 00:00:00', 20, 20), ('GIXKT3', 'GI', 'XKT2', '2024-02-10 00:00:00', 44, 44); " &
                        "insert into InvPmt (Reference, CustSupp, TrnDate, ApplyDate, Amount) values ('SPXKT1', 'XKT1', '2024-02-03 00:00:00', '2024-01-15 00:00:00', 10);",
