@@ -116,7 +116,7 @@ Partial Public Class GenerateXLReport
 
             If StartMth > 12 Then
                 StartMth = 1
-                startYr = Year(dte) - 1
+                startYr = Year(dte)
             End If
             ' CHECK IF ROLLING 12Mths is required 
             If rolling12MthYN = True Then

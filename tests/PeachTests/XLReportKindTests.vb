@@ -239,11 +239,11 @@ Public Class XLReportKindTests
             cols.AddRange({"@" & c & "TotalYTD|" & c & " YTD|1|", "@" & c & "Total|" & c & " Year|1|"})
         Next
         Dim t = Report("C|XK Customer Budget|", cols.ToArray(),
-                       "insert into PbsInfo (GSTIncPrice, TaxRateG) select 0, 10 where not exists (select * from PbsInfo); " &
+                       "insert into PbsInfo (GSTIncPrice, TaxRateG) select 0, 10 where not exists (select * from PbsInfo); update Info set YearEndMth = 12; " &
                        "insert into Customer (CustCode, Name, Budget) values ('XKU1', 'Budget One', 1200), ('XKU2', 'Budget Two', 2400); " &
-                       "insert into CustGrph (CustCode, Year, Month, SalesVal) values ('XKU1', 2023, 7, 150), ('XKU1', 2024, 1, 90), ('XKU2', 2023, 8, 300);",
+                       "insert into CustGrph (CustCode, Year, Month, SalesVal) values ('XKU1', 2023, 7, 170), ('XKU1', 2024, 1, 90), ('XKU1', 2024, 2, 60), ('XKU2', 2023, 8, 300), ('XKU2', 2024, 3, 40);",
                        "where customer.custcode like 'XKU*'", order:="CustCode_|Ascending")
-        Has(t, "XKU1", "XKU2", ">240<", ">1200<", ">-960<", ">-2100<", ">540<")
+        Has(t, "XKU1", "XKU2", ">150<", ">1200<", ">-1050<", ">-2360<", ">190<")
     End Sub
     ' Per part and warehouse: stock, orders and the 3-month average, with the step's formula columns.
     Private Function Warehouse(kind As String, prefix As String) As String
