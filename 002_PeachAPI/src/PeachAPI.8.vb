@@ -181,7 +181,7 @@ Partial Public Class PeachAPI
                 ' The internet column is taken from the customer table, so the field is renamed
                 ' and a join on custcode is added.
                 If InStr(LCase(sSQL), "pbstrans.internet") > 0 Then
-                    sSQL = sSQL.Replace("pbstrans.internet", "customer.internet")
+                    sSQL = Replace(sSQL, "pbstrans.internet", "customer.internet", , , CompareMethod.Text)
                     sSQL = sSQL & " inner join pbs.customer on pbstrans.custcode = customer.custcode "
                 End If
                 sSQL = sSQL & " where "
@@ -282,7 +282,7 @@ Partial Public Class PeachAPI
                     sSQL = sSQL & "," & stkTransFields
                     sSQL = sSQL & " from ((pbstrans inner join stktrans on pbstrans.id = stktrans.id) "
                     If InStr(LCase(sSQL), "pbstrans.internet") > 0 Then
-                        sSQL = sSQL.Replace("pbstrans.internet", "customer.internet")
+                        sSQL = Replace(sSQL, "pbstrans.internet", "customer.internet", , , CompareMethod.Text)
                         sSQL = sSQL & " inner join pbs.customer on pbstrans.custcode = customer.custcode)"
                     Else
                         sSQL = sSQL & ") "
@@ -299,7 +299,7 @@ Partial Public Class PeachAPI
                     ' Top is applied here even when the date is empty.
                     sSQL = sSQL & " from pbstrans "
                     If InStr(LCase(sSQL), "pbstrans.internet") > 0 Then
-                        sSQL = sSQL.Replace("pbstrans.internet", "customer.internet")
+                        sSQL = Replace(sSQL, "pbstrans.internet", "customer.internet", , , CompareMethod.Text)
                         sSQL = sSQL & " inner join pbs.customer on pbstrans.custcode = customer.custcode"
                     End If
                     sSQL = sSQL & " where "

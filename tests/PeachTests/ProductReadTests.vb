@@ -174,11 +174,15 @@ Public Class ProductReadTests
 
     <Fact>
     Public Sub FilterTransactionRange()
-        TestCompany.Sql(Path.Combine(co.Folder, "pbs.mdb"), "update Pbstrans set PbsTime = '10:15' where ID = 'IE9002'")
-        Dim r = Api("filtertransactionrange", TestCompany.Key, "IE", "", "{""f"":[{""n"":""CustCode""},{""n"":""Total""},{""n"":""TransTime""}]}", "{""f"":[{""n"":""Part""}]}", "{""x"":[{""CustCode"":""PRCUST1""}]}", "True")
+        TestCompany.Sql(Path.Combine(co.Folder, "pbs.mdb"), "update Pbstrans set PbsTime = '10:15' where ID = 'IE9002'; update Customer set Internet = 'pr1@example.com' where CustCode = 'PRCUST1'")
+        Dim r = Api("filtertransactionrange", TestCompany.Key, "IE", "", "{""f"":[{""n"":""CustCode""},{""n"":""Total""},{""n"":""TransTime""},{""n"":""Internet""}]}", "{""f"":[{""n"":""Part""}]}", "{""x"":[{""CustCode"":""PRCUST1""}]}", "True")
         Assert.Equal(2, Count(r, """id"":""IE900[23]"""))
         Assert.Contains("""Details"":""[{\""Part\"":\""PRA100\""", r)
         Assert.Contains("""TransTime"":""10:15""", r)
+        Assert.Equal(2, Count(r, """internet"":""pr1@example.com"""))
+        ' The joined layout: one row per stock line.
+        r = Api("filtertransactionrange", TestCompany.Key, "IE", "", "{""f"":[{""n"":""Internet""}]}", "{""f"":[{""n"":""Part""}]}", "{""x"":[{""CustCode"":""PRCUST1""}]}", "False")
+        Assert.Equal(2, Count(r, """internet"":""pr1@example.com"""))
     End Sub
 
     <Fact>
