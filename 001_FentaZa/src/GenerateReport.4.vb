@@ -70,16 +70,17 @@ Partial Public Class GenerateReport
       ' A YearEndMth of 12 wraps to a start month of 1.
       yearstartmth = yearendmth + 1
       If yearstartmth = 13 Then yearstartmth = 1
-      ' DayOfWeek counts Sunday as 0, so a Wednesday (3) moves back 1 - 3 = -2 days to Monday, and
+      ' DayOfWeek counts Sunday as 0, so a Wednesday (3) moves back (3 + 6) Mod 7 = 2 days to Monday, and
       ' the week runs Monday to Sunday.
-      startDate = DateAdd(DateInterval.Day, 1 - Val(rptdate.DayOfWeek), rptdate) '---------------------------------------------------------------------------
+      startDate = DateAdd(DateInterval.Day, -((Val(rptdate.DayOfWeek) + 6) Mod 7), rptdate) '---------------------------------------------------------------------------
       endDate = DateAdd(DateInterval.Day, 6, startDate) '---------------------------------------------------------- start and end date of current week
-      dFrom = "01/" & Month(rptdate) & "/" & Year(rptdate) '------------------------------------------------------------------------------------
+      dFrom = DateSerial(Year(rptdate), Month(rptdate), 1) '------------------------------------------------------------------------------------
       dTo = DateAdd(DateInterval.Month, 1, dFrom) '-------------------------------------------------------------Start and end of current month date
       dTo = DateAdd(DateInterval.Day, -1, dTo)
-      ' The year always starts in the previous calendar year. With YearEndMth 6 and a report date
-      ' in year Y, it runs from 1 July Y-1 to 30 June Y.
-      yFrom = "01/" & yearstartmth & "/" & Year(rptdate) - 1 '---------------------------------------------------Start and end date of current year
+      ' The year starts in the report date's calendar year when its month is on or after the start
+      ' month, else the year before. With YearEndMth 6 and a report date in March Y, it runs from
+      ' 1 July Y-1 to 30 June Y.
+      yFrom = DateSerial(If(Month(rptdate) >= yearstartmth, Year(rptdate), Year(rptdate) - 1), yearstartmth, 1) '---------------------------------------------------Start and end date of current year
       yTo = DateAdd(DateInterval.Day, -1, yFrom)
       yTo = DateAdd(DateInterval.Year, 1, yTo)
       lyToday = DateAdd(DateInterval.Year, -1, rptdate) '------------------------------------------------------------------------------Same day last year
@@ -165,7 +166,7 @@ Partial Public Class GenerateReport
 
     '26Jun2019 Adjuste yearEnth when using BYW
     If dsRpt.Tables.Contains("info") Then yearStartMth = Val(dsRpt.Tables("info").Rows(0)("YearEndMth") & "") + 1
-    If yearStartMth = 0 Then yearStartMth = 7
+    If yearStartMth = 1 Then yearStartMth = 7
     yearEndMth = yearStartMth - 1
     ' When YearEndMth is 12, the start month is 13. (Y-1) * 12 + 13 then equals Y * 12 + 1, which
     ' is January of year Y.
@@ -198,7 +199,7 @@ Partial Public Class GenerateReport
 
     '26Jun2019 Adjuste yearEnth when using BYW
     If dsRpt.Tables.Contains("info") Then yearStartMth = Val(dsRpt.Tables("info").Rows(0)("YearEndMth") & "") + 1
-    If yearStartMth = 0 Then yearStartMth = 7
+    If yearStartMth = 1 Then yearStartMth = 7
     yearEndMth = yearStartMth - 1
     If yearEndMth = 0 Then yearEndMth = 12
     CurMth = Month(rptdate)
