@@ -400,7 +400,7 @@ fnd:
             ' clause with OR.
             If incPaidMtd Then
                 sqlCmd &= " or (lastpaid >= #" & pStartDate & "# and lastpaid <= #" & pEndDate & "# "
-                sqlCmd &= "AND duedate >= #" & pStartDate & "# and lastpaid <= #" & pEndDate & "# ) "
+                sqlCmd &= "AND duedate >= #" & pStartDate & "# and duedate <= #" & pEndDate & "# ) "
             End If
             ' The closing parenthesis ends the group opened by "((", which keeps the OR inside the
             ' Billto and ID conditions. The ordering by DueDate then InvNo sets the order of the
