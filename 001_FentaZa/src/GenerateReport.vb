@@ -370,7 +370,7 @@ Partial Public Class GenerateReport
                         End If
 
                         ' check insert of area criteria into csgnstats part of report
-                        If InStr(singleRptName, "csgnstat", CompareMethod.Text) > 0 Then
+                        If InStr(singleRptName, "csgnstat", CompareMethod.Text) > 0 And InStr(row_whereSQl, "prodcsgn.area", CompareMethod.Text) > 0 Then
 
                             selPos1 = InStr(row_whereSQl, "prodcsgn.area", CompareMethod.Text)
 
@@ -383,6 +383,7 @@ Partial Public Class GenerateReport
                                         s_cnt = [eNum]
                                     Else
                                         sNum = [eNum]
+                                        Exit For
                                     End If
                                 End If
                             Next
@@ -491,7 +492,7 @@ endCommandSQL:
 
 
                     ' for the p_splist.rdl show price1
-                    If singleTblName = "product" And InStr(LCase(rptFile), "p_splist.rdl", CompareMethod.Text) > 0 Then
+                    If singleTblName = "product" And InStr(LCase(rptFile & ".rdl"), "p_splist.rdl", CompareMethod.Text) > 0 Then
                         Dim strSmmSup, strPrice, strFinal As String
                         strSmmSup = rptExtraOptions.Split("@")(0)
                         strPrice = rptExtraOptions.Split("@")(1)
@@ -499,6 +500,8 @@ endCommandSQL:
                         If LCase(strPrice) = "n" Then
                             'IF N BYPASS
                             qrySQL = qrySQL.Replace("product.price1 as rrprice,", "'' as rrprice,")
+                        ElseIf strPrice Like "*[!0-9]*" Then
+                            Throw New ArgumentException("Invalid price level.")
                         Else
                             qrySQL = qrySQL.Replace("product.price1 as rrprice,", "product.price" & strPrice & " as rrprice,")
                         End If
@@ -609,6 +612,7 @@ endCommandSQL:
                         Next
 
                         ' assign the table .head columns for the headers of the workbook
+                        If dt2.Rows.Count > 0 Then
                         For i = 0 To tMp.Length - 1
                             aBit = tMp(i)
                             If InStr(aBit, "as grp") = 0 Then
@@ -618,6 +622,7 @@ endCommandSQL:
                                 Exit For
                             End If
                         Next
+                        End If
                         dsRpt.Tables("info").Rows(0)("reportheader") = wzSQL
                     End If
 
