@@ -90,7 +90,7 @@ Partial Public Class GenerateXLReport
          grpid = 0
          ' Month start: a PbsDate on day 17 of a month becomes day 1 of the same month.
          dbRecord = CDate(Format(dtInfo.Rows(0).Item("PbsDate"), "01/MMM/yyyy"))
-         mthStartDate = dbRecord.ToString("dd/MMM/yyyy")
+         mthStartDate = dbRecord.ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
          Dim dtbDate As Date
          dtbDate = dtInfo.Rows(0).Item("PbsDate")
          ' Month end is one month after the start, less one day, so a 30-day month ends on day 30.
@@ -149,7 +149,7 @@ Partial Public Class GenerateXLReport
             If summaryOnly = False Then ''customer pk
                ' In customer mode the bill-to code is the key, not custcode.
                If xTrim(dtTransactions.Rows(i).Item("billto")) > "" Then
-                  grpbyval = Trim(dtTransactions.Rows(i).Item("billto") & "")
+                  grpbyval = RTrim(dtTransactions.Rows(i).Item("billto") & "")
                Else
                   grpbyval = Chr(31) ''group less customer items last.
                End If
@@ -164,7 +164,7 @@ Partial Public Class GenerateXLReport
             ' Control characters below 31, and a key starting with a space, map to a single space
             ' as the customer keys do. Chr(31) stays as the marker for no key.
             If Asc(grpbyval) < 31 Or Asc(grpbyval) = 32 Then grpbyval = " "
-            If grpbyval > Chr(30) Then
+            If AscW(grpbyval) > 30 Then
                ''Customer PK!
                Dim dr As DataRow
                If summaryOnly = False Then ''customer pk
@@ -255,7 +255,7 @@ Partial Public Class GenerateXLReport
                ' Example: open balance 1000 + priorfwd 200 + invgenmtd 500 − recgenmtd 300 −
                ' cashsalemtd 100 − customertotal 1200 − fwddated 100 gives 0, the value when the
                ' movements agree with the balances.
-               .Item("variance") = Val(.Item("customeropenbal") & "") + Val(.Item("priorfwd") & "") + Val(.Item("invgenmtd") & "") - Val(.Item("recgenmtd") & "") - .Item("cashsalemtd") - Val(.Item("customertotal") & "") - Val(.Item("fwddated") & "")
+               .Item("variance") = Val(.Item("customeropenbal") & "") + Val(.Item("priorfwd") & "") + Val(.Item("invgenmtd") & "") - Val(.Item("recgenmtd") & "") - Val(.Item("cashsalemtd") & "") - Val(.Item("customertotal") & "") - Val(.Item("fwddated") & "")
 
             End With
 
