@@ -88,13 +88,13 @@ Partial Public Class GenerateXLReport
             ' The literal "01" in the format moves the date to day 1 of PbsDate's month, e.g. a
             ' PbsDate on the 17th gives the 1st.
             estartdate = CDate(Format(dtInfo.Rows(0)("PbsDate"), "01/MMM/yyyy"))
-            startdateStr = estartdate.ToString("dd/MMM/yyyy")
+            startdateStr = estartdate.ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
             edate = CDate(dtInfo.Rows(0)("PbsDate")) 'get the value of the PBS date
             ' The end is rebuilt from the start, not from PbsDate: one month on, minus one day, is
             ' the month's last day, e.g. the 28th or 29th in February.
             edate = DateAdd(DateInterval.Month, 1, estartdate)
             edate = DateAdd(DateInterval.Day, -1, edate)
-            enddateStr = edate.ToString("dd/MMM/yyyy")
+            enddateStr = edate.ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
 
 
             ' Only GI and SP rows are fetched, and only those dated or due on or after the period
@@ -140,7 +140,7 @@ Partial Public Class GenerateXLReport
                 ' table side.
                 If Not summaryOnly Then
                     If xTrim(dtTrans.Rows(i)("billto")) > "" Then
-                        suppcode = Trim(dtTrans.Rows(i)("billto") & "")
+                        suppcode = RTrim(dtTrans.Rows(i)("billto") & "")
                     Else
                         suppcode = Convert.ToChar(31)
                     End If
@@ -155,7 +155,7 @@ Partial Public Class GenerateXLReport
                 ' single space.
                 If Asc(suppcode) < 31 Or Asc(suppcode) = 32 Then suppcode = " "
 
-                If suppcode > Convert.ToChar(30) Then
+                If AscW(suppcode) > 30 Then
 
                     If Not summaryOnly Then
                         drS = dtSupplier.Rows.Find(suppcode)
