@@ -121,7 +121,7 @@ Partial Public Class GenerateXLReport
                 TransitDT = NetObj.GetPBSData(TransitCriteria, "Info", dbLocation, "", 0, False, "", "", False, "").Tables(0)
             Else
                 'nope. get it from server
-                Result = "f=getpbsdatadx&sqlTransit=" & TransitCriteria & "&lcn=" & dbLocation & "&db=pbs.mdb&maxrec=0&typData=True&serverIP=&pagefield=&ownerlock=False" 'new server funtion inside NetObj like GetPBSData clsnetwork has GetPBSdataX
+                Result = "f=getpbsdatadx&sql=" & TransitCriteria & "&lcn=" & dbLocation & "&db=pbs.mdb&maxrec=0&typData=True&serverIP=&pagefield=&ownerlock=False" 'new server funtion inside NetObj like GetPBSData clsnetwork has GetPBSdataX
                 TransitDT = NetObj.GetServerData(serverIP, Result).Tables(0)
             End If
 
@@ -263,10 +263,10 @@ Partial Public Class GenerateXLReport
                     end if
 
                     ' Consecutive rows of the same part add up TotalROQty and TotalMOQ. A new part
-                    ' closes the previous part's totals, and the last row always takes the closing
-                    ' branch. Example: part A rows with reorders 5 and -10 total -5, so A is
+                    ' closes the previous part's totals, and the last part is closed after the
+                    ' loop. Example: part A rows with reorders 5 and -10 total -5, so A is
                     ' marked when positive-only is on.
-                    If (.Item("productpart") = TempPart Or I = 0) And I < dtProduct.Rows.Count - 1 Then
+                    If (.Item("productpart") = TempPart Or I = 0) Then
                         TotalROQty = TotalROQty + suggestedReOrderQty
                         TotalMOQ = TotalMOQ + (factoredAveWeeks * fixMOQFactor)
 
@@ -279,11 +279,11 @@ Partial Public Class GenerateXLReport
                             MsgList.Add(TempPart)
                         End If
 
-                        ' Adds the closed part's total reorder times the ProductVolume read from
-                        ' the current row, and only when both are positive.
-                        If Val("" & .Item("ProductVolume")) > 0 Then
+                        ' Adds the closed part's total reorder times that part's ProductVolume,
+                        ' and only when both are positive.
+                        If tempVolume > 0 Then
                             If TotalROQty > 0 Then
-                                TotalCalcVolume = TotalCalcVolume + (TotalROQty * Val("" & .Item("ProductVolume")))
+                                TotalCalcVolume = TotalCalcVolume + (TotalROQty * tempVolume)
                             End If
                         End If
                         'INIT everything now!
@@ -302,6 +302,15 @@ Partial Public Class GenerateXLReport
                     tempVolume = Val("" & .Item("ProductVolume"))
                 End With
             Next
+            'close the last part
+            If TotalROQty < 1 And posOnly = True Then
+                MsgList.Add(TempPart)
+            End If
+            If tempVolume > 0 Then
+                If TotalROQty > 0 Then
+                    TotalCalcVolume = TotalCalcVolume + (TotalROQty * tempVolume)
+                End If
+            End If
             ' A marked part's rows can sit anywhere in the table, so every row of that part is
             ' blanked. The filter "productpart > ' '" then keeps only non-blank parts, and ToTable
             ' returns a new table rather than the one passed in.
