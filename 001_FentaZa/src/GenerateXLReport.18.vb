@@ -107,7 +107,7 @@ Partial Public Class GenerateXLReport
             If serverIP = "" Then
                 dtTransit = NetObj.GetPBSData(SQLTransit, "Info", dbLocation, "", 0, False, "", "", False, "").Tables(0)
             Else
-                Dim SQL1 As String = "f=getpbsdatadx&sqlTransit=" & SQLTransit
+                Dim SQL1 As String = "f=getpbsdatadx&sql=" & SQLTransit
                 SQL1 += "&lcn=" & dbLocation & "&db=pbs.mdb&maxrec=0&typData=True&serverIP=&pagefield=&ownerlock=False"
                 dtTransit = NetObj.GetServerData(serverIP, SQL1).Tables(0)
             End If
