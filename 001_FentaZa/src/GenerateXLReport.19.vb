@@ -140,7 +140,7 @@ Partial Public Class GenerateXLReport
                         ii = (j + (i - colCounter))
 
                         dtProduct.Rows(ii).Item("prod_tax") = UCase(Trim(dt.Rows(j).Item("Taxcode") & ""))
-                        Dim customerPrice As Double = Val(dt.Rows(j).Item("CustomerPrice"))
+                        Dim customerPrice As Double = Val(dt.Rows(j).Item("CustomerPrice") & "")
 
                         ' Only positive prices on tax code G are converted. If stored prices
                         ' include GST the tax is removed, e.g. 110 / 1.1 = 100.00; otherwise it is
