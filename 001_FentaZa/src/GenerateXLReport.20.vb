@@ -102,7 +102,7 @@ Partial Public Class GenerateXLReport
             DistributeArea = False
             If dtProduct.Columns.Contains("prodcsgnarea") Then DistributeArea = True
 
-            For rowCount = 1 To dtProduct.Rows.Count - 1
+            For rowCount = dtProduct.Rows.Count - 1 To 1 Step -1
                 If tmpgrpByFld = "" Then
                     If DistributeArea = False Then
                         If dtProduct.Rows(rowCount).Item(0) = dtProduct.Rows(rowCount - 1).Item(0) Then
@@ -732,7 +732,7 @@ Partial Public Class GenerateXLReport
                 Dim custOrdQty, bkOrdQty, suppOrdQty, inStkQty, suggOrdQty As Double
                 For rowCount = 0 To dtProduct.Rows.Count - 1
                     rowReorder = dtProduct.Rows(rowCount)
-                    If WksSuggOrdName > "" And maxPartWeeks > 0 Then
+                    If maxPartWeeks > 0 And uTotalName > "" Then
                         custOrdQty = 0
                         suppOrdQty = 0
                         bkOrdQty = 0
@@ -760,7 +760,7 @@ Partial Public Class GenerateXLReport
                         If WksFactorName > "" And maxPartWeeks > 0 Then rowReorder.Item(WksFactorName) = Val(rowReorder.Item(uTotalName)) / maxPartWeeks / 4.33 * ReOrderWeeks
                         If WksCoverName > "" And maxPartWeeks > 0 Then rowReorder.Item(WksCoverName) = Val(rowReorder.Item(uTotalName)) / maxPartWeeks / 4.33
                         suggOrdQty = Val(rowReorder.Item(uTotalName)) / maxPartWeeks / 4.33 * ReOrderWeeks + custOrdQty + bkOrdQty - suppOrdQty - inStkQty
-                        rowReorder.Item(SuggOrdName) = suggOrdQty
+                        If SuggOrdName > "" Then rowReorder.Item(SuggOrdName) = suggOrdQty
                     End If
                 Next
                 If chkPosQtys And SuggOrdName > "" Then
