@@ -30,7 +30,7 @@ Partial Public Class GenerateXLReport
                     grp2 = grpByFld
                 End If
                 If grpByFld2 > "" Then
-                    grp3 = grpByFld2
+                    If grp2 = "" Then grp2 = grpByFld2 Else grp3 = grpByFld2
                 End If
             End If
 
