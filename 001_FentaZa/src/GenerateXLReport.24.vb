@@ -185,9 +185,10 @@ Partial Public Class GenerateXLReport
         dv1.RowFilter = ""
         For icnt As Integer = 0 To ds1.Tables.Item(0).Rows.Count - 1
             dr1 = ds1.Tables(0).Rows(icnt)
-            ' Initial is InStkQty plus IE and BT minus GI, BF and ST within the range; for
+            ' Initial is InStkQty with the later movements applied as for Final, plus IE and BT
+            ' minus GI, BF and ST within the range; with no later movements, for
             ' InStkQty 10, IE 3, GI 2, BT 1, BF 0 and ST 4 it is 10+3-2+1-0-4 = 8.
-            dr1.Item("Initial") = xVal(dr1.Item("InStkQty"))
+            dr1.Item("Initial") = xVal(dr1.Item("InStkQty")) + xVal(dr1.Item("FWDIE")) - xVal(dr1.Item("FWDGI")) + xVal(dr1.Item("FWDBT")) - xVal(dr1.Item("FWDBF")) - xVal(dr1.Item("FWDST"))
             dr1.Item("Initial") = xVal(dr1.Item("Initial")) + xVal(dr1.Item("IE"))
             dr1.Item("Initial") = xVal(dr1.Item("Initial")) - xVal(dr1.Item("GI"))
             dr1.Item("Initial") = xVal(dr1.Item("Initial")) + xVal(dr1.Item("BT"))
