@@ -277,7 +277,7 @@ Partial Public Class GenerateXLReport
 
             Next
 
-            xRow.Item("GP") = Val(xRow.Item("TotalProfit") & "") / Val(xRow.Item("TotalSales") & "") * 100
+            xRow.Item("GP") = If(Val(xRow.Item("TotalSales") & "") <> 0, Val(xRow.Item("TotalProfit") & "") / Val(xRow.Item("TotalSales") & "") * 100, 0)
             dsIn.Tables(0).Rows.Add(xRow)
 
         End If
@@ -302,7 +302,7 @@ Partial Public Class GenerateXLReport
 
             Next
 
-            xRow.Item("GP") = Val(xRow.Item("TotalProfit") & "") / Val(xRow.Item("TotalSales") & "") * 100
+            xRow.Item("GP") = If(Val(xRow.Item("TotalSales") & "") <> 0, Val(xRow.Item("TotalProfit") & "") / Val(xRow.Item("TotalSales") & "") * 100, 0)
             dsQ.Tables(0).Rows.Add(xRow)
 
         End If
@@ -366,7 +366,7 @@ Partial Public Class GenerateXLReport
         End If
 
         'first recordset
-        title = "SELECT Part, Desc, sum(Supp) as Qty, FromArea, ToArea, FromArea &' : '& ToArea as AreaGrp "
+        title = "SELECT Part, [Desc], sum(Supp) as Qty, FromArea, ToArea, FromArea &' : '& ToArea as AreaGrp "
         title = title & "FROM stktrans where id like 'BT*' and (duedate >=#" & sdate & "# and duedate <= #" & edate & "#) "
         title = title & " and status = 'F' "
         If activeOnly = True Then title = title & " and mid(fromarea, 1, 2) <> mid(toarea, 1, 2) "
