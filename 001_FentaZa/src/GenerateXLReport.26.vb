@@ -52,7 +52,7 @@ Partial Public Class GenerateXLReport
                 If InStr(xVersion, "@") > 0 Then
                     xServerIP = xVersion.Split("@")(0)
                     Me.validationKey = xVersion.Split("@")(1)
-                    Me.validationPinCode = xVersion.Split("@")(2)
+                    If xVersion.Split("@").Length > 2 Then Me.validationPinCode = xVersion.Split("@")(2)
                 End If
             End If
 
@@ -96,7 +96,7 @@ Partial Public Class GenerateXLReport
                 Dim clientDetails As DataTable = Nothing
 
                 If xServerIP = "" Then
-                    clientDetails = NetObj.GetPBSData(xSQL, "userlist", xLCN1, "", 0, False, "", "", False, "").Tables(0)
+                    clientDetails = NetObj.GetPBSData(xSQL, "userlist", xLCN1, "pbs.mdb", 0, False, "", "", False, "").Tables(0)
                 Else
                     Dim xstr As String = "f=getpbsdatadx&sql=" & xSQL & "&lcn=" & xLCN1 & "&db=pbs.mdb&maxrec=0&typData=true&serverIP=&pagefield=&ownerlock=false"
                     clientDetails = NetObj.GetServerData(xServerIP, xstr).Tables(0)
@@ -166,7 +166,7 @@ Partial Public Class GenerateXLReport
                         xHeading = xHeading.Replace("cbo", "").Replace("txt", "").Replace("chk", "").Replace("rad", "")
 
                         If xHeading > vbNullString Then
-                            If i = 0 Then xDT.Columns.Add(xHeading, GetType(System.String))
+                            If Not xDT.Columns.Contains(xHeading) Then xDT.Columns.Add(xHeading, GetType(System.String))
                             row(xHeading) = xText(1).Replace("true", "Yes").Replace("false", "No")
                         End If
 
@@ -205,13 +205,6 @@ Partial Public Class GenerateXLReport
 
                 If rptTable.Rows.Count = 0 Then Throw New Exception("Cannot find all information to generate report...")
 
-                If xServerIP = "" Then
-                    NetObj.UpdateSQL("Delete * from PeachRpt.Store", "./reports", "peachrpt.mdb", "", False, "")
-                Else
-                    Dim xstr As String = "f=updatesql&sql=Delete * from PeachRpt.Store&lcn=./reports&db=peachrpt.mdb"
-                    Dim dummy As String = NetObj.GetServerDataDX(xServerIP, xstr)
-                End If
-
                 'generate rows into grid
                 Args.Data = ""
                 Args.DataFunction = "Creating Report Rows..."
@@ -243,7 +236,7 @@ Partial Public Class GenerateXLReport
                 Dim clientDetails As DataTable = Nothing
 
                 If xServerIP = "" Then
-                    clientDetails = NetObj.GetPBSData(xSQL, "userlist", xLCN, "", 0, False, "", "", False, "").Tables(0)
+                    clientDetails = NetObj.GetPBSData(xSQL, "userlist", xLCN, "pbs.mdb", 0, False, "", "", False, "").Tables(0)
                 Else
                     Dim xstr As String = "f=getpbsdatadx&sql=" & xSQL & "&lcn=" & xLCN & "&db=pbs.mdb&maxrec=0&typData=true&serverIP=&pagefield=&ownerlock=false"
                     clientDetails = NetObj.GetServerData(xServerIP, xstr).Tables(0)
@@ -271,6 +264,15 @@ Partial Public Class GenerateXLReport
                 xPBSDate = xTrim(xSD.Tables(0).Rows(0)("pbsdate")) 'setup.data
                 xReportFooter = "" 'as at
                 x = exportDStoXLS(xReportDS.Tables(0), xType, xPBSName, xPBSDate, xReportFooter, 2)
+
+                If Mid(x.xResult, 1, 1) <> "!" Then
+                    If xServerIP = "" Then
+                        NetObj.UpdateSQL("Delete * from PeachRpt.Store", "./reports", "peachrpt.mdb", "", False, "")
+                    Else
+                        Dim xstr As String = "f=updatesql&sql=Delete * from PeachRpt.Store&lcn=./reports&db=peachrpt.mdb"
+                        Dim dummy As String = NetObj.GetServerDataDX(xServerIP, xstr)
+                    End If
+                End If
 
             End If
 
