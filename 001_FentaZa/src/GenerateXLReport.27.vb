@@ -190,15 +190,15 @@ Partial Public Class GenerateXLReport
                                     ec.Style.HorizontalAlignment = HorizontalAlignmentStyle.Right
                                 End If
                             Else
-                                If Not CompRightAlignList.Contains(xColTot) And xColTot > 0 Then
-                                    CompRightAlignList.Add(xColTot)
+                                If Not CompRightAlignList.Contains(dtCols) And dtCols > 0 Then
+                                    CompRightAlignList.Add(dtCols)
                                 End If
                             End If
                             If dtData.Columns(xColTot).ExtendedProperties.Item("ExcelFormat") > "" Then
                                 ' A column-specific ExcelFormat rounds through text and back to a
                                 ' number. For example, 3.14159 with "0.00" gives "3.14" and is
                                 ' written as 3.14.
-                                ec.Value = Val(Format(Val(dtData.Rows(xRow)(xColTot) & ""), CStr(dtData.Columns(xColTot).ExtendedProperties.Item("ExcelFormat"))))
+                                ec.Value = ParseFormattedNumber(Format(Val(Convert.ToString(dtData.Rows(xRow)(xColTot), System.Globalization.CultureInfo.InvariantCulture)), CStr(dtData.Columns(xColTot).ExtendedProperties.Item("ExcelFormat"))))
                             Else
                                 ' Columns whose name contains "qty" are rounded to whole numbers:
                                 ' 3.6 becomes "4", and 0 becomes "", which Val turns into 0. All
@@ -207,8 +207,8 @@ Partial Public Class GenerateXLReport
                                 ' format.
                                 If InStr(LCase(dtData.Columns(xColTot).ColumnName), "qty") = 0 Then
                                     ec.Value = Convert.ToDecimal(Format(Val(dtData.Rows(xRow)(xColTot) & ""), "#.#0"))
-                                    If Not CompFloatList.Contains(xColTot) Then
-                                        CompFloatList.Add(xColTot)  'List of columns that should be Decimals
+                                    If Not CompFloatList.Contains(dtCols) Then
+                                        CompFloatList.Add(dtCols)  'List of columns that should be Decimals
                                     End If
                                 Else
                                     ec.Value = Val(Format(Val(dtData.Rows(xRow)(xColTot) & ""), "#"))
@@ -232,11 +232,9 @@ Partial Public Class GenerateXLReport
             ' the title and header styling spans the table's width.
             For xTitleRow As Integer = 0 To xTitleRows
                 intColStart = 4
-                For xTitleCol As Integer = 1 To dtData.Columns.Count - 1
-                    If UCase(dtData.Columns(xTitleCol).ColumnName) <> "XLSDEF" Then
-                        ws.Cells(xTitleRow, xTitleCol).Style.FillPattern = ws.Cells(xTitleRow, 0).Style.FillPattern
-                        ws.Cells(xTitleRow, xTitleCol).Style.Font = ws.Cells(xTitleRow, 0).Style.Font
-                    End If
+                For xTitleCol As Integer = 1 To dtData.Columns.Count - 2 'sheet columns: the table's less XLSDEF
+                    ws.Cells(xTitleRow, xTitleCol).Style.FillPattern = ws.Cells(xTitleRow, 0).Style.FillPattern
+                    ws.Cells(xTitleRow, xTitleCol).Style.Font = ws.Cells(xTitleRow, 0).Style.Font
                 Next
             Next
 
@@ -292,11 +290,12 @@ Partial Public Class GenerateXLReport
             ' 15000, and the first column is capped at 6500. All values are in GemBox column-width
             ' units.
             For dtCols = 0 To intTotCols - 1
-                If dtData.Columns(dtCols).ExtendedProperties.Item("ExcelWidth") > "" Then
-                    ws.Columns(dtCols).Width = Val(dtData.Columns(dtCols).ExtendedProperties.Item("ExcelWidth"))
+                dtDbCols = dtCols + If(dtCols >= dtData.Columns.IndexOf("XLSDEF"), 1, 0)
+                If dtData.Columns(dtDbCols).ExtendedProperties.Item("ExcelWidth") > "" Then
+                    ws.Columns(dtCols).Width = Val(dtData.Columns(dtDbCols).ExtendedProperties.Item("ExcelWidth"))
                 Else
                     ws.Columns(dtCols).AutoFit(1, ws.Rows(1), ws.Rows(ws.Rows.Count - 1))
-                    sCateg = LCase(dtData.Columns(dtCols).ColumnName)
+                    sCateg = LCase(dtData.Columns(dtDbCols).ColumnName)
                     If sCateg = "name" Or InStr(sCateg, "desc") > 0 Then
                         If ws.Columns(dtCols).Width > 10000 Then ws.Columns(dtCols).Width = 10000
                     End If
@@ -399,6 +398,12 @@ Partial Public Class GenerateXLReport
 
         Return xStr
 
+    End Function
+
+    Private Function ParseFormattedNumber(ByVal s As String) As Double
+        Dim d As Double
+        If Not Double.TryParse(s, System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.CurrentCulture, d) Then Return Val(s)
+        Return d
     End Function
 
 
