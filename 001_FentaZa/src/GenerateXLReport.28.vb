@@ -44,13 +44,13 @@ Partial Public Class GenerateXLReport
         If InStr(LCase(orgSQL), " where ") > 0 Then
             sqlFromTop = Mid(orgSQL, InStr(LCase(orgSQL), " where "), orgSQL.Length)
         End If
-        ' GROUP BY and ORDER BY are looked for only inside the WHERE section, so without a WHERE
-        ' they stay in sqlTop.
-        If InStr(LCase(sqlFromTop), " group by ") > 0 Then
-            sqlGroupBy = Mid(sqlFromTop, InStr(LCase(sqlFromTop), " group by "), sqlFromTop.Length)
+        ' GROUP BY and ORDER BY are looked for inside the FROM section, so they are found with or
+        ' without a WHERE.
+        If InStr(LCase(sqlTop), " group by ") > 0 Then
+            sqlGroupBy = Mid(sqlTop, InStr(LCase(sqlTop), " group by "), sqlTop.Length)
         End If
-        If InStr(LCase(sqlFromTop), " order by ") > 0 Then
-            sqlOrderBy = Mid(sqlFromTop, InStr(LCase(sqlFromTop), " order by "), sqlFromTop.Length)
+        If InStr(LCase(sqlTop), " order by ") > 0 Then
+            sqlOrderBy = Mid(sqlTop, InStr(LCase(sqlTop), " order by "), sqlTop.Length)
         End If
         ' ORDER BY follows GROUP BY, so it is removed from the GROUP BY text before that text is
         ' used for stripping.
