@@ -118,7 +118,7 @@ Partial Public Class GenerateXLReport
                 Srch2 = Mid(SrchSQL, SrchPos, 100)
                 Suz = InStr(Srch2, ")", CompareMethod.Text)
                 Area = Mid(SrchSQL, SrchPos, Suz)
-                Area = Area.Replace("prodcsgn.", "csgngrph.")
+                Area = Replace(Area, "prodcsgn.", "grph.", , , CompareMethod.Text)
             End If
 
             'Get/Add Sales 6 Month Prior
@@ -132,7 +132,7 @@ Partial Public Class GenerateXLReport
 
             strSql = "select part, year, month, salesqty, salesval "
             If Area > "" Then
-                strSql &= "from csgnGrph as grph where area = '" & Area & "' and "
+                strSql &= "from csgnGrph as grph where " & Area & " and "
             Else
                 strSql &= "from prodGrph as grph where "
             End If
@@ -209,7 +209,7 @@ Partial Public Class GenerateXLReport
             sw.Start()
             strSql = "select invno, part, transitqty, price from pbo.stktrans where "
             If Area > "" Then
-                strSql &= " fromarea = '" & Area & "' and "
+                strSql &= " " & Replace(Area, "grph.area", "fromarea", , , CompareMethod.Text) & " and "
             End If
             strSql &= " id like 'SO*' and invno is not null"
             strSql &= " order by id, shipdate"
@@ -266,7 +266,7 @@ Partial Public Class GenerateXLReport
             dtProdN.PrimaryKey = Nothing
             dtProdN.Columns("ProductPart").AllowDBNull = True
 
-            runDate = CDate("01/" & Month(runDate) & "/" & Year(runDate))
+            runDate = DateSerial(Year(runDate), Month(runDate), 1)
             runDate = DateAdd(DateInterval.Month, 1, runDate)
             runDate = DateAdd(DateInterval.Day, -1, runDate)
 
@@ -285,7 +285,9 @@ Partial Public Class GenerateXLReport
                     itmRow("ProductPart") = ""
                 End If
 
-                itmRow("HLM") = Val(itmRow("formula_closingstockqty") & "") / Val(itmRow("Average Sales Qty") & "")
+                If Val(itmRow("Average Sales Qty") & "") <> 0 Then
+                    itmRow("HLM") = Val(itmRow("formula_closingstockqty") & "") / Val(itmRow("Average Sales Qty") & "")
+                End If
 
                 If IsDate(itmRow("productlpurdate")) Then
                     itmRow("Month LI") = CInt(DateDiff(DateInterval.Day, CDate(itmRow("productlpurdate")), runDate) / 30)
@@ -297,7 +299,9 @@ Partial Public Class GenerateXLReport
 
                 itmRow("SOH II Qty") = Val(itmRow("formula_closingstockqty") & "") + Val(itmRow("Total On Shipment Qty") & "")
                 itmRow("SOH II Value") = Val(itmRow("formula_closingstockvalue") & "") + Val(itmRow("Total On Shipment Value") & "")
-                itmRow("HLM II") = Val(itmRow("SOH II Qty") & "") / Val(itmRow("Average Sales Qty") & "")
+                If Val(itmRow("Average Sales Qty") & "") <> 0 Then
+                    itmRow("HLM II") = Val(itmRow("SOH II Qty") & "") / Val(itmRow("Average Sales Qty") & "")
+                End If
 
             Next r
 
