@@ -26,7 +26,7 @@ Partial Public Class GenerateXLReport
                 If InStr(key, "@") > 0 Then
                     serverIP = key.Split("@")(0)
                     validationKey = key.Split("@")(1)
-                    validationPinCode = key.Split("@")(2)
+                    If key.Split("@").Length > 2 Then validationPinCode = key.Split("@")(2)
                 End If
             End If
             If validationKey = "" Or (validationPinCode = "" And (Not bypassKeyValidation)) Then Throw New ArgumentException("Validation not provided")
@@ -63,7 +63,7 @@ Partial Public Class GenerateXLReport
             Dim loc As String = "Select value from userlist where field = 'option_reportpincode'"
             Dim dtWARNING As DataTable = Nothing
             If serverIP = "" Then
-                dtWARNING = GetPBSData(loc, "userlist", dbLoc, "", 0, False, "", "", False, "").Tables(0)
+                dtWARNING = GetPBSData(loc, "userlist", dbLoc & "\pbs.mdb", "", 0, False, "", "", False, "").Tables(0)
             Else
                 dtWARNING = (NetObj.GetServerData(serverIP, "f=getpbsdatadx&sql=" & fnWeb(loc) & "&lcn=" & dbLoc & "&db=pbs.mdb&maxrec=0&typData=true&serverIP=&pagefield=&ownerlock=false")).Tables(0)
             End If
@@ -149,7 +149,7 @@ Partial Public Class GenerateXLReport
                 cell = ws.Cells(rowNum, col)
 
                 cell.Style.WrapText = True
-                cell.Row.SetHeight(10, LengthUnit.Centimeter)
+                cell.Row.SetHeight(10, LengthUnit.Millimeter)
                 cell.Style.VerticalAlignment = VerticalAlignmentStyle.Center
                 cell.Style.FillPattern.SetSolid(System.Drawing.ColorTranslator.FromHtml("#4c68a2"))
                 cell.Style.Font.Color = Color.White
@@ -171,7 +171,7 @@ Partial Public Class GenerateXLReport
                 For col = 0 To dataTable.Columns.Count - 1
                     cell = ws.Cells(rowNum + row + 1, col)
                     cell.Style.WrapText = False
-                    cell.Row.SetHeight(7, LengthUnit.Centimeter)
+                    cell.Row.SetHeight(7, LengthUnit.Millimeter)
                     cell.Style.VerticalAlignment = VerticalAlignmentStyle.Center
                     cell.Style.Font.Color = Color.Black
                     If ShowCellBorders Then
