@@ -227,15 +227,15 @@ Partial Public Class GenerateXLReport
                     jstr += " left join custprce on customer.custcode = custprce.custcode)"
                     sjt += "("
                     ' The product, group and subgroup joins under custprce are only added when
-                    ' those entries are also listed. The group test looks for the spelling without
-                    ' brackets.
+                    ' those entries are also listed. The group test accepts the spelling with or
+                    ' without brackets.
                     If ar.Contains("product") Then
                         If InStr(jstr, "left join product on custprce.part = product.part)") = 0 Then
                             jstr += " left join product on custprce.part = product.part)"
                             sjt += "("
                         End If
                     End If
-                    If ar.Contains("group") Then
+                    If ar.Contains("group") Or ar.Contains("[group]") Then
                         If InStr(jstr, "left join [group] on custprce.[group] = [group].code)") = 0 Then
                             jstr += " left join [group] on custprce.[group] = [group].code)"
                             sjt += "("
@@ -269,12 +269,14 @@ Partial Public Class GenerateXLReport
                     ' This choice depends on list order: if a pbstrans entry came earlier,
                     ' stktrans hangs off pbstrans.id; otherwise it is linked directly to the
                     ' customer by reference.
-                    If InStr(jstr, "left join pbstrans") > 0 Then
-                        jstr += " left join stktrans on pbstrans.id = stktrans.id)"
-                    Else
-                        jstr += " left join stktrans on stktrans.reference = customer.custcode)"
+                    If InStr(jstr, "left join stktrans on") = 0 Then
+                        If InStr(jstr, "left join pbstrans") > 0 Then
+                            jstr += " left join stktrans on pbstrans.id = stktrans.id)"
+                        Else
+                            jstr += " left join stktrans on stktrans.reference = customer.custcode)"
+                        End If
+                        sjt += "("
                     End If
-                    sjt += "("
                 ElseIf place = "pbo-stktrans" Then
                     ' When both archive entries are listed, the header and lines are joined as a
                     ' pair, each guarded by InStr, whichever of the two entries is reached first.
@@ -322,9 +324,9 @@ Partial Public Class GenerateXLReport
                         End If
                     End If
                     ' The top of the function strips stktrans whenever pbo-stktrans is listed, so
-                    ' this product join and the supplier join after it only follow the regular
-                    ' stktrans table.
-                    If ar.Contains("stktrans") = True Then
+                    ' this product join follows either table; the archive table keeps the stktrans
+                    ' name in its ON clauses.
+                    If ar.Contains("stktrans") = True Or ar.Contains("pbo-stktrans") = True Then
                         jstr += " left join product on stktrans.part = product.part)"
                         sjt += "("
                     End If
@@ -518,7 +520,7 @@ Partial Public Class GenerateXLReport
                 ElseIf place = "salesman" Then
                     jstr += " left join salesman on pbstrans.salesman = salesman.code) "
                     sjt += "("
-                ElseIf place = "area" Then
+                ElseIf place = "area" Or place = "areas" Then
                     ' The area entry needs customer first. It reuses the custcode join text so
                     ' that it will not add a second copy of that form.
                     If InStr(jstr, "left join customer on pbstrans.custcode = customer.custcode)") = 0 Then
