@@ -144,7 +144,7 @@ Partial Public Class GenerateXLReport
 
                 ' With three fields the second is divided by the third.
                 If cnt = 3 Then
-                    If val(0) <> 0 And val(1) <> 0 Then
+                    If val(0) <> 0 And val(1) <> 0 And val(2) <> 0 Then
                         f1 = val(1) / val(2)
                     End If
 
