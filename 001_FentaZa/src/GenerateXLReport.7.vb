@@ -88,7 +88,7 @@ Partial Public Class GenerateXLReport
                             dr("productfwdgival") = Val(dr("productfwdgival") & "") + Val(rs.Rows(i)("nett") & "") ' fwdgi will be nett if sold for zero.
                         End If
 
-                        If pm = "" Then ' no area-by stock filtering..
+                        If pm > "" Then ' area-by stock filtering..
                             If rs.Rows(i)("Trntype") = "BT" And xTrim(rs.Rows(i)("Status")) = "F" Then ' in  POS stock adjusts only
                                 If UCase(rs.Rows(i)("FromArea") & "") = UCase(pm) Then
                                     dr("productfwdgiqty") = Val(dr("productfwdgiqty") & "") - Val(rs.Rows(i)("supp") & "")
