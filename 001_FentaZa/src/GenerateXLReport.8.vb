@@ -369,21 +369,21 @@ Partial Public Class GenerateXLReport
                                     If quantityOnlyReport = True Then
                                         ' Suspended and unsuspended GI rows go to separate
                                         ' columns, so the variance can add them as two terms.
-                                        If dtStkTrans.Rows(p).Item("suspended") = False Then
+                                        If Not xTrue(dtStkTrans.Rows(p).Item("suspended")) Then
                                             row("gigenqty") = Val(row("gigenqty") & "") + Val(dtStkTrans.Rows(p).Item("supp") & "")
                                         End If
-                                        If dtStkTrans.Rows(p).Item("suspended") = True Then
+                                        If xTrue(dtStkTrans.Rows(p).Item("suspended")) Then
                                             row("gisuspendedqty") = Val(row("gisuspendedqty") & "") + Val(dtStkTrans.Rows(p).Item("supp") & "")
                                         End If
 
                                     Else
-                                        If dtStkTrans.Rows(p).Item("suspended") = False Then
+                                        If Not xTrue(dtStkTrans.Rows(p).Item("suspended")) Then
                                             row("gigenval") = Val(row("gigenval") & "") + Val(dtStkTrans.Rows(p).Item("nett") & "")
                                             ' The value running total is rounded to 2 decimals
                                             ' after every addition. gisuspendedval is not rounded.
                                             row("gigenval") = Math.Round(Val(row("gigenval") & ""), 2)
                                         End If
-                                        If dtStkTrans.Rows(p).Item("suspended") = True Then
+                                        If xTrue(dtStkTrans.Rows(p).Item("suspended")) Then
                                             row("gisuspendedval") = Val(row("gisuspendedval") & "") + Val(dtStkTrans.Rows(p).Item("nett") & "")
                                         End If
 
@@ -407,7 +407,7 @@ Partial Public Class GenerateXLReport
                                 ' The dated, prior and forward GI buckets skip suspended rows,
                                 ' unlike the gen buckets above.
                                 If dtStkTrans.Rows(p).Item("DueDate") >= proddate And dtStkTrans.Rows(p).Item("DueDate") <= newdate Then
-                                    If dtStkTrans.Rows(p).Item("suspended") = False Then
+                                    If Not xTrue(dtStkTrans.Rows(p).Item("suspended")) Then
                                         If quantityOnlyReport = True Then
                                             row("gidatedqty") = Val(row("gidatedqty") & "") + Val(dtStkTrans.Rows(p).Item("supp") & "")
                                         Else
@@ -417,7 +417,7 @@ Partial Public Class GenerateXLReport
                                     End If
                                 End If
                                 If dtStkTrans.Rows(p).Item("DueDate") < proddate Then
-                                    If dtStkTrans.Rows(p).Item("suspended") = False Then
+                                    If Not xTrue(dtStkTrans.Rows(p).Item("suspended")) Then
                                         If quantityOnlyReport = True Then
                                             row("gipriorqty") = Val(row("gipriorqty") & "") + Val(dtStkTrans.Rows(p).Item("supp") & "")
                                         Else
@@ -427,7 +427,7 @@ Partial Public Class GenerateXLReport
                                     End If
                                 End If
                                 If dtStkTrans.Rows(p).Item("DueDate") >= proddate And dtStkTrans.Rows(p).Item("DueDate") <= newdate And dtStkTrans.Rows(p).Item("UID") < baseDay Then
-                                    If dtStkTrans.Rows(p).Item("suspended") = False Then
+                                    If Not xTrue(dtStkTrans.Rows(p).Item("suspended")) Then
                                         If quantityOnlyReport = True Then
                                             row("gipriorqty") = Val(row("gipriorqty") & "") - Val(dtStkTrans.Rows(p).Item("supp") & "")
                                         Else
@@ -437,7 +437,7 @@ Partial Public Class GenerateXLReport
                                     End If
                                 End If
                                 If dtStkTrans.Rows(p).Item("DueDate") > newdate Then
-                                    If dtStkTrans.Rows(p).Item("suspended") = False Then
+                                    If Not xTrue(dtStkTrans.Rows(p).Item("suspended")) Then
                                         If quantityOnlyReport = True Then
                                             row("gifwdqty") = Val(row("gifwdqty") & "") + Val(dtStkTrans.Rows(p).Item("supp") & "")
                                         Else

@@ -92,16 +92,16 @@ Partial Public Class GenerateXLReport
                     ' tscogsns when ZeroStock is set. Val of x & "" turns a null into 0.
                     If dtStktrans.Rows(i).Item("Trntype") = "IE" Or dtStktrans.Rows(i).Item("Trntype") = "TI" Or dtStktrans.Rows(i).Item("Trntype") = "CC" Then    'COGS
                         dtrow("tscogs") = Val(dtrow("tscogs") & "") + (Val(dtStktrans.Rows(i).Item("cost") & "") * Val(dtStktrans.Rows(i).Item("supp") & ""))
-                        If dtStktrans.Rows(i).Item("ZeroStock") = True Then dtrow("tscogsns") = Val(dtrow("tscogsns") & "") + (Val(dtStktrans.Rows(i).Item("cost") & "") * Val(dtStktrans.Rows(i).Item("supp") & ""))
+                        If Not IsDBNull(dtStktrans.Rows(i).Item("ZeroStock")) AndAlso dtStktrans.Rows(i).Item("ZeroStock") = True Then dtrow("tscogsns") = Val(dtrow("tscogsns") & "") + (Val(dtStktrans.Rows(i).Item("cost") & "") * Val(dtStktrans.Rows(i).Item("supp") & ""))
                     End If
 
                     ' A GI row's Nett goes to tsgi when not suspended, and to both glunposted and
                     ' tsgisuspended when suspended. It is added to tsgins for ZeroStock products
                     ' whatever the suspension state.
                     If dtStktrans.Rows(i).Item("Trntype") = "GI" Then
-                        If dtStktrans.Rows(i).Item("Suspended") = False Then dtrow("tsgi") = Val(dtrow("tsgi") & "") + Val(dtStktrans.Rows(i).Item("Nett") & "")
-                        If dtStktrans.Rows(i).Item("ZeroStock") = True Then dtrow("tsgins") = Val(dtrow("tsgins") & "") + Val(dtStktrans.Rows(i).Item("Nett") & "")
-                        If dtStktrans.Rows(i).Item("Suspended") = True Then
+                        If IsDBNull(dtStktrans.Rows(i).Item("Suspended")) OrElse dtStktrans.Rows(i).Item("Suspended") = False Then dtrow("tsgi") = Val(dtrow("tsgi") & "") + Val(dtStktrans.Rows(i).Item("Nett") & "")
+                        If Not IsDBNull(dtStktrans.Rows(i).Item("ZeroStock")) AndAlso dtStktrans.Rows(i).Item("ZeroStock") = True Then dtrow("tsgins") = Val(dtrow("tsgins") & "") + Val(dtStktrans.Rows(i).Item("Nett") & "")
+                        If Not IsDBNull(dtStktrans.Rows(i).Item("Suspended")) AndAlso dtStktrans.Rows(i).Item("Suspended") = True Then
                             dtrow("glunposted") = Val(dtrow("glunposted") & "") + Val(dtStktrans.Rows(i).Item("Nett") & "")
                             dtrow("tsgisuspended") = Val(dtrow("tsgisuspended") & "") + Val(dtStktrans.Rows(i).Item("Nett") & "")
                         End If
