@@ -210,9 +210,9 @@ Partial Public Class GenerateXLReport
             srchsql3 = sqlStringSection1 & ",month(pbstrans.duedate) as trnmonth,sum(" + selcol + ") as " + selcol.Replace(".", "") + mainFilters
             If InStr(LCase(srchsql3), "order by", CompareMethod.Text) > 0 Then
                 ' Adds the month to both the group by and the order by. "group by a order by
-                ' a" becomes "group by a , Month(...) order by a, Month(...)". The Replace
-                ' here is case-sensitive even though the InStr test is not.
-                srchsql3 = srchsql3.Replace("order by", ", Month(pbstrans.duedate) order by") & ", Month(pbstrans.duedate)"
+                ' a" becomes "group by a , Month(...) order by a, Month(...)". Like the InStr
+                ' test, the Replace here ignores case.
+                srchsql3 = Replace(srchsql3, "order by", ", Month(pbstrans.duedate) order by", 1, -1, CompareMethod.Text) & ", Month(pbstrans.duedate)"
             Else
                 srchsql3 &= ", Month(pbstrans.duedate)"
             End If
@@ -230,7 +230,7 @@ Partial Public Class GenerateXLReport
             ' The window is applied by textual replacement, so the dates must appear in
             ' srchsql3 exactly as extracted. srchsql3 itself stays unchanged for the
             ' previous-year query.
-            Dim ytdsql As String = srchsql3.Replace(DateString, monstartdate).Replace(enddatestring, monenddate)
+            Dim ytdsql As String = srchsql3.Replace(DateString, monstartdate).Replace(SrchSQL.Split("#")(3), monenddate)
             If serverIP = "" Then
                 ' stktrans
                 ds5 = NetObj.GetVELVATIXData(ytdsql, "stktrans", DBLocation, "velvatix.mdb", 0, False, "", "", False, "")
@@ -371,7 +371,7 @@ Partial Public Class GenerateXLReport
 
                 ' Starts again from srchsql3, which still holds the dates originally extracted
                 ' from the SQL.
-                Dim lysql As String = srchsql3.Replace(DateString, lymonstartdate).Replace(enddatestring, lymonenddate)
+                Dim lysql As String = srchsql3.Replace(DateString, lymonstartdate).Replace(SrchSQL.Split("#")(3), lymonenddate)
 
                 If serverIP = "" Then
                     ' stktrans
