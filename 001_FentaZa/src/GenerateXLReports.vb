@@ -30,6 +30,8 @@ Partial Public Class GenerateXLReport
         ' mixed-case prefix such as "Customer." stays as it is.
         cleanReportText = cleanReportText.Replace("customer.", "")
         cleanReportText = cleanReportText.Replace("product.", "")
+        cleanReportText = cleanReportText.Replace("pbo-pbstrans", "")
+        cleanReportText = cleanReportText.Replace("PBO-PBSTRANS", "")
         cleanReportText = cleanReportText.Replace("pbstrans.", "")
         cleanReportText = cleanReportText.Replace("lostsales.", "")
         cleanReportText = cleanReportText.Replace("supplier.", "")
@@ -216,8 +218,8 @@ Partial Public Class GenerateXLReport
         cleanReportText = cleanReportText.Replace("shiftno is null", "")
         ' This matches only when every earlier step has produced exactly this text, including the
         ' InStkQty casing and the ": " from "=". Any difference in spacing or in the literal
-        ' values leaves the whole clause in the caption.
-        cleanReportText = cleanReportText.Replace("InStkQty: 0 or InStkQty is null custordqty: 0 or custordqty is null bkordqty: 0 or bkordqty is null suppordqty: 0 or suppordqty is null jcordqty: 0 or jcordqty is null suppcsgnqty: 0 or suppcsgnqty is null custcsgnqty: 0 or custcsgnqty is null lsaledate is null or lsaledate<29/Dec/2018 lpurdate is null or lpurdate<29/Dec/2018 stupdated is null or stupdated<29/Dec/2018 salqtyytd: 0 or salqtyytd is null salqtyly: 0 or salqtyly is null purqtyytd: 0 or purqtyytd is null purqtyly: 0 or purqtyly is null useqtyytd: 0 or useqtyytd is null useqtyly: 0 or useqtyly is null", "")
+        ' values other than the cutoff dates leaves the whole clause in the caption.
+        cleanReportText = System.Text.RegularExpressions.Regex.Replace(cleanReportText, "InStkQty: 0 or InStkQty is null custordqty: 0 or custordqty is null bkordqty: 0 or bkordqty is null suppordqty: 0 or suppordqty is null jcordqty: 0 or jcordqty is null suppcsgnqty: 0 or suppcsgnqty is null custcsgnqty: 0 or custcsgnqty is null lsaledate is null or lsaledate<.*? lpurdate is null or lpurdate<.*? stupdated is null or stupdated<.*? salqtyytd: 0 or salqtyytd is null salqtyly: 0 or salqtyly is null purqtyytd: 0 or purqtyytd is null purqtyly: 0 or purqtyly is null useqtyytd: 0 or useqtyytd is null useqtyly: 0 or useqtyly is null", "")
 
     End Function
 
