@@ -189,7 +189,7 @@ Partial Public Class PeachReportService
                         ElseIf Trim(tlsMode) = "1.2" Then
                             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
                         Else
-                            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls
+                            ServicePointManager.SecurityProtocol = ServicePointManager.SecurityProtocol Or SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
                         End If
 
                     End If
@@ -282,6 +282,9 @@ Partial Public Class PeachReportService
 
                 Catch ex As Exception
                     rtnString = "!Error in Email:" & ex.Message
+                Finally
+                    If msg1 IsNot Nothing Then msg1.Dispose()
+                    If smtp1 IsNot Nothing Then smtp1.Dispose()
                 End Try
             Else
                 rtnString = "!Invalid Email Address"
