@@ -59,7 +59,7 @@ Partial Public Class PeachReportService
             End If
 
 
-            If InStr(rptFile, "splist.rdl") > 0 Then
+            If InStr(rptFile & ".rdl", "splist.rdl") > 0 Then
                 Dim strHSRP As String = rptExtraOptions.Split("@")(1)
                 Dim strBOrI As String = rptExtraOptions.Split("@")(2)
                 If Not CBool(strBOrI) Then
