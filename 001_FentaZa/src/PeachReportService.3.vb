@@ -526,7 +526,10 @@ Partial Public Class PeachReportService
             Dim paramsArr() As String = GenRpt.alphaX(params).Split("^"c)
             Dim strHeader As String = paramsArr(0)
             Dim strDetails As String = paramsArr(1)
-            addToEmailLogFile(strHeader & "--" & strDetails)
+            Dim logResult As String = addToEmailLogFile(strHeader & "--" & strDetails)
+            If logResult <> "" Then
+                Return "!" & logResult
+            End If
             Return "Success"
         Catch ex As Exception
             Return "!" & ex.Message
