@@ -141,7 +141,7 @@ Partial Public Class PeachReportService
                 FilterStr = " and customer.[120days] > 0 "
             End If
             If IsDate(reportTitle) Then
-                FilterStr = " and collect.collaction =#" & reportTitle & "# "
+                FilterStr = " and collect.collaction =#" & CDate(reportTitle).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture) & "# "
             End If
             If InStr(LCase(reportTitle), "custcode:", vbTextCompare) > 0 Then
                 FilterStr = " and customer.custcode = '" & LCase(reportTitle).Replace("custcode:", "").Replace("'", "''") & "' "
@@ -159,7 +159,7 @@ Partial Public Class PeachReportService
             If dbConnstr = "" Then
                 dbDS = GetPBSData(SQLStr, "customer", LCN)
             Else
-                Dim sqlData As String = "f=getpbsdatadx&sql=" & SQLStr & "&lcn=" & LCN & "&db=pbs.mdb&maxrec=&typData=true&serverIP=&pagefield=&ownerlock=false"
+                Dim sqlData As String = "f=getpbsdatadx&sql=" & SQLStr.Replace("&", "^") & "&lcn=" & LCN & "&db=pbs.mdb&maxrec=&typData=true&serverIP=&pagefield=&ownerlock=false"
                 dbDS = GetServerData(dbConnstr, sqlData)
             End If
             If dbDS.Tables.Count = 0 Then
@@ -287,7 +287,7 @@ Partial Public Class PeachReportService
             '****** convert from Base64 to Bytes
             Dim btyeArr() As Byte = Convert.FromBase64String(reportTextBase64)
             '****** Convert bytes to String
-            reportText = System.Text.ASCIIEncoding.ASCII.GetString(btyeArr)
+            reportText = System.Text.Encoding.UTF8.GetString(btyeArr)
 
             '*** get report's info/params
             Dim dlmt As String = Chr(149)
