@@ -403,7 +403,8 @@ Partial Public Class PeachReportService
                 For k As Integer = 0 To csgnArray.Count - 1
                     tCsgnArea = csgnArray(k)
                     csgnSql = "Select product.part, pc.instkqty, pc.custordqty from product inner join prodcsgn as pc on product.part = pc.part "
-                    csgnSql = csgnSql & " where (" & wcTxt & ") and pc.area = '" & tCsgnArea.Replace("'", "''") & "' "
+                    csgnSql = csgnSql & " where pc.area = '" & tCsgnArea.Replace("'", "''") & "' "
+                    If wcTxt > "" Then csgnSql = csgnSql & " and (" & wcTxt & ") "
 
                     'Loop through and balance out the prodcsgn records that have null in instk qty
                     'NETO doesn't like empty fields to flick them to zero before setting the number
@@ -546,6 +547,7 @@ Partial Public Class PeachReportService
 
                                 priceGrp = UCase(netoField.Replace("StockOnHand (", "").Replace(")", ""))
 
+                                If priceGrp = "STOCKONHAND" And Mid(wareParams, 1, 1) = "!" Then Throw New Exception(wareParams)
                                 If priceGrp = "STOCKONHAND" Then priceGrp = warehouseRef
                                 priceGrp = fnNetoWrhRef(priceGrp)
                                 updPriceGrp = True
@@ -555,9 +557,9 @@ Partial Public Class PeachReportService
 
                         ' A warehouse quantity entry is added only when the row is not flagged
                         ' DontUpdateStock; entries after the first are preceded by a comma.
-                        If updPriceGrp And Not xTrue(dRow("DontUpdateStock")) Then
+                        If updPriceGrp Then
 
-                            If priceGrp > "" Then
+                            If priceGrp > "" And updWhQty And Not xTrue(dRow("DontUpdateStock")) Then
                                 If whQty.Count > 0 Then whQty.Add(",")
                                 whQty.Add("{'WarehouseID': '" & priceGrp & "',")
                                 whQty.Add("'Quantity': '" & totalStock & "',")
@@ -565,7 +567,7 @@ Partial Public Class PeachReportService
                             End If
 
 
-                        Else
+                        ElseIf pbsField > "" Then
                             ' Non-stock fields are trimmed, cleaned with the exclude list, then
                             ' converted by NetoType. Dates are sent as "yyyy-MM-dd HH:mm:ss", and
                             ' anything IsDate rejects is sent as it is.
@@ -632,6 +634,7 @@ Partial Public Class PeachReportService
                         dataList.Add("'PriceGroups':{'PriceGroup': [" & String.Join(",", whPriceGroups) & "]}")
                     End If
 
+                    dataList(dataList.Count - 1) = dataList(dataList.Count - 1).TrimEnd(","c)
                     dataList.Add("}")
 
                     ' Pieces are joined without separators because the commas are already in the
