@@ -50,7 +50,7 @@ Partial Public Class PeachReportService
 
             If filterdateplacedFrom > "" Then
                 If IsDate(filterdateplacedFrom) Then
-                    filterdateplacedFrom = Format(CDate(filterdateplacedFrom), "yyyy-MM-dd") & " 00:00:01"
+                    filterdateplacedFrom = Format(CDate(filterdateplacedFrom), "yyyy-MM-dd") & " 00:00:00"
                     sb.Append("'DatePlacedFrom' : '" & filterdateplacedFrom & "',")
                 End If
             End If
@@ -160,7 +160,7 @@ Partial Public Class PeachReportService
             sb.Append("{")
             sb.Append("'Filter': {")
             sb.Append("'Username':[")
-            Dim emailarr() As String = emailstring.Split("|")
+            Dim emailarr() As String = emailstring.Replace("'", "\u0027").Split("|")
             sb.Append("'" & String.Join("','", emailarr) & "'")
             sb.Append("],")
             sb.Append("'OutputSelector':[")
