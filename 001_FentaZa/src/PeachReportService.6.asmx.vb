@@ -232,7 +232,7 @@ Partial Public Class PeachReportService
                 bytes = System.Text.Encoding.ASCII.GetBytes(params)
 
                 Dim Result As Byte() = wClient.UploadData(New Uri(uri), "POST", bytes)
-                responseData = System.Text.Encoding.ASCII.GetString(Result)
+                responseData = System.Text.Encoding.UTF8.GetString(Result)
 
                 rtnStr = responseData
 
@@ -401,14 +401,14 @@ Partial Public Class PeachReportService
                 stt.Append("`messages`:[")
                 For idx = 0 To recNumListEntry.Count - 1
                     If recNumListEntry(idx).Trim > "" Then
-                        If idx > 0 Then
+                        If stt.Chars(stt.Length - 1) <> "["c Then
                             stt.Append(",")
                         End If
                         stt.Append("{")
-                        stt.Append("`body`: `" & cleanSMSSpecChars(msgt) & "`,")
+                        stt.Append("`body`: `" & escapeSMSJsonText(cleanSMSSpecChars(msgt)) & "`,")
                         stt.Append("`to`: `" & recNumListEntry(idx) & "`,")
                         stt.Append("`from`: `" & cleanSMSSpecChars(msgRplyNum) & "`,")
-                        stt.Append("`custom_string`: `" & cleanSMSSpecChars(custString) & "`")
+                        stt.Append("`custom_string`: `" & escapeSMSJsonText(cleanSMSSpecChars(custString)) & "`")
                         stt.Append("}")
                     End If
                 Next
@@ -584,6 +584,10 @@ Partial Public Class PeachReportService
 
     Private Function replaceSMSSpecChars(ByVal str As String) As String
         Return str.Replace(Chr(186), "`")
+    End Function
+
+    Private Function escapeSMSJsonText(ByVal str As String) As String
+        Return System.Text.RegularExpressions.Regex.Replace(str, "\\(?!u[0-9a-fA-F]{4})", "\\").Replace("""", "\""")
     End Function
 
 #End Region
