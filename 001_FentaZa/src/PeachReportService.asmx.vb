@@ -90,7 +90,7 @@ Partial Public Class PeachReportService
                 DateFormat = rs0.GetValue(22)
                 ProcessIndicator = rs0.GetValue(23)
 
-                If bfw = True Then addToLogFile("Send Email - Step 3: " & xLog.Replace(SD, "******"))
+                If bfw = True Then addToLogFile("Send Email - Step 3: " & If(String.IsNullOrEmpty(SD), xLog, xLog.Replace(SD, "******")))
 
                 If InStr(PEmail, ",") > 0 Then
                     PEmail = PEmail.Replace(" ", "")
