@@ -37,13 +37,13 @@ Partial Public Class PeachReportService
                     Dim req As New StreamReader(Request.InputStream)
                     Dim tRequest As String = req.ReadToEnd()
                     tRequest = tRequest.Replace("+", "%2B")
-                    Dim qString As String = HttpUtility.UrlDecode(tRequest)
+                    Dim qString As String = tRequest
                     Dim dtL() As String = qString.Split("&")
                     tArray = qString.Split("&")
                     Dim p As Integer
                     For i = 0 To dtL.Length - 1
                         p = InStr(dtL(i), "=")
-                        tArray(i) = Mid(dtL(i), p + 1, Len(dtL(i)) - p)
+                        tArray(i) = HttpUtility.UrlDecode(Mid(dtL(i), p + 1, Len(dtL(i)) - p))
                     Next
                 Else
                     Dim encrypted As Boolean = False
@@ -293,11 +293,12 @@ Partial Public Class PeachReportService
                     Dim additionalparameters As New List(Of String)
                     Dim updatedparameters As String = ""
                     'first item is function name
+                    Dim webKeys() As String = If(Request.Form.AllKeys.Length > 0, Request.Form.AllKeys, Request.QueryString.AllKeys)
                     For i = 1 To tArray.Length - 1
                         If i = 1 Then
                             additionalparameters.Add(tArray(i))
-                        Else
-                            additionalparameters.Add(Request.Form.AllKeys(i) & "=" & tArray(i))
+                        ElseIf i < webKeys.Length Then
+                            additionalparameters.Add(webKeys(i) & "=" & tArray(i))
                         End If
                     Next
                     updatedparameters = String.Join("&", additionalparameters)
@@ -373,7 +374,8 @@ Partial Public Class PeachReportService
         usedoclen = xTrue(sbody.GetValue(13))
         usedocYrSort = xTrue(sbody.GetValue(14))
         usedocYrSort = xTrue(sbody.GetValue(14))
-        rCmd = sbody.GetValue(6)
+        loadeddata = sbody.GetValue(15)
+        If sbody.Length > 17 Then rCmd = sbody.GetValue(17)
         wherefilter = sbody.GetValue(16)
 
 
