@@ -330,7 +330,7 @@ Partial Public Class PeachReportService
                 attdoc = attdoc & "," & attdoc.Replace("pdf", "xls")
             End If
         End If
-        If preview Then 'preview Statement Only
+        If preview AndAlso Not IsNothing(bytes) Then 'preview Statement Only
             Try
                 Response.ClearContent()
                 Response.ClearHeaders()
