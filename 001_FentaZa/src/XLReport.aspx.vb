@@ -353,7 +353,7 @@ Public Class XLReport
                 Response.ClearHeaders()
                 If er = "!No Data to View..." Then
                     crerateEmptyReportASPX() 'before you call response.write, you usually check if the file named "reportEmpty.aspx" exists
-                    Response.ContentType = "html"
+                    Response.ContentType = "text/html"
                     Response.AddHeader("Access-Control-Allow-Origin", "*")
                     Response.Clear()
                     Response.WriteFile(".\reportEmpty.aspx")
