@@ -76,7 +76,7 @@ Partial Public Class GenerateReport
                             If InStr(c2, "product_note") > 0 Then
                                 ' A single pass of the double-space replace, so "a" CR LF "b"
                                 ' becomes "a b".
-                                tb = Trim(tb.replace(ControlChars.Lf, " ").replace(ControlChars.Cr, " ").replace("  ", " "))
+                                tb = Trim((tb & "").replace(ControlChars.Lf, " ").replace(ControlChars.Cr, " ").replace("  ", " "))
                             End If
                             dt.Rows(x)(c2) = tb
                         End If
