@@ -191,8 +191,8 @@ nextlevel:
                     End If
 
                     pt = ""
-                    If ds.Tables("pbstrans").Columns.Contains("DelName") And tty = "SO" Then
-                        pt &= d & "*" & xTrim(ds.Tables("pbstrans").Rows(0)("DelName")) & d & "|"
+                    If ds.Tables("pbstrans").Columns.Contains("DelNme") And tty = "SO" Then
+                        pt &= d & "*" & xTrim(ds.Tables("pbstrans").Rows(0)("DelNme")) & d & "|"
                     Else
                         If ds.Tables("pbstrans").Columns.Contains("Name") Then
                             pt &= d & "*" & xTrim(ds.Tables("pbstrans").Rows(0)("Name")) & d & "|"
