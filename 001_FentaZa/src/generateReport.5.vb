@@ -82,7 +82,7 @@ Partial Public Class GenerateReport
                 sql = sql.Replace(Chr(10), " ").Replace(Chr(13), " ")
                 Dim Suffix As String = ""
                 If InStr(LCase(sql), "order by") > 0 Then
-                    Suffix = Mid(sql, InStr(LCase(sql), "order by"), 100)
+                    Suffix = Mid(sql, InStr(LCase(sql), "order by"))
                     sql = sql.Replace(Suffix, "")
                 End If
 
@@ -227,7 +227,7 @@ Partial Public Class GenerateReport
                                 End If
                             Next
                             c = 0
-                            For c = 0 To dt.Rows.Count - 1
+                            Do While c < dt.Rows.Count
                                 If Trim(dt.Rows(c).Item("kitpart") & "") > "" And Trim(dt.Rows(c).Item("Part") & "") > "" Then
                                     If Not arrKit.Contains(Trim(dt.Rows(c).Item("Part") & "") & "Lne:" & Trim(dt.Rows(c).Item("Lne") & "")) Then
                                         Dim kitRow As DataRow = dt.NewRow
@@ -241,7 +241,8 @@ Partial Public Class GenerateReport
                                         arrKit.Add(Trim(dt.Rows(c).Item("Part") & "") & "Lne:" & Trim(dt.Rows(c).Item("Lne") & ""))
                                     End If
                                 End If
-                            Next
+                                c += 1
+                            Loop
                             c = 0
                             For c = 0 To dt.Rows.Count - 1
                                 If Trim(dt.Rows(c).Item("kitpart") & "") > "" Then
