@@ -415,7 +415,7 @@ Partial Public Class GenerateReport
 
                     If grp2 = "product.part" Then
                         sql = sql.Replace("'' as grp2,", "product.part as grp2,")
-                        sql = sql.Replace("'' as grp2header,", "[product].descr as grp2header,")
+                        sql = sql.Replace("'' as grp2header", "[product].descr as grp2header")
                     End If
                     ' The customer keys map exactly as at the first level, into the grp2
                     ' placeholders.
