@@ -76,6 +76,9 @@ Public Class EmailServer
                 BillTo = headerDataRow.Item("BillTo")
                 EmailTo = getEmailToList(DBLocation, ServerIP, transID, CustSupp, BillTo)
             End If
+            If Len(EmailTo) > 1 And Mid(EmailTo, 1, 1) = "!" Then
+                Throw New Exception(EmailTo)
+            End If
             If EmailTo = "" Or Mid(EmailTo, 1, 1) = "!" Then
                 Throw New Exception("Email not supported for recipient")
             End If
@@ -213,12 +216,14 @@ Public Class EmailServer
             If billTo > "" And UCase(custSupp) <> UCase(billTo) Then
                 sql = "select SalesEmail as email from supplier where (suppcode = '" & Replace(custSupp, "'", "''") & "' or suppcode = '" & Replace(billTo, "'", "''") & "') and SalesEmail like '*@*' and EmailSupplierOrderYN = true"  'email when user clicks Office or Warehouse Accept button on OrdersByCust
                 dt = getQueryResults(sql, DBLocation, ServerIP)
+                If Mid(dt.TableName, 1, 1) = "!" Then Return dt.TableName
                 For i = 0 To dt.Rows.Count - 1
                     If addresses.Contains(xTrim(dt.Rows(i).Item("email"), False)) = False Then addresses.Add(xTrim(dt.Rows(i).Item("email"), False))
                 Next
             Else
                 sql = "select SalesEmail as email from supplier where suppcode = '" & Replace(custSupp, "'", "''") & "' and SalesEmail like '*@*' and EmailSupplierOrderYN = true"  'email when user clicks Office or Warehouse Accept button on OrdersByCust
                 dt = getQueryResults(sql, DBLocation, ServerIP)
+                If Mid(dt.TableName, 1, 1) = "!" Then Return dt.TableName
                 For i = 0 To dt.Rows.Count - 1
                     If addresses.Contains(xTrim(dt.Rows(i).Item("email"), False)) = False Then addresses.Add(xTrim(dt.Rows(i).Item("email"), False))
                 Next
@@ -231,12 +236,14 @@ Public Class EmailServer
                 If billTo > "" And UCase(custSupp) <> UCase(billTo) Then
                     sql = "select email from contacts where (suppcode = '" & Replace(custSupp, "'", "''") & "' or suppcode = '" & Replace(billTo, "'", "''") & "') and email like '*@*' and ordersemail = true " 'email when user clicks Office or Warehouse Accept button on OrdersByCust
                     dt = getQueryResults(sql, DBLocation, ServerIP)
+                    If Mid(dt.TableName, 1, 1) = "!" Then Return dt.TableName
                     For i = 0 To dt.Rows.Count - 1
                         If addresses.Contains(xTrim(dt.Rows(i).Item("email"), False)) = False Then addresses.Add(xTrim(dt.Rows(i).Item("email"), False))
                     Next
                 Else
                     sql = "select email from contacts where suppcode = '" & Replace(custSupp, "'", "''") & "' and email like '*@*' and ordersemail = true " 'email when user clicks Office or Warehouse Accept button on OrdersByCust
                     dt = getQueryResults(sql, DBLocation, ServerIP)
+                    If Mid(dt.TableName, 1, 1) = "!" Then Return dt.TableName
                     For i = 0 To dt.Rows.Count - 1
                         If addresses.Contains(xTrim(dt.Rows(i).Item("email"), False)) = False Then addresses.Add(xTrim(dt.Rows(i).Item("email"), False))
                     Next
@@ -266,7 +273,7 @@ Public Class EmailServer
             dsVals = GetServerData(ServerIP, strData)
         End If
 
-        If Mid(dsVals.DataSetName, 1, 1) = "!" Then Return New DataTable
+        If Mid(dsVals.DataSetName, 1, 1) = "!" Then Return New DataTable(dsVals.DataSetName)
         If dsVals.Tables.Count = 0 Then Return New DataTable
 
         Return dsVals.Tables(0)
@@ -287,7 +294,7 @@ Public Class EmailServer
             End If
 
             If Mid(dsSql.DataSetName, 1, 1) = "!" Then
-                Throw New Exception("Email Settings: " & dsSql.DataSetName)
+                Throw New Exception("!Email Settings: " & dsSql.DataSetName)
             End If
             If dsSql.Tables.Count = 0 Then
                 Throw New Exception("!Error getting email settings")
