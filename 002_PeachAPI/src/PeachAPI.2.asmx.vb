@@ -315,7 +315,7 @@ Partial Public Class PeachAPI
                 callString = "f=getpbsdatadx&sql=" & fnWeb(strSQL) & "&lcn=" & dbLcn & _
                              "&db=" & "pbs.mdb" & "&maxrecs=" & "0" & "&typeData=" & True
                 dsA = GetServerData(serverIP, callString)
-                dsA.Tables(0).TableName = "Customer"
+                If dsA.Tables.Count > 0 Then dsA.Tables(0).TableName = "Customer"
             End If
             If Mid(dsA.DataSetName, 1, 1) = "!" Then Throw New Exception(dsA.DataSetName)
             If dsA.Tables.Count = 0 Then Throw New Exception("No Tables generated")
