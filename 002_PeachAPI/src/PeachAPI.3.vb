@@ -80,7 +80,7 @@ Partial Public Class PeachAPI
                 If Share.xTrim(rowH("pmtmethod"), False) = "" Then : Throw New Exception("PmtMethod cannot be blank") : End If
                 ' Only a payment method from 1 to 9 is allowed; anything else, including a
                 ' non-numeric value, falls into the Else branch and is rejected.
-                If Share.xVal(rowH("pmtmethod")) > 0 And rowH("pmtmethod") < 10 Then
+                If Share.xVal(rowH("pmtmethod")) > 0 AndAlso Share.xVal(rowH("pmtmethod")) < 10 Then
                 Else
                     Throw New Exception("PmtMethod must be between 1 and 9")
                 End If
