@@ -132,12 +132,13 @@ Partial Public Class PeachAPI
 
                 ' Freight is shared in proportion to line value. With a line value of 200, xSubTot
                 ' of 800 and freight of 40, the share is 200 / 800 * 40 = 10.
-                If AddFreight Then totalFreight = NettPrice / xSubTot * freight 'The freight is added to gross first
+                If AddFreight AndAlso xSubTot <> 0 Then totalFreight = NettPrice / xSubTot * freight 'The freight is added to gross first
 
                 totalTax = 0
                 ' Lines with tax code "F" keep totalTax at 0; every other code gets the figure
                 ' computed here.
-                If Not xTrim(xOrdLineDataRow("taxcode"), False) = "F" Then totalTax = StkAvailableOnSupp * (price * xVatRate)
+                If Not xTrim(xOrdLineDataRow("taxcode"), False) = "F" Then totalTax = StkAvailableOnSupp * (price * xVatRate - price)
+                ID = ""
                 
                 If xVal(xOrdLineDataRow("UID")) > 0 Then
                     ' The line link is built as "ID:partsLabour:lne" and is set only when the
