@@ -216,7 +216,7 @@ Partial Public Class PeachAPI
             ' transaction text reported to the caller and passed to the email step.
             tr = updateBTTransation(lcn, ServerIP, dr, ds, drHeader)
             If Mid(tr, 1, 1) = "!" Then
-                Throw New Exception(tr)
+                Throw New Exception(Mid(tr, 2))
             End If
 
             Dim sReturn As String = "Branch Transfer: " & tr
@@ -342,7 +342,7 @@ Partial Public Class PeachAPI
             End If
 
             ' A "!" result is rethrown so the catch below returns it with the error prefix.
-            If Mid(tr, 1, 1) = "!" Then Throw New Exception(tr)
+            If Mid(tr, 1, 1) = "!" Then Throw New Exception(Mid(tr, 2))
 
         Catch ex As Exception
             updateBTTransation = "!" & ex.Message
