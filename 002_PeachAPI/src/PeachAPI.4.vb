@@ -102,6 +102,10 @@ Partial Public Class PeachAPI
                 ' Adds the quantity to the stored value. For example, a stored CustOrdQty of 5
                 ' plus a JSON Qty of 3 gives 8.
                 dr("CustOrdQty") = xVal(dr("CustOrdQty")) + xVal(dr1("Qty"))
+                ' Rows that share this UID carry the running total, so repeated UIDs add up.
+                For Each dr3 As DataRow In uds2.Tables(0).Rows
+                    If xTrim(dr3("UID"), False) = xTrim(dr("UID"), False) Then dr3("CustOrdQty") = dr("CustOrdQty")
+                Next
             Next
 
             ' Part was needed only for the check above, so it is dropped before the update data is
