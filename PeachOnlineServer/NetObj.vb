@@ -192,15 +192,15 @@ Public Module NetObj
         Dim ds As New DataSet
         Try
             dx = DXMarks(dx)
-            For Each xTable As String In dx.Split(Chr(149))
+            For Each xTable As String In dx.Split(ChrW(31))
                 Dim dt As New DataTable
-                Dim aRows As String() = xTable.Split(Chr(155))
-                Dim aCols As String() = aRows(0).Split(Chr(151))
+                Dim aRows As String() = xTable.Split(ChrW(29))
+                Dim aCols As String() = aRows(0).Split(ChrW(30))
                 For k As Integer = 1 To aCols.Length - 1
                     dt.Columns.Add(aCols(k), GetType(String))
                 Next
                 For j As Integer = 1 To aRows.Length - 1
-                    Dim aCells As String() = aRows(j).Split(Chr(151))
+                    Dim aCells As String() = aRows(j).Split(ChrW(30))
                     Dim dr As DataRow = dt.NewRow
                     For k As Integer = 1 To aCells.Length - 1
                         dr(aCols(k)) = Trim(aCells(k) & "")
@@ -219,13 +219,13 @@ Public Module NetObj
     Public Function CreateDataTableFromDX(ByVal dx As String) As DataTable
         Dim dt As New DataTable("dt")
         Try
-            Dim dxArray As String() = DXMarks(dx).Split(Chr(155))
-            Dim colArray As String() = dxArray(0).Split(Chr(151))
+            Dim dxArray As String() = DXMarks(dx).Split(ChrW(29))
+            Dim colArray As String() = dxArray(0).Split(ChrW(30))
             For s As Integer = 1 To colArray.Length - 1
                 If colArray(s) > "" Then dt.Columns.Add(colArray(s), GetType(String))
             Next
             For recCount As Integer = 1 To dxArray.Length - 1
-                Dim fields As String() = dxArray(recCount).Split(Chr(151))
+                Dim fields As String() = dxArray(recCount).Split(ChrW(30))
                 Dim dr As DataRow = dt.NewRow
                 For s As Integer = 1 To fields.Length - 1
                     If colArray(s) > "" Then dr(colArray(s)) = Trim(fields(s) & "")
@@ -242,14 +242,14 @@ Public Module NetObj
     Public Function CreateTypedDataTableFromDX(ByVal dx As String) As DataTable
         Dim dt As New DataTable("dt")
         Try
-            Dim aRows As String() = DXMarks(dx).Split(Chr(155))
-            Dim aCols As String() = aRows(0).Split(Chr(151))
-            Dim aTypes As String() = aRows(1).Split(Chr(151))
+            Dim aRows As String() = DXMarks(dx).Split(ChrW(29))
+            Dim aCols As String() = aRows(0).Split(ChrW(30))
+            Dim aTypes As String() = aRows(1).Split(ChrW(30))
             For i As Integer = 1 To aCols.Length - 1
                 dt.Columns.Add(aCols(i), DXType(aTypes(i)))
             Next
             For j As Integer = 2 To aRows.Length - 1
-                Dim aCells As String() = aRows(j).Split(Chr(151))
+                Dim aCells As String() = aRows(j).Split(ChrW(30))
                 Dim dr As DataRow = dt.NewRow
                 For i As Integer = 1 To aCells.Length - 1
                     Dim ty As Type = DXType(aTypes(i))
@@ -282,7 +282,7 @@ Public Module NetObj
 
     ' "~~" (tables), "~_" (cells) and "~|" (rows) become single characters, "~~" first, so Split can cut on them.
     Private Function DXMarks(ByVal dx As String) As String
-        Return dx.Replace("~~", Chr(149)).Replace("~_", Chr(151)).Replace("~|", Chr(155))
+        Return dx.Replace("~~", ChrW(31)).Replace("~_", ChrW(30)).Replace("~|", ChrW(29))
     End Function
 
     ' Posts "f=...&..." to the server's peachonlineserver.aspx. A DX reply to a get request becomes the DataSet

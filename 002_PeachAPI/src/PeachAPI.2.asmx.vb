@@ -46,7 +46,7 @@ Partial Public Class PeachAPI
             '------------
             'dx spliting 
             '------------
-            Dim dxSep1 As String = Chr(149) : Dim dxSep2 As String = Chr(151) : Dim dxSep3 As String = Chr(155)
+            Dim dxSep1 As String = ChrW(31) : Dim dxSep2 As String = ChrW(30) : Dim dxSep3 As String = ChrW(29)
             dx = dx.Replace("~~", dxSep1)
             Dim dxlclsProductDetails, dxlclsPartLoc, dxlclsAlt, dxlclsCsgn, dxlclsGrph, dxlclsKit, dxlclsPack, dxlclsPDF As String
             dxlclsProductDetails = dx.Split(dxSep1)(0)

@@ -117,7 +117,7 @@ Partial Public Class PeachAPI
 
             Const recordSplit As String = "~~" 'the dX function splits records with ~~
 
-            Dim RecordSplitChar As String = Chr(149)
+            Dim RecordSplitChar As String = ChrW(31)
             Dim fieldSplitChar As String = Chr(151)
             Dim entitySplitChar As String = Chr(155)
             serverData = serverData.Replace(recordSplit, RecordSplitChar)

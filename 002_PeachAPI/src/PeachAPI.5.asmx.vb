@@ -257,7 +257,7 @@ Partial Public Class PeachAPI
             Else
                 Dim logoDate As String = ""
                 Dim lastapiDate As String = ""
-                Dim delim As String = Chr(149)
+                Dim delim As String = ChrW(31)
                 If InStr(infoStr, "~~") > 0 Then
                     infoStr = infoStr.Replace("~~", delim)
                     logoDate = infoStr.Split(delim)(0)

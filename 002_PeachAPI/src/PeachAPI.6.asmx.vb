@@ -26,9 +26,9 @@ Partial Public Class PeachAPI
         Dim dt As New DataTable("dt")
         Dim i, j As Integer
         Try
-            Dim sCellDelim As String = Chr(149)
-            Dim sRowDelim As String = Chr(151)
-            Dim sTableDelim As String = Chr(155)
+            Dim sCellDelim As String = ChrW(31)
+            Dim sRowDelim As String = ChrW(30)
+            Dim sTableDelim As String = ChrW(29)
             ' The two-character markers become single characters so Split can cut on them. "~~" is
             ' replaced first, so a run like "~~_" becomes a cell break followed by "_".
             dx = dx.Replace("~~", sCellDelim)
@@ -230,9 +230,9 @@ Partial Public Class PeachAPI
         Dim ds As New DataSet
         Dim i, j, k As Integer
         Try
-            Dim sCellDelim As String = Chr(149)
-            Dim sRowDelim As String = Chr(151)
-            Dim sTableDelim As String = Chr(155)
+            Dim sCellDelim As String = ChrW(31)
+            Dim sRowDelim As String = ChrW(30)
+            Dim sTableDelim As String = ChrW(29)
             dx = dx.Replace("~~", sCellDelim)
             dx = dx.Replace("~_", sRowDelim)
             dx = dx.Replace("~|", sTableDelim)

@@ -424,9 +424,9 @@ Partial Public Class PeachAPI
         Dim dt As DataTable = New DataTable("dt")
         Dim ctr, s, recCount As Integer
 
-        colField = Chr(149)
-        fld = Chr(151)
-        record = Chr(155)
+        colField = ChrW(31)
+        fld = ChrW(30)
+        record = ChrW(29)
 
         dx = dx.Replace("~~", colField)
         dx = dx.Replace("~_", fld)
