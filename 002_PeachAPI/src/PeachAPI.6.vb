@@ -163,7 +163,9 @@ Partial Public Class PeachAPI
                         If xVal(dtProdLcn.Rows(iRow)("UID")) = 0 Then Throw New Exception("All Product Location rows require a valid UID")
                     Next
                     If Not dtProdLcn.Columns.Contains("lastupdated") Then dtProdLcn.Columns.Add("lastupdated")
-                    dtProdLcn.Rows(0)("lastupdated") = dtDate
+                    For iRow = 0 To dtProdLcn.Rows.Count - 1
+                        dtProdLcn.Rows(iRow)("lastupdated") = dtDate
+                    Next
                     dtProdLcn.Columns("UID").SetOrdinal(0)
                     strDXProdLcn = "prodlcn~~" & CreateDXFromDataTable(dtProdLcn, 0, False)
                 End If
@@ -277,7 +279,7 @@ Partial Public Class PeachAPI
                 Dim PBSO As New PeachOnlineServer.PeachOnlineServer
                 Result = PBSO.UpdateTransactionDXobj(fnWeb(FinalDX), "ST", DBLocation, dxProdLcn)
             Else
-                Dim sql As String = "f=updatetransactiondx&ds=" & fnWeb(FinalDX) & "&trntype=ST&lcn=" & DBLocation & "&lcndx=" & dxProdLcn
+                Dim sql As String = "f=updatetransactiondx&ds=" & fnWeb(FinalDX) & "&trntype=ST&lcn=" & DBLocation & "&lcndx=" & fnWeb(dxProdLcn)
                 Result = GetServerDataDX(ServerIP, sql)
             End If
             If Mid(Result, 1, 1) = "!" Then Throw New Exception(Result)
