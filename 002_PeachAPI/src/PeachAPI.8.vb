@@ -473,7 +473,7 @@ Partial Public Class PeachAPI
                 sDS = GetServerData(serverIP, stringData)
                 ' The local call names the table through its argument, while the remote result is
                 ' renamed here.
-                sDS.Tables(0).TableName = "Warehouse"
+                If sDS.Tables.Count > 0 Then sDS.Tables(0).TableName = "Warehouse"
             End If
             If Mid(sDS.DataSetName, 1, 1) = "!" Then Throw New Exception(sDS.DataSetName)
             If sDS.Tables.Count = 0 Then Throw New Exception("No Table Generated")
