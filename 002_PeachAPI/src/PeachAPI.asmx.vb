@@ -151,7 +151,7 @@ Partial Public Class PeachAPI
                     datS = GetServerData(ServerIP, serverReqStr)
                 End If
                 If Mid(datS.DataSetName, 1, 1) = "!" Then Throw New System.Exception(datS.DataSetName)
-                If xTrim(datS.Tables(0).Rows(0).Item("Name")) > "" Or xTrim(datS.Tables(0).Rows(0).Item("Address1")) > "" Then
+                If datS.Tables(0).Rows.Count > 0 AndAlso (xTrim(datS.Tables(0).Rows(0).Item("Name")) > "" Or xTrim(datS.Tables(0).Rows(0).Item("Address1")) > "") Then
                     needCompAddr = False
                     dr("name") = xTrim(datS.Tables(0).Rows(0).Item("Name"))
                     dr("address1") = xTrim(datS.Tables(0).Rows(0).Item("address1"))
@@ -337,7 +337,7 @@ Partial Public Class PeachAPI
             Dim oldVersion As String = getAPIVersion()
             If Mid(oldVersion, 1, 1) = "!" Then Throw New System.Exception(oldVersion)
             Dim updated As Boolean = False
-            If minVersion > oldVersion Then
+            If New Version(Trim(minVersion)) > New Version(Trim(oldVersion)) Then
                 updated = True
                 Dim updRes As String = checkWebServerForNewVersion()
                 If Mid(updRes, 1, 1) = "!" Then Throw New System.Exception(updRes)
