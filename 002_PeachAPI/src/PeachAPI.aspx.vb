@@ -48,7 +48,12 @@ Partial Public Class PeachAPI
                         decodedReqStream = encData(decodedReqStream, True)
                         encryptData = True
                     End If
-                    miscLogFile(decodedReqStream, sessionKey)
+                    Dim firstParam As String = decodedReqStream.Split("&")(0)
+                    If LCase(Mid(firstParam, InStr(firstParam, "=") + 1)) = "getmobileuser" Then
+                        miscLogFile(firstParam, sessionKey)
+                    Else
+                        miscLogFile(decodedReqStream, sessionKey)
+                    End If
 
                     xmlParams = decodedReqStream.Split("&")
                     For i As Integer = 0 To xmlParams.Length - 1
@@ -339,6 +344,7 @@ Partial Public Class PeachAPI
                             Dim coCode As String = xmlParams(1)
                             Dim loginID As String = xmlParams(2)
                             Dim pinNo As String = xmlParams(3)
+                            reqArray = xmlParams(0) & "&" & coCode & "&" & loginID
                             respMsg = getMobileUser(coCode, loginID, pinNo)
                             Response.Write(respClean(respMsg, encryptData))
                             res = respMsg
