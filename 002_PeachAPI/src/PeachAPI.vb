@@ -102,8 +102,8 @@ Partial Class PeachAPI
                                             ' sign. A leading "<=" gives "<=", a single ">" gives
                                             ' ">", and a value starting with a digit keeps the
                                             ' sign empty.
-                                            If Not IsNumeric(Mid(thisCriteria, 1, 1)) Then sign = Mid(thisCriteria, 1, 1)
-                                            If Not IsNumeric(Mid(thisCriteria, 2, 1)) Then sign = sign & Mid(thisCriteria, 2, 1)
+                                            If InStr("<>=", Mid(thisCriteria, 1, 1)) > 0 Then sign = Mid(thisCriteria, 1, 1)
+                                            If InStr("<>=", Mid(thisCriteria, 2, 1)) > 0 Then sign = sign & Mid(thisCriteria, 2, 1)
                                             thisCriteria = thisCriteria.Replace("<", "").Replace(">", "").Replace("=", "")
                                         End If
                                         ' With no sign given, the filter means "modified on or
@@ -190,7 +190,7 @@ Partial Class PeachAPI
                     Dim params As String = "f=getpbsdatadx&sql=" & fnWeb(sql) & "&lcn=" & DBLcn & "&db=" & db & "&maxrecs=" & mr & "&typeData=" & td
                     da = GetServerData(HostIP, params)
                     ' The remote table is renamed so both paths give a table named Product.
-                    da.Tables(0).TableName = "Product"
+                    If da.Tables.Count > 0 Then da.Tables(0).TableName = "Product"
                 End If
                 If Mid(da.DataSetName, 1, 1) = "!" And Not ChgBasis Then
                     ChgBasis = True
@@ -354,7 +354,7 @@ Partial Class PeachAPI
                 Else
                     Dim dx As String = CreateDXFromDataTable(dtPrc, 0, False)
                     Dim params As String = "f=getcustomerpricingdx&dxproduct=" & fnWeb(dx) & "&lcn=" & DBLcn
-                    params = params & "&custcode=" & custCode & "&rebate=false&promoyn=false&F8Only=false&ServerIP="
+                    params = params & "&custcode=" & fnWeb(custCode) & "&rebate=false&promoyn=false&F8Only=false&ServerIP="
                     params = params & "&showQtyPriceYN=false&PricingDate=&FuturePricing=false"
                     Dim ds As DataSet = GetServerData(HostIP, params)
                     ' The remote dataset name is stored first so an error name can reach the check
@@ -522,9 +522,9 @@ Partial Class PeachAPI
                 End If
             End If
         Catch ex As Exception
-            ' An error during conversion stops further changes, but values already changed stay
-            ' changed and the dataset is still returned.
+            ' An error during conversion stops further changes and is passed on to the caller.
             Dim msg As String = ""
+            Throw
         End Try
         Return ds
     End Function
