@@ -303,7 +303,7 @@ Public Module NetObj
         Return ds
     End Function
 
-    ' As PeachAPI's getWebDataCall: the request with its key appended, ASCII both ways, "!Error: ..." on failure.
+    ' As PeachAPI's getWebDataCall: the request with its key appended, ASCII out, UTF-8 back, "!Error: ..." on failure.
     Public Function GetServerDataDX(ByVal ServerIP As String, ByVal postdata As String) As String
         Try
             Dim url As String = If(InStr(LCase(ServerIP), "http") = 1, "", "http://") & ServerIP & "/peachonline/peachonlineserver.aspx"
@@ -311,7 +311,7 @@ Public Module NetObj
                 client.Proxy = Nothing
                 client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
                 Dim response As Byte() = client.UploadData(New Uri(url), "POST", Encoding.ASCII.GetBytes(postdata & AddKey(postdata)))
-                Dim result As String = Encoding.ASCII.GetString(response)
+                Dim result As String = Encoding.UTF8.GetString(response)
                 If Mid(result, 1, 1) = "!" Then Throw New Exception(result)
                 Return result
             End Using

@@ -124,7 +124,7 @@ Partial Public Class PeachAPI
                 client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
                 Dim postData As Byte() = Encoding.ASCII.GetBytes(fnKey(param))
                 Dim response As Byte() = client.UploadData(New Uri(url), "POST", postData)
-                ResultData = Encoding.ASCII.GetString(response)
+                ResultData = Encoding.UTF8.GetString(response)
 
                 If Mid(ResultData, 1, 1) = "!" Then
                     Throw New Exception(ResultData)
