@@ -18,6 +18,7 @@ Public Class RdlReportTests
                     "insert into Collect (CollCust, CollNote, CollDate, CollAction, CollDone) values ('RDC1', 'Rd call about June', '2024-06-01 00:00:00', '2024-06-20 00:00:00', 0)," &
                     "('RDC3', 'Rd sixty days', '2024-06-02 00:00:00', '2024-07-05 00:00:00', 0);" &
                     "insert into Pbstrans (ID, TrnType, CustCode, BillTo, Name, DueDate, InvNo, OrderNo, Total, Paid, UnPaid) values ('IE8101', 'IE', 'RDC1', 'RDC1', 'Rd Alpha', '2024-01-10 00:00:00', '8101', 'PO-81', 110, 0, 110);" &
+                    "insert into Pbstrans (ID, TrnType, CustCode, BillTo, Name, DueDate, LastPaid, InvNo, Total, Paid, UnPaid) values ('IE8102', 'IE', 'RDC1', 'RDC1', 'Rd Alpha', '2024-07-05 00:00:00', '2024-06-20 00:00:00', '8102', 30, 30, 0);" &
                     "insert into Stktrans (ID, Lne, Part, [Desc], Ord, Supp, Price, Nett) values ('IE8101', 1, 'RDP1', 'Rd widget', 2, 2, 50, 100), ('IE8101', 2, 'RDP2', 'Rd gadget', 1, 1, 10, 10);" &
                     "insert into Product (Part, Descr, InStkQty, Price1, Price2) values ('RDP1', 'Rd widget', 7, 10, 9), ('RDP2', 'Rd gadget', 3, 20, 18);" &
                     "insert into CustPrce (CustCode, Part, Price) values ('RDC1', 'RDP2', 15);")
@@ -174,6 +175,14 @@ Public Class RdlReportTests
         Assert.StartsWith("%PDF", r)
         Assert.Contains("(Opening Balance    40.00)", r)
         Assert.Matches("\(10 Jan\.? 2024 8101 \\\(O/N: PO-81\\\)", r)
+    End Sub
+
+    ' Paid this month lists invoices both due and paid in June; 8102, paid in June, falls due in July.
+    <Fact>
+    Public Sub StatementPaidThisMonth()
+        Dim r = Service("prs_emailstatement", TestCompany.NumericX("statement~RDC1~rdc1@example.com~" & co.Folder & "~true~false~true~true~~~~~~~~~~~~~false~~~false~~true"))
+        Assert.Contains("(Opening Balance    40.00)", r)
+        Assert.DoesNotContain("8102", r)
     End Sub
 
     <Fact>
