@@ -83,6 +83,23 @@ Public Class RdlReportTests
         Assert.Equal("3", count(""))
     End Sub
 
+    ' calc_<field>_wtd/ytd_ty columns add up the rows due in the week (Monday to Sunday) and the year of the report date,
+    ' Sunday 30 June 2024 here; the year starts in January (YearEndMth 0 or 12). 8102 falls due on Friday 5 July.
+    <Fact>
+    Public Sub WeekAndYearToDate()
+        Dim rdl = Path.Combine(co.Root, "001_FentaZa", "src", "Reports", "zz_todate.rdl")
+        File.WriteAllText(rdl, File.ReadAllText(Path.Combine(co.Root, "001_FentaZa", "src", "Reports", "PBSDefault.rdl")).Replace("</DataSets>",
+            "<DataSet Name=""pbstrans""><Query><DataSourceName>pbs</DataSourceName><CommandText>select pbstrans.id, pbstrans.duedate, pbstrans.total, 0 as calc_total_wtd_ty, 0 as calc_total_ytd_ty from pbstrans</CommandText></Query>" &
+            "<Fields><Field Name=""id""><DataField>id</DataField></Field><Field Name=""wtd""><DataField>calc_total_wtd_ty</DataField></Field><Field Name=""ytd""><DataField>calc_total_ytd_ty</DataField></Field></Fields></DataSet></DataSets>"))
+        Try
+            Dim r = Report("zz_todate~where pbstrans.id like 'IE810*'~" & co.Folder & "~0~~~false~false~")
+            Assert.Contains("<td>IE8101</td><td>0</td><td>110</td>", r)
+            Assert.Contains("<td>IE8102</td><td>0</td><td>30</td>", r)
+        Finally
+            File.Delete(rdl)
+        End Try
+    End Sub
+
     ' p_splist's extra options are customer@price level (n: none)@stock shown; the customer's own price beside it.
     <Fact>
     Public Sub ProductPriceList()
