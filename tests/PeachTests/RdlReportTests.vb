@@ -19,7 +19,8 @@ Public Class RdlReportTests
                     "('RDC3', 'Rd sixty days', '2024-06-02 00:00:00', '2024-07-05 00:00:00', 0);" &
                     "insert into Pbstrans (ID, TrnType, CustCode, BillTo, Name, DueDate, InvNo, OrderNo, Total, Paid, UnPaid) values ('IE8101', 'IE', 'RDC1', 'RDC1', 'Rd Alpha', '2024-01-10 00:00:00', '8101', 'PO-81', 110, 0, 110);" &
                     "insert into Pbstrans (ID, TrnType, CustCode, BillTo, Name, DueDate, LastPaid, InvNo, Total, Paid, UnPaid) values ('IE8102', 'IE', 'RDC1', 'RDC1', 'Rd Alpha', '2024-07-05 00:00:00', '2024-06-20 00:00:00', '8102', 30, 30, 0);" &
-                    "insert into Stktrans (ID, Lne, Part, [Desc], Ord, Supp, Price, Nett) values ('IE8101', 1, 'RDP1', 'Rd widget', 2, 2, 50, 100), ('IE8101', 2, 'RDP2', 'Rd gadget', 1, 1, 10, 10);" &
+                    "insert into Stktrans (ID, Lne, Part, [Desc], Ord, Supp, Price, Nett) values ('IE8101', 1, 'RDP1', 'Rd widget', 2, 2, 50, 100), ('IE8101', 2, 'RDP2', 'Rd gadget', 1, 1, 10, 10)," &
+                    "('IE8103', 1, 'RDK1', 'Rd kit one', 0, 1, 0, 0), ('IE8103', 2, 'RDK2', 'Rd kit two', 0, 1, 0, 0); insert into Kit (KitCode, KitPart) values ('RDK1', 'RDP1'), ('RDK2', 'RDP2');" &
                     "insert into Product (Part, Descr, InStkQty, Price1, Price2) values ('RDP1', 'Rd widget', 7, 10, 9), ('RDP2', 'Rd gadget', 3, 20, 18);" &
                     "insert into CustPrce (CustCode, Part, Price) values ('RDC1', 'RDP2', 15);")
             End If
@@ -106,6 +107,22 @@ Public Class RdlReportTests
         Dim list = Function(options As String) Report("p_splist.rdl~where product.part like 'RDP*'~" & co.Folder & "~0~~~false~false~" & options)
         Assert.Contains("<td>RDP2</td><td>Rd gadget</td><td>3</td><td>18</td><td>15</td>", list("RDC1@2@true"))
         Assert.Contains("<td>RDP2</td><td>Rd gadget</td><td>3</td><td></td><td>15</td>", list("RDC1@n@true"))
+    End Sub
+
+    ' A layout whose lines read the kit part: each kit line keeps its own row and gets a kit row after it.
+    <Fact>
+    Public Sub TransactionKitLines()
+        Dim rdl = Path.Combine(co.Root, "001_FentaZa", "src", "Reports", "zz_kitlines.rdl")
+        File.WriteAllText(rdl, File.ReadAllText(Path.Combine(co.Root, "001_FentaZa", "src", "Reports", "taxinvoice.rdl")).Replace(
+            "stktrans.nett from stktrans", "stktrans.nett, kit.kitpart from stktrans left join kit on stktrans.part = kit.kitcode"))
+        Try
+            Dim r = Report("zz_kitlines~IE8103~RDC1~1~" & co.Folder, True)
+            Assert.Contains("(1 RDK1 Rd kit one 0 1 0 0)", r)
+            Assert.Contains("(2 RDK2 Rd kit two 0 1 0 0)", r)
+            Assert.Contains(" - RDP2", r)
+        Finally
+            File.Delete(rdl)
+        End Try
     End Sub
 
     <Fact>
