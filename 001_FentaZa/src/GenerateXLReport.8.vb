@@ -284,7 +284,7 @@ Partial Public Class GenerateXLReport
                 If Asc(product) < 31 Or Asc(product) = 32 Then
                     product = " "
                 End If
-                If product > Chr(30) Then
+                If AscW(product) > 30 Then
 
                     Dim row As DataRow
                     If summaryOnly = False Then
