@@ -246,20 +246,28 @@ Public Class XLReportKindTests
         Has(t, "XKU1", "XKU2", ">150<", ">1200<", ">-1050<", ">-2360<", ">190<")
     End Sub
     ' Per part and warehouse: stock, orders and the 3-month average, with the step's formula columns.
-    Private Function Warehouse(kind As String, prefix As String) As String
+    Private Function Warehouse(kind As String, prefix As String, Optional csgn As String = "('{0}-A', 'N', 1, 8.66), ('{0}-A', 'S', 9, 0), ('{0}-B', 'N', 10, 8.66)",
+                               Optional opts As String = "cboRODisplayMths=3,txtROFactor=3") As String
         Dim cols As New List(Of String) From {"product.part|Part", "prodcsgn.area|Area", "product.grpcode|Group", "product.codefield|Code", "product.currcost|Cost", "product.volume|Volume",
             "prodcsgn.instkqty|In Stock", "prodcsgn.custordqty|Cust Ord", "prodcsgn.bkordqty|Back Ord", "prodcsgn.suppordqty|Supp Ord", "prodcsgn.ave3month|Ave 3 Mth"}
         cols.AddRange("transitqty packsize aveweeks factorweeks weekscover suggmoq calcord suggord suggpacks availableStock".Split(" "c).Select(Function(n) "@" & n & "|" & n & "|1|"))
         Return Report("P|XK Warehouse " & kind & "|", cols.ToArray(),
                       "insert into BusInfo (LastMthUID) select 0 where not exists (select * from BusInfo); insert into PbsInfo (GSTIncPrice, TaxRateG) select 0, 10 where not exists (select * from PbsInfo); " &
                       "insert into Product (Part, Descr) values ('" & prefix & "-A', 'Warehouse A'), ('" & prefix & "-B', 'Warehouse B'); " &
-                      "insert into ProdCsgn (Part, Area, InStkQty, Ave3Month) values ('" & prefix & "-A', 'N', 1, 8.66), ('" & prefix & "-A', 'S', 9, 0), ('" & prefix & "-B', 'N', 10, 8.66);",
-                      "where product.part like '" & prefix & "*'", opts:="cboRODisplayMths=3,txtROFactor=3", order:="Part_|Ascending,prodcsgn.area|Ascending")
+                      "insert into ProdCsgn (Part, Area, InStkQty, Ave3Month) values " & String.Format(csgn, prefix) & ";",
+                      "where product.part like '" & prefix & "*'", opts:=opts, order:="Part_|Ascending,prodcsgn.area|Ascending")
     End Function
 
     <Fact>
     Public Sub WarehouseReorder()
         Has(Warehouse("Reorder", "XKW"), "XKW-A", "XKW-B", ">5<", ">24<", ">-4<")
+    End Sub
+    ' Positive quantities only: the last part (reorder -4) is dropped as any other part is.
+    <Fact>
+    Public Sub WarehouseReorderPositiveOnly()
+        Dim t = Warehouse("Reorder", "XKY", "('{0}-A', 'N', 1, 8.66), ('{0}-B', 'N', 10, 8.66)", "cboRODisplayMths=3,txtROFactor=3,chkROPosQtyOnly=True")
+        Assert.Contains("XKY-A", t)
+        Assert.DoesNotContain("XKY-B", t)
     End Sub
 
     <Fact>
@@ -293,7 +301,6 @@ Public Class XLReportKindTests
         Has(t, "XKG-S", "XKG-T", ">100<", ">40<", ">140<", ">30<", ">170<")
         Assert.DoesNotContain(">99<", t)
     End Sub
-
     <Fact>
     Public Sub CustomerStatistics()
         Dim t = Report("C|XK Customer Statistics|", StatCols("customer.custcode"),
