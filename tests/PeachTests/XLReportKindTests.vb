@@ -301,6 +301,17 @@ Public Class XLReportKindTests
         Has(t, "XKG-S", "XKG-T", ">100<", ">40<", ">140<", ">30<", ">170<")
         Assert.DoesNotContain(">99<", t)
     End Sub
+    ' A ProdCsgn column gives a part one row per area (three here); the report keeps one row per part.
+    <Fact>
+    Public Sub ProductStatisticsOneRowPerPart()
+        Dim t = Report("P|XK Product Statistics Areas|", StatCols("product.part").Concat({"prodcsgn.instkqty|Area Stock"}).ToArray(),
+                       "insert into BusInfo (LastMthUID) select 0 where not exists (select * from BusInfo); insert into PbsInfo (GSTIncPrice, TaxRateG) select 0, 10 where not exists (select * from PbsInfo); " &
+                       "insert into Product (Part, Descr) values ('XKH-A', 'Stats Areas'); insert into ProdCsgn (Part, Area, InStkQty) values ('XKH-A', 'N', 1), ('XKH-A', 'S', 2), ('XKH-A', 'W', 3); " &
+                       "insert into ProdGrph (Part, Year, Month, SalesQty, SalesVal) values ('XKH-A', 2024, 3, 2, 100);",
+                       "where product.part like 'XKH*'", order:="Part_|Ascending")
+        Has(t, "XKH-A", ">100<")
+    End Sub
+
     <Fact>
     Public Sub CustomerStatistics()
         Dim t = Report("C|XK Customer Statistics|", StatCols("customer.custcode"),
