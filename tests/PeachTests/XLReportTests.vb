@@ -214,6 +214,22 @@ Public Class XLReportTests
         Assert.Contains(value, text)
     End Sub
 
+    ' Product movement in area QM to 10/03: the opening stock (10 now) also takes back the transfer after the range
+    ' (4 on 12/03), less the goods in within it (3): 11, closing 14.
+    <Fact>
+    Public Sub MobileProductMovementOpening()
+        Company()
+        If Sqlite(Pbs, "select count(*) from ProdCsgn where Part = 'XLM-A'") = "0" Then
+            Sqlite(Pbs, "insert into ProdCsgn (Part, Area, InStkQty) values ('XLM-A', 'QM', 10); insert into Stktrans (ID, TrnType, Part, FromArea, ToArea, Status, DueDate, Supp) values " &
+                   "('GIM1', 'GI', 'XLM-A', 'QM', '', 'F', '2024-03-05 00:00:00', 3), ('BTM1', 'BT', 'XLM-A', 'QM', 'QS', 'F', '2024-03-12 00:00:00', 4);")
+        End If
+        Dim text = TestCompany.XlsxText(co.FetchBytes("/peachonline/XLReport.aspx?x=" & Enc("MOBILEREPORT", "2", "2024-03-01", "2024-03-10", "QM", "false", Remote, co.Folder, "false")).Item3)
+        ' number cells (a shared string's cell, t="s", holds its index)
+        Assert.Matches("(?<!t=""s"")><v>11</v>", text)
+        Assert.Matches("(?<!t=""s"")><v>14</v>", text)
+        Assert.DoesNotMatch("(?<!t=""s"")><v>7</v>", text)
+    End Sub
+
     <Fact>
     Public Sub MobileReportUnknownNumber()
         Company()
