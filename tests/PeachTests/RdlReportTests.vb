@@ -203,6 +203,14 @@ Public Class RdlReportTests
         Assert.DoesNotContain("Rd call about June", r)
     End Sub
 
+    ' A day as a user types it, day first.
+    <Fact>
+    Public Sub CollectionsReportForADay()
+        Dim r = Service("prs_opencollectionsreport", "05/07/2024~Calls due~" & co.Folder & "~")
+        Assert.Contains("Rd sixty days", r)
+        Assert.DoesNotContain("Rd call about June", r)
+    End Sub
+
     <Fact>
     Public Sub StatementPreview()
         Dim r = Service("prs_emailstatement", TestCompany.NumericX("statement~RDC1~rdc1@example.com~" & co.Folder & "~false~true~true~true~~~~~~~~~~~~~false~~~false~~true"))
