@@ -212,6 +212,18 @@ Public Class RdlReportTests
     End Sub
 
     <Fact>
+    Public Sub CollectionsReportThroughRemoteServer()
+        Dim db = Path.Combine(co.Folder, "pbs.mdb")
+        TestCompany.Sql(db, "insert into Customer (CustCode, Name, Total) values ('R&D4', 'Rd Delta', 5); insert into Collect (CollCust, CollNote, CollDate, CollAction, CollDone) values ('R&D4', 'Rd delta call', '2024-06-03 00:00:00', '2024-07-06 00:00:00', 0);")
+        Try
+            Dim r = Service("prs_opencollectionsreport", "custcode:R%26D4~Overdue accounts~" & co.Folder & "~" & If(Environment.GetEnvironmentVariable("PEACH_REMOTE"), "127.0.0.1:8081"))
+            Assert.Contains("Rd delta call", r)
+        Finally
+            TestCompany.Sql(db, "delete from Collect where CollCust = 'R&D4'; delete from Customer where CustCode = 'R&D4';")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub StatementPreview()
         Dim r = Service("prs_emailstatement", TestCompany.NumericX("statement~RDC1~rdc1@example.com~" & co.Folder & "~false~true~true~true~~~~~~~~~~~~~false~~~false~~true"))
         Assert.StartsWith("%PDF", r)
