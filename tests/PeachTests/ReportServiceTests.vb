@@ -119,6 +119,14 @@ Public Class ReportServiceTests
         Assert.Contains("(IE1001 RSC1 ", TestCompany.Attachment(m, "IE1001.PDF"))
     End Sub
 
+    ' A subject with an ampersand stays one field of the posted body.
+    <Fact>
+    Public Sub ProcessEmailDXAmpersandSubject()
+        Dim subj = "Invoice & statement " & Guid.NewGuid().ToString("N")
+        Assert.Equal("Success", Svc("prs_processemaildx", "IE1001", "", CoDir, "amy@example.test", "", "Your invoice", subj))
+        Assert.Contains("To: amy@example.test", TestCompany.Mail(subj))
+    End Sub
+
     <Fact>
     Public Sub EmailStatement()
         Dim subj = "Statement " & Guid.NewGuid().ToString("N")
