@@ -198,6 +198,16 @@ Public Class ReportServiceTests
                         File.ReadAllText(Store()))
     End Sub
 
+    ' With no filter values every product is read, and the branch stock still goes to its warehouse.
+    <Fact>
+    Public Sub NetoUpdateProductsWithoutFilter()
+        Dim map = "2^_pbsfld^_netofld^_netotype^|1^_InStkQty^_StockOnHand^_4^|2^_InStkQty (North)^_StockOnHand (North)^_4"
+        Dim filters = "1^_GrpCode^_SubGroup^_PrefSupp^_PrefSupp2^_Brand^_Category^_Active^_PriceList^_CodeField^_UIDRange^_AltSuppCode^_DontUpdateStockFlag^_CheckExclList^|1" &
+            String.Concat(Enumerable.Repeat("^_", 13))
+        Assert.Equal("Success~1", Neto("updateproducts", "127.0.0.1:" & (Port + 3), "K1", "", CoDir, map, filters))
+        Assert.Contains("""WarehouseQuantity"":[{""WarehouseID"":""1"",""Quantity"":""7""},{""WarehouseID"":""2"",""Quantity"":""3""}]", File.ReadAllText(Store()))
+    End Sub
+
     <Fact>
     Public Sub SmsSend()
         Dim r = Sms("1.0", "sendsms", "http://127.0.0.1:" & (Port + 4), "shop", "S1", "0400000001,abc", "", "REPLY-NUM", "Your order is ready", "", "", "RS")
