@@ -219,6 +219,12 @@ Public Class ReportServiceTests
     End Sub
 
     <Fact>
+    Public Sub SmsSendQuotedText()
+        Sms("1.0", "sendsms", "http://127.0.0.1:" & (Port + 4), "shop", "S1", "0400000001", "", "REPLY-NUM", "Say ""hi"" at 5", "", "", "RS")
+        Assert.Contains("{""body"":""Say \""hi\"" at 5"",""to"":""0400000001""", File.ReadAllText(Gateway()))
+    End Sub
+
+    <Fact>
     Public Sub SmsRefused()
         Dim r = Sms("0.05", "sendsms", "http://127.0.0.1:" & (Port + 4), "shop", "S1", "0400000001", "", "REPLY-NUM", "Hello", "", "", "RS")
         Assert.EndsWith("~_0400000001:INSUFFICIENT_CREDIT~_0.0~_", r)
