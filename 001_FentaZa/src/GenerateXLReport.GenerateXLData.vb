@@ -39,7 +39,7 @@ Partial Public Class GenerateXLReport
                 If InStr(key, "@") > 0 Then
                     ServerIP = key.Split("@")(0)
                     validationKey = key.Split("@")(1)
-                    validationPinCode = key.Split("@")(2)
+                    If key.Split("@").Length > 2 Then validationPinCode = key.Split("@")(2)
                 End If
             End If
             If validationKey = "" Or (validationPinCode = "" And (Not bypassKeyValidation)) Then Throw New ArgumentException("Validation not provided")
