@@ -194,6 +194,18 @@ Public Class XLReportTests
         Assert.Equal("0", Sqlite(Rpt, "select count(*) from Store"))
     End Sub
 
+    ' A refused pin leaves the stored report in place.
+    <Fact>
+    Public Sub StringOutputBulkEmailWrongPinKeepsStore()
+        Dim key = Company().Split("@"c)
+        Dim dx = Convert.ToBase64String(Encoding.ASCII.GetBytes("2~_Mobile~_Sent~|1~_0400555666~_Yes"))
+        Sqlite(Rpt, "insert into Store (ReportText) values ('" & dx & "');")
+        Dim r = co.FetchBytes("/peachonline/XLReport.aspx?x=" & Enc("STRING_OUTPUT", "Bulk Email Results", "Bulk Email", co.Folder, "false", "", "@" & key(1) & "@9999"))
+        Assert.Equal("!Validation Pin failed", Latin1(r.Item3))
+        Assert.Equal("1", Sqlite(Rpt, "select count(*) from Store where ReportText = '" & dx & "'"))
+        Sqlite(Rpt, "delete from Store where ReportText = '" & dx & "'")
+    End Sub
+
     <Fact>
     Public Sub StringOutputUnknownHeading()
         Dim r = co.FetchBytes("/peachonline/XLReport.aspx?x=" & Enc("STRING_OUTPUT", "Nothing Known", "x", co.Folder, "false", "", Company()))
