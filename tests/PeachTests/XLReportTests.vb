@@ -148,6 +148,17 @@ Public Class XLReportTests
         Next
     End Sub
 
+    ' A format with a thousands separator: 1000 is written as 1000 ("1,000.00"), not 1.
+    <Fact>
+    Public Sub ThousandsFormatKeepsValue()
+        Dim key = Company()
+        Sqlite(Rpt, "delete from RptCols where RptName = 'XL Q Thousands'; insert into RptCols (RptName, ColOrder, Field, Text, Format, Total, Formula) values " &
+               "('XL Q Thousands', 1, 'customer.custcode', 'Code', '', 0, ''), ('XL Q Thousands', 2, '@big', 'Big', '#,##0.00', 0, 'customer.total * 100');")
+        Dim text = TestCompany.XlsxText(co.FetchBytes("/peachonline/XLReport.aspx?x=" & Enc("False", "C|XL Q Thousands|", "where customer.custcode = 'XLQ1'", co.Folder, "2", "", "", "false", "false", "",
+                                                                                            "false", "false", "false", "false", "false", "", key, "")).Item3)
+        Assert.Contains(">1000<", text)
+    End Sub
+
     <Fact>
     Public Sub FilterMatchingNothingGivesNoDataPage()
         Dim r = co.FetchBytes("/peachonline/XLReport.aspx?x=" & Column("2", "where customer.custcode like 'NONE*'", Company()))
