@@ -159,6 +159,17 @@ Public Class XLReportTests
         Assert.Contains(">1000<", text)
     End Sub
 
+    ' Customer report with a product column before a stktrans column: stktrans is joined once.
+    <Fact>
+    Public Sub ProductBeforeStktransColumns()
+        Dim key = Company()
+        Sqlite(Rpt, "delete from RptCols where RptName = 'XL Q Parts'; insert into RptCols (RptName, ColOrder, Field, Text, Format, Total) values " &
+               "('XL Q Parts', 1, 'customer.custcode', 'Code', '', 0), ('XL Q Parts', 2, 'product.descr', 'Description', '', 0), ('XL Q Parts', 3, 'stktrans.supp', 'Qty', '', 0);")
+        Dim text = TestCompany.XlsxText(co.FetchBytes("/peachonline/XLReport.aspx?x=" & Enc("False", "C|XL Q Parts|", "where customer.custcode = 'XLQ1'", co.Folder, "2", "", "", "false", "false", "",
+                                                                                            "false", "false", "false", "false", "false", "", key, "")).Item3)
+        Assert.Contains("Widget A", text)
+    End Sub
+
     <Fact>
     Public Sub FilterMatchingNothingGivesNoDataPage()
         Dim r = co.FetchBytes("/peachonline/XLReport.aspx?x=" & Column("2", "where customer.custcode like 'NONE*'", Company()))
