@@ -25,7 +25,7 @@ Public Class ProductReadTests
             "insert into Product (Part, Descr, GrpCode, SubGroup, TaxCode, Price1, Price2, Price3, PQty3, CurrCost, InStkQty, OEM, UnitQty, PackSize) values " &
             "('PRA100', 'Widget alpha', 'PRG', 'PRS1', 'G', 20, 18, 15, 10, 8, 5, 'OEMX1', 1, 6)," &
             "('PRA200', 'Widget beta', 'PRG', 'PRS2', 'G', 30, 27, 0, 0, 12, 7, 'OEMX2', 1, 1)," &
-            "('PRB300', 'Gadget', 'PRH', '', 'G', 50, 45, 0, 0, 20, 1, '', 1, 1);" &
+            "('PRB300', 'Gadget', 'PRH', '', 'G', 50, 45, 0, 0, 20, 1, '', 1, 1), ('PRD100', 'Dash" & ChrW(&H2014) & "and" & ChrW(&H2022) & "bullet', 'PRH', '', 'G', 5, 0, 0, 0, 2, 0, '', 1, 1);" &
             "insert into ProdCsgn (Part, Area, InStkQty, Location) values ('PRA100', 'PRW1', 3, 'A1'), ('PRA200', 'PRW1', 4, 'A2'), ('PRA100', 'PRW2', 6, 'B1');" &
             "insert into ProdAlt (SuppProd, SuppCode, SuppPart, SuppCost) values ('PRA100', 'PRSUP1', 'SA-100', 7.5), ('PRA200', 'PRSUP1', 'SA-200', 11);" &
             "insert into ProdGrph (Part, Year, Month, SalesQty) values ('PRA100', 2024, 5, 3), ('PRA100', 2024, 6, 4);" &
@@ -73,6 +73,8 @@ Public Class ProductReadTests
         r = Api("getproductmultisearch", TestCompany.Key, "SA-", "", "False", "True", "False", "", "", "")
         Assert.Equal(2, Count(r, """supppart"":""SA-[12]00"""))
         Assert.Equal("!Need Search String", Api("getproductmultisearch", TestCompany.Key, "", "", "True", "True", "True", "", "", ""))
+        ' An em dash or a bullet in a value is text, not a DX delimiter.
+        Assert.Contains("""Part"":""PRD100"",""Descr"":""Dash" & ChrW(&H2014) & "and" & ChrW(&H2022) & "bullet""", Api("getproductmultisearch", TestCompany.Key, "PRD1", "", "True", "False", "False", "", "", ""))
     End Sub
 
     <Fact>
