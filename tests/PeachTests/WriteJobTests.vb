@@ -106,7 +106,7 @@ Public Class WriteJobTests
     Public Sub CreateDelDktFromSuppOrd()
         Dim r = Api("createdeldktfromsuppord", Key, "SO900", "")
         Assert.Matches("^DELDKT: GI\d+$", r)
-        Assert.Equal("WJS1|DEL DKT|1|WJ3|5.0|SO900::1", Q("pbs.mdb", "select p.SuppCode, p.InvNo, p.DelDocket, s.Part, s.Supp, s.IDLine from pbstrans p, stktrans s where p.ID = '" & r.Split(" "c)(1) & "' and s.ID = p.ID"))
+        Assert.Equal("WJS1|DEL DKT|1|WJ3|5.0|SO900::1|4.0", Q("pbs.mdb", "select p.SuppCode, p.InvNo, p.DelDocket, s.Part, s.Supp, s.IDLine, s.SalesTax from pbstrans p, stktrans s where p.ID = '" & r.Split(" "c)(1) & "' and s.ID = p.ID"))
     End Sub
 
     <Fact>
