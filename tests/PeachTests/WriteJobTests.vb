@@ -12,6 +12,7 @@ Public Class WriteJobTests
         SyncLock GetType(WriteJobTests)
             If CoDir IsNot Nothing AndAlso CoDir.StartsWith(co.Folder) Then Return
             CoDir = co.AddCompany(Key)
+            File.AppendAllText(co.ConnFile, "WJREMOTE|" & CoDir & "|" & If(Environment.GetEnvironmentVariable("PEACH_REMOTE"), "127.0.0.1:8081") & vbLf)
             TestCompany.Sql(Path.Combine(co.AddCompany("WJOFF"), "pbs.mdb"), "insert into Info (Name, PbsDate) values ('Off', '2024-06-30 00:00:00'); insert into PbsInfo (TaxRateG) values (10); insert into BusInfo (LastMthUID) values (0); insert into GLInfo (GLYN) values (0);")
             Q("pbs.mdb", "insert into Info (Name, PbsDate) values ('WJ Company', '2024-06-30 00:00:00'); insert into PbsInfo (TaxRateG, CsgnYN, CsgnWH) values (10, 1, 'WH1');" &
               "insert into BusInfo (LastMthUID) values (0); insert into GLInfo (GLYN) values (0); insert into CsgnArea (Area, Name) values ('WH1', 'Main'), ('WH2', 'Branch');" &
@@ -134,6 +135,15 @@ Public Class WriteJobTests
         Assert.Matches("^Stock:ST\d+~Lcn:1$", r)
         Assert.Equal("WH1|wj|WJ5|6.0", Q("pbs.mdb", "select p.CsgnArea, p.PbsUser, s.Part, s.Qty from pbstrans p, stktrans s where p.ID = '" & r.Split(":"c, "~"c)(1) & "' and s.ID = p.ID"))
         Assert.Equal("6.0|6.0|2.0", Q("pbs.mdb", "select p.InStkQty, c.InStkQty, l.CustOrdQty from product p, prodcsgn c, prodlcn l where p.Part = 'WJ5' and c.Part = 'WJ5' and c.Area = 'WH1' and l.UID = 1"))
+    End Sub
+
+    ' Through the remote server: every location row gets the date, and an & (sent as ^) in its data arrives whole.
+    <Fact>
+    Public Sub UpdateStocktakeRemote()
+        Q("pbs.mdb", "insert into ProdLcn (UID, Part) values (31, ''), (32, '')")
+        Dim r = Api("updatestocktake", "WJREMOTE", Rows("{""CsgnArea"":""WH1"",""PBSUser"":""wj""}"), Rows("{""Part"":""WJ5"",""Qty"":""6""}"), Rows("{""UID"":""31"",""Part"":""A^B""},{""UID"":""32"",""Part"":""C""}"), "", "")
+        Assert.Matches("^Stock:ST\d+~Lcn:2$", r)
+        Assert.Equal("31|A&B|1" & vbLf & "32|C|1", Q("pbs.mdb", "select UID, Part, LastUpdated is not null from prodlcn where UID > 30 order by UID"))
     End Sub
 
     <Fact>
