@@ -198,11 +198,11 @@ Partial Public Class PeachReportService
                 If UCase(webMethod) = "GET" Then
                     resultString = client.DownloadString(strURL)
                 Else
-                    ' Encoding.ASCII replaces any character outside ASCII with "?", so params and
-                    ' the reply must both stay within ASCII to pass through unchanged.
+                    ' Encoding.ASCII replaces any character outside ASCII with "?", so params must
+                    ' stay within ASCII to pass through unchanged. The reply is read as UTF-8.
                     Dim requestHTML As Byte() = Encoding.ASCII.GetBytes(params)
                     Dim responseHTML As Byte() = client.UploadData(New Uri(strURL), "POST", requestHTML)
-                    resultString = Encoding.ASCII.GetString(responseHTML)
+                    resultString = Encoding.UTF8.GetString(responseHTML)
                 End If
 
                 Return resultString
@@ -235,10 +235,10 @@ Partial Public Class PeachReportService
                 client.Proxy = Nothing
                 client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
                 ' The form string is sent as ASCII bytes, matching the Content-Type set just
-                ' above. The reply is decoded the same way.
+                ' above. The reply is decoded as UTF-8.
                 Dim requestHTML As Byte() = Encoding.ASCII.GetBytes(params)
                 Dim responseHTML As Byte() = client.UploadData(New Uri(remoteServerURL), "POST", requestHTML)
-                resultString = Encoding.ASCII.GetString(responseHTML)
+                resultString = Encoding.UTF8.GetString(responseHTML)
                 Return resultString
             End Using
         Catch ex As Exception
