@@ -330,7 +330,7 @@ Partial Public Class PeachReportServer
                     Next
                 End If
             End If
-            If InStr(rptFile, "p_splist.rdl") > 0 Then
+            If InStr(rptFile & ".rdl", "p_splist.rdl") > 0 Then
                 Dim trackLabel As String = rptExtraOptions.Split("@")(1)
                 Dim labelName As String = rptExtraOptions.Split("@")(2)
                 If Not CBool(labelName) Then
