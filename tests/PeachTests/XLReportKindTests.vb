@@ -119,6 +119,14 @@ Public Class XLReportKindTests
                         "insert into GLTrn (GLCode, TrnType, Reference, DueDate, Debit, Credit) values ('1300', 'GJ', 'Daily COGS', '2023-01-10 00:00:00', 0, 10), ('1300', 'CI', 'GI', '2023-01-11 00:00:00', 25, 0);", "Jan/2023")
         Has(t, ">10/01/2023", ">11/01/2023", ">20<", ">15<", ">5<")
     End Sub
+    ' A GI stock row with no Pbstrans row (Suspended null) counts as not suspended.
+    <Fact>
+    Public Sub GLProductReconciliationStockRowWithoutTransaction()
+        Dim t = GLRecon("Product", "stktrans.duedate", "tscogs tscogsns tsgi tsgins tsgisuspended glunposted tsst glcogs glcogsns glnegqtyvar glbi glgi glst gljnl tsnett glnetttrading glnettposting glvariance",
+                        "insert into Product (Part, Descr) values ('XKZ-A', 'GL Recon Z'); insert into Pbstrans (ID, TrnType, DueDate) values ('XKZP1', 'IE', '2023-04-10 00:00:00'); " &
+                        "insert into Stktrans (ID, TrnType, Part, DueDate, Supp, Cost, Nett) values ('XKZP1', 'IE', 'XKZ-A', '2023-04-10 00:00:00', 5, 2, 0), ('XKZG1', 'GI', 'XKZ-A', '2023-04-11 00:00:00', 3, 10, 30);", "Apr/2023")
+        Has(t, ">10/04/2023", ">11/04/2023", ">30<")
+    End Sub
 
     <Fact>
     Public Sub GLSupplierReconciliation()
