@@ -170,6 +170,16 @@ Public Class XLReportKindTests
                        "where product.part like 'XKP*'", opts:="asat=29/02/2024", order:="Part_|Ascending")
         Has(t, "XKP-A", "XKP-B", ">12<", ">60<", ">14<")
     End Sub
+    ' Filtered by area: a finished transfer out of the area after the date comes back into its balance (10 + 4).
+    <Fact>
+    Public Sub RebalanceProductsInArea()
+        Dim t = Report("P|XK Area Stock Balances|", {"product.part|Part", "prodcsgn.instkqty|In Stock|1", "product.avecost|Ave Cost", "product.fwdieqty|Sold Since|1", "product.fwdieval|Sold Value|1",
+                       "product.fwdgiqty|Received Since|1", "product.fwdgival|Received Value|1", "product.closingqty|Qty as at|1", "product.closingval|Value as at|1"},
+                       "insert into Product (Part, Descr, AveCost) values ('XKW-A', 'Area Bal A', 5); insert into ProdCsgn (Part, Area, InStkQty) values ('XKW-A', 'XKWA', 10); " &
+                       "insert into Stktrans (ID, TrnType, Part, FromArea, ToArea, Status, DueDate, Supp, Price) values ('XKWB1', 'BT', 'XKW-A', 'XKWA', 'XKWB', 'F', '2024-03-20 00:00:00', 4, 5);",
+                       "where product.part like 'XKW*' and prodcsgn.area = 'XKWA'", opts:="asat=29/02/2024", order:="Part_|Ascending")
+        Has(t, "XKW-A", ">-4<", ">14<", ">70<")
+    End Sub
     ' A ledger report grouped by account type then account, each account's movements summed by its type's debit/credit side.
     Private Function Ledger(rptName As String, prefix As String, accounts As String, Optional opts As String = "") As String
         Dim types = {"Income|0", "Direct Expenses|1", "Overhead Expenses|1", "Capital & Reserves|0", "Current Assets|1", "Current Liabilities|0", "Non Current Assets|1", "Non Current Liabilities|0"}
