@@ -230,6 +230,11 @@ Public Class RdlReportTests
         Assert.Contains("(Opening Balance    40.00)", r)
         Assert.Matches("\(10 Jan\.? 2024 8101 \\\(O/N: PO-81\\\)", r)
     End Sub
+    ' A preview whose statement can't be made (no such layout) answers with the error, not an empty reply.
+    <Fact>
+    Public Sub StatementPreviewWithoutLayoutGivesError()
+        Assert.StartsWith("!", Service("prs_emailstatement", TestCompany.NumericX("nosuchstatement~RDC1~rdc1@example.com~" & co.Folder & "~false~true~true~true~~~~~~~~~~~~~false~~~false~~true")))
+    End Sub
 
     ' Paid this month lists invoices both due and paid in June; 8102, paid in June, falls due in July.
     <Fact>
