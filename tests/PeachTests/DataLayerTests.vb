@@ -1,4 +1,4 @@
-' The data jobs (issue 3) through the running sites: PeachAPI's settings and setup-data calls, the same company reached
+' The data jobs through the running sites: PeachAPI's settings and setup-data calls, the same company reached
 ' through the remote-server stand-in, FentaZa's prs_updatereportdx, and the error paths. They run on companies of their
 ' own (codes starting DL), since the warehouse setting they need changes what other jobs do.
 <Collection("sites")>
