@@ -208,7 +208,7 @@ Public Class ProductReadTests
     ' (18) for PRA100 and its own 25 for PRA200.
     <Fact>
     Public Sub GetReportUrlCustomerPriceList()
-        TestCompany.Sql(Path.Combine(co.Root, "001_FentaZa", "src", "reports", "peachrpt.mdb"), "delete from RptCols where RptName = 'Customer Price List'; insert into RptCols (RptName, ColOrder, Field, Text, Formula) " &
+        TestCompany.Sql(Path.Combine(co.Root, "FentaZa", "reports", "peachrpt.mdb"), "delete from RptCols where RptName = 'Customer Price List'; insert into RptCols (RptName, ColOrder, Field, Text, Formula) " &
                         "values ('Customer Price List', 1, 'product.part', 'Part', ''), ('Customer Price List', 2, '@custspecialprice', 'Your Price', '');")
         Dim r = Api("getreporturl", TestCompany.Key, "customer price list", "where product.part like 'PRA*'", "P", "PRCUST1", "False")
         Dim t = TestCompany.XlsxText(co.FetchBytes(RegularExpressions.Regex.Match(r, """xls"":""([^""]+)").Groups(1).Value).Item3)

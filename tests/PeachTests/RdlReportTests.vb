@@ -40,7 +40,7 @@ Public Class RdlReportTests
     End Function
 
     Private Function Store(text As String) As String
-        Dim db = Path.Combine(co.Root, "001_FentaZa", "src", "reports", "peachrpt.mdb")
+        Dim db = Path.Combine(co.Root, "FentaZa", "reports", "peachrpt.mdb")
         If Not File.Exists(db) Then
             Directory.CreateDirectory(Path.GetDirectoryName(db))
             TestCompany.Run("sqlite3", """" & db & """", File.ReadAllText(Path.Combine(co.Root, "PeachOnlineServer", "peachrpt.sql")))
@@ -88,8 +88,8 @@ Public Class RdlReportTests
     ' Sunday 30 June 2024 here; the year starts in January (YearEndMth 0 or 12). 8102 falls due on Friday 5 July.
     <Fact>
     Public Sub WeekAndYearToDate()
-        Dim rdl = Path.Combine(co.Root, "001_FentaZa", "src", "Reports", "zz_todate.rdl")
-        File.WriteAllText(rdl, File.ReadAllText(Path.Combine(co.Root, "001_FentaZa", "src", "Reports", "PBSDefault.rdl")).Replace("</DataSets>",
+        Dim rdl = Path.Combine(co.Root, "FentaZa", "Reports", "zz_todate.rdl")
+        File.WriteAllText(rdl, File.ReadAllText(Path.Combine(co.Root, "FentaZa", "Reports", "PBSDefault.rdl")).Replace("</DataSets>",
             "<DataSet Name=""pbstrans""><Query><DataSourceName>pbs</DataSourceName><CommandText>select pbstrans.id, pbstrans.duedate, pbstrans.total, 0 as calc_total_wtd_ty, 0 as calc_total_ytd_ty from pbstrans</CommandText></Query>" &
             "<Fields><Field Name=""id""><DataField>id</DataField></Field><Field Name=""wtd""><DataField>calc_total_wtd_ty</DataField></Field><Field Name=""ytd""><DataField>calc_total_ytd_ty</DataField></Field></Fields></DataSet></DataSets>"))
         Try
@@ -112,8 +112,8 @@ Public Class RdlReportTests
     ' A layout whose lines read the kit part: each kit line keeps its own row and gets a kit row after it.
     <Fact>
     Public Sub TransactionKitLines()
-        Dim rdl = Path.Combine(co.Root, "001_FentaZa", "src", "Reports", "zz_kitlines.rdl")
-        File.WriteAllText(rdl, File.ReadAllText(Path.Combine(co.Root, "001_FentaZa", "src", "Reports", "taxinvoice.rdl")).Replace(
+        Dim rdl = Path.Combine(co.Root, "FentaZa", "Reports", "zz_kitlines.rdl")
+        File.WriteAllText(rdl, File.ReadAllText(Path.Combine(co.Root, "FentaZa", "Reports", "taxinvoice.rdl")).Replace(
             "stktrans.nett from stktrans", "stktrans.nett, kit.kitpart from stktrans left join kit on stktrans.part = kit.kitcode"))
         Try
             Dim r = Report("zz_kitlines~IE8103~RDC1~1~" & co.Folder, True)
@@ -252,8 +252,8 @@ Public Class RdlReportTests
 
     <Fact>
     Public Sub SqlErrorInCommandText()
-        Dim rdl = Path.Combine(co.Root, "001_FentaZa", "src", "Reports", "zz_badsql.rdl")
-        File.WriteAllText(rdl, File.ReadAllText(Path.Combine(co.Root, "001_FentaZa", "src", "Reports", "PBSDefault.rdl")).Replace("pbsdate, ", "nosuchcolumn, "))
+        Dim rdl = Path.Combine(co.Root, "FentaZa", "Reports", "zz_badsql.rdl")
+        File.WriteAllText(rdl, File.ReadAllText(Path.Combine(co.Root, "FentaZa", "Reports", "PBSDefault.rdl")).Replace("pbsdate, ", "nosuchcolumn, "))
         Try
             Dim r = Report("zz_badsql~~" & co.Folder & "~0~~~false~false~")
             Assert.StartsWith("!Error in Report: ", r)

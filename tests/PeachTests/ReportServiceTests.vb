@@ -25,7 +25,7 @@ Public Class ReportServiceTests
                 "insert into UserList (UserName, Field, Value) values ('V12Global', 'option_genemail-displayname', 'The Shop'), ('V12Global', 'option_genemail-replyemail', 'shop@example.test')," &
                 "('V12Global', 'option_genemail-outgoingserver', '127.0.0.1'), ('V12Global', 'option_genemail-port', '" & (Port + 2) & "'), ('V12Global', 'option_genemail-allowpeachonline', 'True')," &
                 "('V12Global', 'option_genemail-signature', 'Regards, The Shop');")
-            TestCompany.Sql(Path.Combine(co.Root, "001_FentaZa", "src", "reports", "peachrpt.mdb"), "delete from RptCols where RptName = 'RS Balances';" &
+            TestCompany.Sql(Path.Combine(co.Root, "FentaZa", "reports", "peachrpt.mdb"), "delete from RptCols where RptName = 'RS Balances';" &
                 "insert into RptCols (RptName, ColOrder, Field, Text, Format, Total) values ('RS Balances', 1, 'customer.custcode', 'Code', '', 0)," &
                 "('RS Balances', 2, 'customer.name', 'Name', '', 0), ('RS Balances', 3, 'customer.total', 'Balance', '0.00', 1);")
         End SyncLock
@@ -140,7 +140,7 @@ Public Class ReportServiceTests
 
     <Fact>
     Public Sub EmailSupportDesk()
-        Dim ini = Path.Combine(co.Root, "001_FentaZa", "src", "bin", "emailSettings.ini")
+        Dim ini = Path.Combine(co.Root, "FentaZa", "bin", "emailSettings.ini")
         Dim subj = "Support " & Guid.NewGuid().ToString("N")
         File.WriteAllLines(ini, {"help@example.test", "", "", "shop@example.test", "The Shop", "127.0.0.1", "", "", "False", subj, CStr(Port + 2), "False", ""})
         Try
@@ -257,7 +257,7 @@ Public Class ReportServiceTests
     Public Sub UploadFile()
         Dim name = "rs-" & Guid.NewGuid().ToString("N") & ".txt"
         Assert.Equal("Success", Svc("prs_uploadfile", name & ";data:text/plain;base64," & Convert.ToBase64String(Encoding.ASCII.GetBytes("Hello+world"))))
-        Dim saved = Path.Combine(co.Root, "001_FentaZa", "src", "Upload", name)
+        Dim saved = Path.Combine(co.Root, "FentaZa", "Upload", name)
         Assert.Equal("Hello+world", File.ReadAllText(saved))
         File.Delete(saved)
     End Sub
@@ -272,7 +272,7 @@ Public Class ReportServiceTests
     Public Sub AddToEmailLogFile()
         Dim details = "sent " & Guid.NewGuid().ToString("N")
         Assert.Equal("Success", Svc("prs_addtoemaillogfile", TestCompany.NumericX("Statement^" & details)))
-        Dim logs = Directory.GetFiles(Path.Combine(co.Root, "001_FentaZa", "src", "EmailLogs"), "*.txt").Select(Function(f) File.ReadAllText(f))
+        Dim logs = Directory.GetFiles(Path.Combine(co.Root, "FentaZa", "EmailLogs"), "*.txt").Select(Function(f) File.ReadAllText(f))
         Assert.Contains(logs, Function(t) t.Contains(" *** Statement--" & details))
     End Sub
 

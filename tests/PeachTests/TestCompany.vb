@@ -8,12 +8,12 @@ Public Class TestCompany
     Public ReadOnly Root As String = If(Environment.GetEnvironmentVariable("PEACH_ROOT"),
         Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../..")))
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "peach-co-" & Guid.NewGuid().ToString("N").Substring(0, 8))
-    Public ReadOnly ConnFile As String = Path.Combine(Root, "002_PeachAPI", "src", "PeachAPIConn.txt")
+    Public ReadOnly ConnFile As String = Path.Combine(Root, "PeachAPI", "PeachAPIConn.txt")
 
     Public Sub New()
         MakeCompany(Folder)
         ' The report site's own store, ./reports/peachrpt.mdb under the site.
-        Dim rpt = Path.Combine(Root, "001_FentaZa", "src", "reports", "peachrpt.mdb")
+        Dim rpt = Path.Combine(Root, "FentaZa", "reports", "peachrpt.mdb")
         If Not File.Exists(rpt) Then
             Directory.CreateDirectory(Path.GetDirectoryName(rpt))
             Sql(rpt, File.ReadAllText(Path.Combine(Root, "PeachOnlineServer", "peachrpt.sql")))

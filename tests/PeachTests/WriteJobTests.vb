@@ -1,6 +1,6 @@
 ' PeachAPI's write jobs, posted as its clients post them, on a company of their own (key WJCO, branch system on,
 ' areas WH1 and WH2, one part per job) and the rows they write; WJOFF has the branch system off. Mailed orders and
-' transfers use the company's email profile and the layouts copied from 001_FentaZa/src/PeachReports to peachonline/reports.
+' transfers use the company's email profile and the layouts copied from FentaZa/PeachReports to peachonline/reports.
 <Collection("sites")>
 Public Class WriteJobTests
     Private Const Key As String = "WJCO"
@@ -24,7 +24,7 @@ Public Class WriteJobTests
               "('V12Global', 'option_genemail-outgoingserver', '127.0.0.1'), ('V12Global', 'option_genemail-port', '" & (New Uri(co.Url).Port + 2) & "'), ('V12Global', 'option_genemail-allowpeachapi', 'True');")
             Directory.CreateDirectory(Path.Combine(CoDir, "peachonline", "reports"))
             For Each f In {"SOLay.rdl", "BTLay.rdl"}
-                File.Copy(Path.Combine(co.Root, "001_FentaZa", "src", "PeachReports", f), Path.Combine(CoDir, "peachonline", "reports", f))
+                File.Copy(Path.Combine(co.Root, "FentaZa", "PeachReports", f), Path.Combine(CoDir, "peachonline", "reports", f))
             Next
             Q("pbo.mdb", "insert into Pbstrans (ID, TrnType, SuppCode, Name, Area) values ('SO900', 'SO', 'WJS1', 'Supp One', 'WH1');" &
               "insert into Stktrans (ID, TrnType, Lne, Part, [Desc], Ord, Supp, Price, Nett) values ('SO900', 'SO', 1, 'WJ3', 'Three', 5, 5, 8, 40);")
@@ -160,7 +160,7 @@ Public Class WriteJobTests
 
     ' The update stand-in serves PEACH_FILES; the zip's Update/wjupdate.txt lands in the site's bin.
     Private Sub WithUpdate(check As Action(Of String))
-        Dim served = Environment.GetEnvironmentVariable("PEACH_FILES"), src = Path.Combine(co.Root, "002_PeachAPI", "src")
+        Dim served = Environment.GetEnvironmentVariable("PEACH_FILES"), src = Path.Combine(co.Root, "PeachAPI")
         Dim upd = Path.Combine(co.Folder, "wjzip", "Update")
         Directory.CreateDirectory(upd)
         Directory.CreateDirectory(Path.Combine(served, "api"))

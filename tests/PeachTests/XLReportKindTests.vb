@@ -24,7 +24,7 @@ Public Class XLReportKindTests
     ' Defines report rptName from cols ("field|text|total|formula"), adds rows with sql, requests it and returns the XLSX text.
     Private Function Report(rptName As String, cols As String(), sql As String, where As String, Optional grp As String = "", Optional summ As Boolean = False,
                             Optional opts As String = "", Optional order As String = "") As String
-        Dim rpt = Path.Combine(co.Root, "001_FentaZa", "src", "reports", "peachrpt.mdb")
+        Dim rpt = Path.Combine(co.Root, "FentaZa", "reports", "peachrpt.mdb")
         Dim name = rptName.Split("|")(1)
         TestCompany.Sql(rpt, "delete from RptCols where RptName = '" & name & "'; insert into RptCols (RptName, ColOrder, Field, Text, Total, Formula) values " &
                         String.Join(", ", cols.Select(Function(c, i) String.Format("('{0}', {1}, '{2}', '{3}', {4}, '{5}')", name, i + 1, c.Split("|")(0), c.Split("|")(1), If(c.Split("|").Length > 2, c.Split("|")(2), "0"), If(c.Split("|").Length > 3, c.Split("|")(3), "")))) & ";")

@@ -14,7 +14,7 @@ Public Class XLReportTests
     <Fact>
     Public Sub ColumnReportWithGroupTotalsAsXlsx()
         Dim pbs = Path.Combine(co.Folder, "pbs.mdb")
-        Dim rpt = Path.Combine(co.Root, "001_FentaZa", "src", "reports", "peachrpt.mdb")
+        Dim rpt = Path.Combine(co.Root, "FentaZa", "reports", "peachrpt.mdb")
         If Not File.Exists(rpt) Then
             Directory.CreateDirectory(Path.GetDirectoryName(rpt))
             Sqlite(rpt, File.ReadAllText(Path.Combine(co.Root, "PeachOnlineServer", "peachrpt.sql")))
@@ -44,7 +44,7 @@ Public Class XLReportTests
     End Property
     Private ReadOnly Property Rpt As String
         Get
-            Return Path.Combine(co.Root, "001_FentaZa", "src", "reports", "peachrpt.mdb")
+            Return Path.Combine(co.Root, "FentaZa", "reports", "peachrpt.mdb")
         End Get
     End Property
 
