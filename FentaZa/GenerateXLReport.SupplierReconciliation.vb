@@ -135,7 +135,7 @@ Partial Public Class GenerateXLReport
                     RaiseEvent Report_Progress("FentaZa", Args)
                 End If
 
-                ' The transaction key is the trimmed billto in supplier mode, or the grouping
+                ' The transaction key is the right-trimmed billto in supplier mode, or the grouping
                 ' value in summary mode, with blanks turned into the code-31 character as on the
                 ' table side.
                 If Not summaryOnly Then

@@ -100,7 +100,7 @@ Partial Class PeachAPI
                                         If InStr(thisCriteria, "=") > 0 Or InStr(thisCriteria, "<") > 0 Or InStr(thisCriteria, ">") > 0 Then
                                             ' Only the first two characters are checked for a
                                             ' sign. A leading "<=" gives "<=", a single ">" gives
-                                            ' ">", and a value starting with a digit keeps the
+                                            ' ">", and a value starting with anything else keeps the
                                             ' sign empty.
                                             If InStr("<>=", Mid(thisCriteria, 1, 1)) > 0 Then sign = Mid(thisCriteria, 1, 1)
                                             If InStr("<>=", Mid(thisCriteria, 2, 1)) > 0 Then sign = sign & Mid(thisCriteria, 2, 1)
