@@ -527,6 +527,7 @@ Partial Public Class PeachReportService
         If Not fullName.StartsWith(uploadDir, StringComparison.OrdinalIgnoreCase) Then
             Throw New Exception("Invalid file name")
         End If
+        If Regex.IsMatch(System.IO.Path.GetExtension(fullName), "^\.(aspx?|as[hmc]x|asax|axd|cshtml|vbhtml|master|svc|config|dll|exe)$", RegexOptions.IgnoreCase) Then Throw New Exception("Invalid file type")
         Return fullName
     End Function
 

@@ -260,6 +260,9 @@ Public Class ReportServiceTests
         Dim saved = Path.Combine(co.Root, "FentaZa", "Upload", name)
         Assert.Equal("Hello+world", File.ReadAllText(saved))
         File.Delete(saved)
+        ' A page the site would run is not written.
+        Assert.Equal("!Invalid file type", Svc("prs_uploadfile", "rs-page.aspx;data:text/plain;base64," & Convert.ToBase64String(Encoding.ASCII.GetBytes("<%@ Page %>"))))
+        Assert.False(File.Exists(Path.Combine(co.Root, "FentaZa", "Upload", "rs-page.aspx")))
     End Sub
 
     <Fact>
