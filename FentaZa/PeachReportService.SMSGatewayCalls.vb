@@ -187,7 +187,7 @@ Partial Public Class PeachReportService
 
             Using client As WebClient = New WebClient
                 client.Proxy = Nothing
-                client.Headers.Add("Accept-Encoding", "gzip, deflate")
+                client.Headers.Add("Accept-Encoding", "identity")
                 client.Headers.Add("Host", "rest.clicksend.com")
                 client.Headers.Add("Cache-Control", "no-cache")
                 client.Headers.Add("Accept", "*/*")

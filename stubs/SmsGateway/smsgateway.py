@@ -3,7 +3,7 @@
 # {"username": ..., "key": ..., "balance": 10.0, "price": 0.08, "messages": [...]}; a message costs price per
 # 160 characters, is refused (status INVALID_RECIPIENT, INSUFFICIENT_CREDIT) or kept and charged.
 # Usage: python3 smsgateway.py 127.0.0.1:<port> <data.json>
-import base64, json, sys, threading, time
+import base64, gzip, json, sys, threading, time
 from http.server import BaseHTTPRequestHandler, ThreadingHTTPServer
 
 DATA = sys.argv[2]
@@ -62,6 +62,9 @@ class Gateway(BaseHTTPRequestHandler):
         body = json.dumps(out).encode()
         self.send_response(code)
         self.send_header('Content-Type', 'application/json')
+        if 'gzip' in (self.headers['Accept-Encoding'] or ''):  # as the gateway does: compressed when the client accepts it
+            body = gzip.compress(body)
+            self.send_header('Content-Encoding', 'gzip')
         self.send_header('Content-Length', str(len(body)))
         self.end_headers()
         self.wfile.write(body)
