@@ -221,7 +221,7 @@ Partial Public Class GenerateXLReport
                             End If
                             rc = rc + 1
                         Else
-                            rc = (Month(dte) - YearEndMth) + xk
+                            rc = (Month(dte) - YearEndMth + xk + 11) Mod 12 + 1
                         End If
                     Else
                         rc = xk
