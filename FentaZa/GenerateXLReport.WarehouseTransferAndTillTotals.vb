@@ -209,7 +209,7 @@ Partial Public Class GenerateXLReport
                 ' This is a separate quantity from the weeks cover above: factor weeks and orders
                 ' are subtracted from the stock figure, and only a positive rounded result is
                 ' stored.
-                AvailableStock = (Val(tRow("ProdCsgnInStkQty") & "") - Val(tRow("formula_transitqty") & "") - factorWks) - (Val(tRow("ProdCsgnCustOrdQty") & "")) - (Val(tRow("ProdCsgnBkOrdQty") & ""))
+                AvailableStock = (Val(tRow("ProdCsgnInStkQty") & "") + Val(tRow("formula_transitqty") & "") - factorWks) - (Val(tRow("ProdCsgnCustOrdQty") & "")) - (Val(tRow("ProdCsgnBkOrdQty") & ""))
                 AvailableStock = Round(AvailableStock, 0)
                 If AvailableStock > 0 Then tRow("formula_availableStock") = AvailableStock
 
