@@ -226,8 +226,8 @@ Partial Public Class GenerateXLReport
                                 colName = ds.Tables(0).Columns(k).ColumnName
                                 colType = ds.Tables(0).Columns(k).DataType.Name
                                 If colType = "Double" Or _
-                                        colType = "Integer" Or _
-                                        colType = "Long" Or _
+                                        colType = "Int32" Or _
+                                        colType = "Int64" Or _
                                         colType = "Single" Or _
                                         colType = "Decimal" Then
                                     dr1(colName) = xVal(dr(colName))
@@ -246,8 +246,8 @@ Partial Public Class GenerateXLReport
                                 colName = ds.Tables(0).Columns(k).ColumnName
                                 colType = ds.Tables(0).Columns(k).DataType.Name
                                 If colType = "Double" Or _
-                                        colType = "Integer" Or _
-                                        colType = "Long" Or _
+                                        colType = "Int32" Or _
+                                        colType = "Int64" Or _
                                         colType = "Single" Or _
                                         colType = "Decimal" Then
                                     dr1(colName) = xVal(dr1(colName)) + xVal(dr(colName))
