@@ -95,8 +95,7 @@ Partial Public Class GenerateReport
           dcol = dt.Columns(j)
           If Mid(LCase(dcol.ColumnName), 1, 5) = "calc_" Then
             ' The name is split on every underscore, so a source name that contains one shifts the
-            ' parts. A name with fewer than four parts throws, and the Catch returns the table as
-            ' filled so far.
+            ' parts. A name with fewer than four parts throws, and the Catch passes the error on.
             vals = dcol.ColumnName.Split("_")
             sDataSource = vals(1)
             field = vals(2)
@@ -138,7 +137,7 @@ Partial Public Class GenerateReport
       Next i
       Return dt
     Catch e As Exception
-      Return dt
+      Throw
     End Try
   End Function
   ''' <summary>
