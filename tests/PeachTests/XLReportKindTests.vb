@@ -262,6 +262,13 @@ Public Class XLReportKindTests
                        "insert into CustGrph (CustCode, Year, Month, SalesVal) values ('XKU1', 2023, 7, 170), ('XKU1', 2024, 1, 90), ('XKU1', 2024, 2, 60), ('XKU2', 2023, 8, 300), ('XKU2', 2024, 3, 40);",
                        "where customer.custcode like 'XKU*'", order:="CustCode_|Ascending")
         Has(t, "XKU1", "XKU2", ">150<", ">1200<", ">-1050<", ">-2360<", ">190<")
+        ' Rolling 12 months (April 2023 to March 2024) with a June year end: the report month is before the year end month.
+        Try
+            t = Report("C|XK Customer Budget|", cols.ToArray(), "update Info set YearEndMth = 6;", "where customer.custcode like 'XKU*'", opts:="rolling12=true", order:="CustCode_|Ascending")
+            Has(t, "XKU1", "XKU2", ">320<", ">-880<", ">-2060<")
+        Finally
+            TestCompany.Sql(Pbs, "update Info set YearEndMth = 12;")
+        End Try
     End Sub
     ' Per part and warehouse: stock, orders and the 3-month average, with the step's formula columns.
     Private Function Warehouse(kind As String, prefix As String, Optional csgn As String = "('{0}-A', 'N', 1, 8.66), ('{0}-A', 'S', 9, 0), ('{0}-B', 'N', 10, 8.66)",
@@ -291,6 +298,9 @@ Public Class XLReportKindTests
     <Fact>
     Public Sub WarehouseTransfer()
         Has(Warehouse("Transfer", "XKX"), "XKX-A", "XKX-B", ">5<", ">9<")
+        ' Stock in transit to a warehouse adds to what it has available.
+        TestCompany.Sql(Pbs, "insert into Stktrans (ID, Part, ToArea, Supp, Status) values ('BTXKO', 'XKO-A', 'N', 2, 'T');")
+        Has(Warehouse("Transfer", "XKO", "('{0}-A', 'N', 200, 8.66), ('{0}-B', 'N', 200, 8.66)"), "XKO-A", "XKO-B", ">196<", ">194<")
     End Sub
 
     <Fact>
@@ -352,6 +362,17 @@ Public Class XLReportKindTests
                        "where stktrans.duedate >= datevalue(#01/Jan/2024#) and stktrans.duedate <= datevalue(#31/Mar/2024#) and stktrans.enteredfrom <> 'WI' and pbstrans.id like 'XKDD*'",
                        "customer.customertype", True)
         Has(t, "Sales", "Workshop", "Labour Only", "Retail", "Trade", ">200<", ">60<", ">100<", ">80<", ">95<", ">455<", ">175<", ">380<", ">140<")
+    End Sub
+    ' A transaction summary from more than 24 months back reads the filed years too; whole-number columns are summed per group.
+    <Fact>
+    Public Sub FiledTransactionsSummary()
+        Dim filed = Path.Combine(Folder, "PBST2022.mdb")
+        If Not File.Exists(filed) Then TestCompany.Sql(filed, File.ReadAllText(Path.Combine(co.Root, "PeachOnlineServer", "pbs.sql")) &
+                                                       "insert into Pbstrans (ID, TrnType, DueDate, Total) values ('XKF1', 'IE', '2022-05-01 00:00:00', 10);")
+        Dim t = Report("T|XK Filed Summary|", {"pbstrans.trntype|Type", "pbstrans.total|Total|1", "@dockets|Dockets|1|1"},
+                       "insert into Pbstrans (ID, TrnType, DueDate, Total) values ('XKF2', 'IE', '2024-03-01 00:00:00', 20), ('XKF3', 'CE', '2024-03-02 00:00:00', 5);",
+                       "where pbstrans.duedate >= datevalue(#01/Jan/2022#) and pbstrans.id like 'XKF*'", "pbstrans.trntype", True)
+        Assert.Matches("<v>30</v></c><c r=""C\d+"" s=""\d+""><v>2</v>", t)
     End Sub
     ' Summary grouped on product.grpcode with no [group] row: each code keeps its own row ("FRUIT - ").
     <Fact>
