@@ -450,8 +450,8 @@ Partial Public Class PeachReportServer
             Response.ClearContent()
             Response.ClearHeaders()
             Response.ContentType = "text/HTML"
-            Response.Write("!Error in Report: " & strError.Message & vbNewLine & "Params: " & vbNewLine)
-            Response.Write(rqs)
+            Response.Write(HttpUtility.HtmlEncode("!Error in Report: " & strError.Message & vbNewLine & "Params: " & vbNewLine))
+            Response.Write(HttpUtility.HtmlEncode(rqs))
             Response.Flush()
             Response.Close()
             Dim d1 As New XmlDocument
@@ -518,6 +518,7 @@ Partial Public Class PeachReportServer
             Bytes = Nothing
             strOutputFilename = Nothing
             serverRoot = AppDomain.CurrentDomain.BaseDirectory
+            If Not IO.Path.GetFullPath(serverRoot & "Reports\" & rptFile).StartsWith(IO.Path.GetFullPath(serverRoot & "Reports\"), StringComparison.OrdinalIgnoreCase) Then Throw New ArgumentException("Invalid report file name.")
 
             ds1 = GenRpt.GenerateTransaction(rptFile, TransID, CustSupp, DBLocation, serverIP)
             If Mid(ds1.DataSetName, 1, 1) = "!" Then
@@ -600,8 +601,8 @@ Partial Public Class PeachReportServer
             Response.ClearContent()
             Response.ClearHeaders()
             Response.ContentType = "text/HTML"
-            Response.Write("!..Error in Report: " & ex.Message & vbNewLine & "Params: " & vbNewLine)
-            Response.Write(rqs)
+            Response.Write(HttpUtility.HtmlEncode("!..Error in Report: " & ex.Message & vbNewLine & "Params: " & vbNewLine))
+            Response.Write(HttpUtility.HtmlEncode(rqs))
             Response.Flush()
             Response.Close()
 

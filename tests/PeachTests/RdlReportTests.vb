@@ -96,6 +96,9 @@ Public Class RdlReportTests
             Dim r = Report("zz_todate~where pbstrans.id like 'IE810*'~" & co.Folder & "~0~~~false~false~")
             Assert.Contains("<td>IE8101</td><td>0</td><td>110</td>", r)
             Assert.Contains("<td>IE8102</td><td>0</td><td>30</td>", r)
+            ' A calc_ column whose name lacks a part is reported, not left unfilled.
+            File.WriteAllText(rdl, File.ReadAllText(rdl).Replace("calc_total_wtd_ty", "calc_total_wtd"))
+            Assert.StartsWith("!Error in Report: ", Report("zz_todate~where pbstrans.id like 'IE810*'~" & co.Folder & "~0~~~false~false~"))
         Finally
             File.Delete(rdl)
         End Try
@@ -248,6 +251,15 @@ Public Class RdlReportTests
     Public Sub ReportFileOutsideReportsIsRefused()
         Assert.StartsWith("!Error in Report: !Invalid report file name.", Report("../web.config~~" & co.Folder & "~0~~~false~false~"))
         Assert.Equal("!Invalid report file...", Service("prs_printpossummary", "", "../web.config"))
+        Assert.StartsWith("!..Error in Report: Invalid report file name.", Report("..\web.config~IE8101~RDC1~1~" & co.Folder, True))
+    End Sub
+    ' The error page shows a name holding markup as text.
+    <Fact>
+    Public Sub ErrorPageShowsMarkupAsText()
+        For Each r In {Report("zz<i>x~~" & co.Folder & "~0~~~false~false~"), Report("zz<i>x~IE8101~RDC1~1~" & co.Folder, True)}
+            Assert.Contains("zz&lt;i&gt;x", r)
+            Assert.DoesNotContain("<i>", r)
+        Next
     End Sub
 
     <Fact>
