@@ -366,8 +366,8 @@ Partial Public Class GenerateXLReport
             Loop
         End If
 
-        ' rwCnt is not reset here. When both the profit-and-loss and balance-sheet flags are set,
-        ' this scan resumes where the first one stopped.
+        ' The balance-sheet scan starts again from the first row, also after the profit scan above.
+        rwCnt = 0
         If isBalanceSheet Then
 
             Do Until rwCnt >= dt.Rows.Count

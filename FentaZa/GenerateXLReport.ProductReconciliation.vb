@@ -132,14 +132,16 @@ Partial Public Class GenerateXLReport
                     RaiseEvent Report_Progress("FentaZa", Args)
                 End If
 
-                ' A key equal (after trimming) to the previous row's key gets a "." appended; for
-                ' example rows "A","A" become "A","A.". Transactions still look up "A", so only
-                ' the first row of such a pair collects totals.
+                ' A key equal (after trimming) to the previous row's key becomes the previous row's
+                ' key with a "." appended (a blank first key becomes "."); for example rows
+                ' "A","A","A" become "A","A.","A..". Transactions still look up "A", so only the
+                ' first row of such a run collects totals.
                 If Trim(prevProductPart) = Trim(dtProduct.Rows(p).Item(grpfld) & "") Then
                     proddatetime = ""
-                    dtProduct.Rows(p).Item(grpfld) = dtProduct.Rows(p).Item(grpfld) & "."
+                    dtProduct.Rows(p).Item(grpfld) = dtProduct.Rows(Math.Max(p - 1, 0)).Item(grpfld) & "."
+                Else
+                    prevProductPart = dtProduct.Rows(p).Item(grpfld)
                 End If
-                prevProductPart = dtProduct.Rows(p).Item(grpfld)
             Next
 
             ' The primary key is what lets Rows.Find locate each transaction's row by key in the

@@ -128,6 +128,8 @@ Partial Public Class PeachReportServer
                 If qStrBreak.Count() < 11 Then
                     GenerateReport(rptName, otherExtras, DBLocation, CInt(rptFormat), grp1, grp2, summ1, summ2, WhereSQL, CustSupp)
                     Exit Sub
+                Else
+                    GenerateReport(rptName, otherExtras, DBLocation, CInt(rptFormat), grp1, grp2, summ1, summ2, WhereSQL, CustSupp)
                 End If
             Else
                 rptName = "PBSDefault"
@@ -321,7 +323,7 @@ Partial Public Class PeachReportServer
                 If ds1.Tables("product").Columns.Contains("picfilename") Then
                     picColumns = True
                     For nx = 0 To ds1.Tables("product").Rows.Count - 1
-                        picFile = "./peachonline/pics/" & ds1.Tables("product").Rows(nx)("part") & ".jpg"
+                        picFile = AppDomain.CurrentDomain.BaseDirectory & "pics\" & ds1.Tables("product").Rows(nx)("part") & ".jpg"
                         If IO.File.Exists(picFile) Then
                             ds1.Tables("product").Rows(nx)("picfilename") = "http://" & txtParams & "/peachonline/pics/" & ds1.Tables("product").Rows(nx)("part") & ".jpg"
                         Else
@@ -554,7 +556,7 @@ Partial Public Class PeachReportServer
                     If ds1.Tables(cnt).Columns.Contains("picfilename") Then
                         w.EnableExternalImages = True
                         For nx = 0 To ds1.Tables(cnt).Rows.Count - 1
-                            picFile = "./peachonline/pics/" & ds1.Tables(cnt).Rows(nx)("part") & ".jpg"
+                            picFile = AppDomain.CurrentDomain.BaseDirectory & "pics\" & ds1.Tables(cnt).Rows(nx)("part") & ".jpg"
                             If IO.File.Exists(picFile) Then
                                 ds1.Tables(cnt).Rows(nx)("picfilename") = "http://" & comLoc & "/peachonline/pics/" & ds1.Tables(cnt).Rows(nx)("part") & ".jpg"
                             Else

@@ -198,9 +198,8 @@ Partial Public Class PeachReportService
                 If UCase(webMethod) = "GET" Then
                     resultString = client.DownloadString(strURL)
                 Else
-                    ' Encoding.ASCII replaces any character outside ASCII with "?", so params must
-                    ' stay within ASCII to pass through unchanged. The reply is read as UTF-8.
-                    Dim requestHTML As Byte() = Encoding.ASCII.GetBytes(params)
+                    ' The JSON body is sent as UTF-8, and the reply is read as UTF-8.
+                    Dim requestHTML As Byte() = Encoding.UTF8.GetBytes(params)
                     Dim responseHTML As Byte() = client.UploadData(New Uri(strURL), "POST", requestHTML)
                     resultString = Encoding.UTF8.GetString(responseHTML)
                 End If

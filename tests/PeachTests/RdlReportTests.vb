@@ -67,6 +67,9 @@ Public Class RdlReportTests
         Dim r = Customers(1)
         Assert.StartsWith("%PDF", r)
         Assert.Matches("\(RDN Rd North +RDC3 Rd Gamma RDN 33 3\)", r)
+        ' The email variant (subject, two body parts and a file name after the nine fields) renders the same report.
+        r = Report("c_custlist~where customer.custcode like 'RD*'~" & co.Folder & "~1~customer.area~~false~false~~~Your list~Hello~Thanks~custlist", True)
+        Assert.Matches("\(RDN Rd North +RDC3 Rd Gamma RDN 33 3\)", r)
     End Sub
 
     <Fact>
@@ -260,6 +263,26 @@ Public Class RdlReportTests
             Assert.Contains("zz&lt;i&gt;x", r)
             Assert.DoesNotContain("<i>", r)
         Next
+    End Sub
+
+    ' A product table with a picfilename column links each part's picture in the site's pics folder, or nopic.jpg.
+    <Fact>
+    Public Sub ProductPictures()
+        Dim rdl = Path.Combine(co.Root, "FentaZa", "Reports", "zz_pics.rdl")
+        Dim pic = Path.Combine(co.Root, "FentaZa", "pics", "RDP1.jpg")
+        File.WriteAllText(rdl, File.ReadAllText(Path.Combine(co.Root, "FentaZa", "Reports", "PBSDefault.rdl")).Replace("</DataSets>",
+            "<DataSet Name=""product""><Query><DataSourceName>pbs</DataSourceName><CommandText>select product.part, '' as picfilename from product</CommandText></Query>" &
+            "<Fields><Field Name=""part""><DataField>part</DataField></Field><Field Name=""picfilename""><DataField>picfilename</DataField></Field></Fields></DataSet></DataSets>"))
+        Directory.CreateDirectory(Path.GetDirectoryName(pic))
+        File.WriteAllBytes(pic, {255, 216, 255, 217})
+        Try
+            Dim r = Report("zz_pics~where product.part like 'RDP*'~" & co.Folder & "~0~~~false~false~shop.test")
+            Assert.Contains("<td>RDP1</td><td>http://shop.test/peachonline/pics/RDP1.jpg</td>", r)
+            Assert.Contains("<td>RDP2</td><td>http://shop.test/peachonline/pics/nopic.jpg</td>", r)
+        Finally
+            File.Delete(rdl)
+            File.Delete(pic)
+        End Try
     End Sub
 
     <Fact>

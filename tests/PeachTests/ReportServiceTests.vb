@@ -222,6 +222,9 @@ Public Class ReportServiceTests
     Public Sub SmsSendQuotedText()
         Sms("1.0", "sendsms", "http://127.0.0.1:" & (Port + 4), "shop", "S1", "0400000001", "", "REPLY-NUM", "Say ""hi"" at 5", "", "", "RS")
         Assert.Contains("{""body"":""Say \""hi\"" at 5"",""to"":""0400000001""", File.ReadAllText(Gateway()))
+        ' Text sent URL-encoded in base64 ({SxH}:) keeps its accented letters.
+        Sms("1.0", "sendsms", "http://127.0.0.1:" & (Port + 4), "shop", "S1", "0400000001", "", "REPLY-NUM", "{SxH}:" & Convert.ToBase64String(Encoding.ASCII.GetBytes("Caf%C3%A9 ready")), "", "", "RS")
+        Assert.Contains("{""body"":""Caf\u00e9 ready"",""to"":""0400000001""", File.ReadAllText(Gateway()))
     End Sub
 
     <Fact>

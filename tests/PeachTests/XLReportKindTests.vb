@@ -56,6 +56,18 @@ Public Class XLReportKindTests
                        "where product.part like 'XKR*'", order:="Part_|Ascending")
         Has(t, "XKR-A", "XKR-B", ">20<", ">15<", ">8<", "Report Total", ">150<", ">158<", ">-5<")
     End Sub
+    ' A part held in three areas gives three rows with one key; each later row gets its own dotted key.
+    <Fact>
+    Public Sub ProductReconciliationRepeatedPart()
+        Dim t = Report("P|XK Product Reconciliation Areas|", {"product.part|Part", "prodcsgn.area|Area", "product.zerostock|Zero", "product.openval|Open|1", "@iegenval|Sales|1|", "@gigenval|Goods In|1|",
+                       "@iedatedval|IE Dated|0|", "@iepriorval|IE Prior|0|", "@iefwdval|IE Fwd|0|", "@iezeroval|IE Zero|0|", "@gisuspendedval|GI Susp|0|", "@gizeroval|GI Zero|0|",
+                       "@gidatedval|GI Dated|0|", "@gipriorval|GI Prior|0|", "@gifwdval|GI Fwd|0|", "@stgenval|ST|0|", "@scgenval|SC|0|", "@ktgenval|KT|0|", "@btval|BT|0|",
+                       "product.instkval|Closing|1", "@varianceval|Variance|1|"},
+                       "insert into BusInfo (LastMthUID) select 0 where not exists (select * from BusInfo); insert into Product (Part, Descr, OpenVal, InStkVal) values ('XJR-A', 'Areas A', 20, 20); " &
+                       "insert into ProdCsgn (Part, Area) values ('XJR-A', 'XJR1'), ('XJR-A', 'XJR2'), ('XJR-A', 'XJR3');",
+                       "where product.part like 'XJR*'", order:="Part_|Ascending")
+        Has(t, "XJR1", "XJR2", "XJR3", ">60<")
+    End Sub
     ' With area= the area's ProdCsgn opening and closing stand in, and movements out of the area (a BT here) count.
     <Fact>
     Public Sub ProductReconciliationArea()
@@ -212,6 +224,14 @@ Public Class XLReportKindTests
     Public Sub BalanceSheet()
         Dim t = Ledger("XK Balance Sheet", "XKA", "XKA100|Current Assets|500|0;XKA110|Current Assets|100|0;XKA200|Current Liabilities|0|200;XKA300|Non Current Assets|800|0;XKA400|Non Current Liabilities|0|300")
         Has(t, "Total Current Assets", ">600<", "Working Capital", ">400<", "Nett Assets", ">900<")
+    End Sub
+
+    ' A 12-month report that is also a balance sheet gets the profit rows and the balance-sheet rows.
+    <Fact>
+    Public Sub ProfitAndBalanceSheet()
+        Dim t = Ledger("XK 12 Month Balance Sheet", "XJB", "XJB4000|Income|0|1000;XJB5000|Direct Expenses|400|0;XJB6000|Overhead Expenses|250|0;XJB100|Current Assets|600|0;" &
+                       "XJB200|Current Liabilities|0|200;XJB300|Non Current Assets|800|0;XJB400|Non Current Liabilities|0|300")
+        Has(t, "Gross Profit", ">600<", "Nett Profit", ">350<", "Working Capital", ">400<", "Nett Assets", ">900<")
     End Sub
 
     <Fact>
