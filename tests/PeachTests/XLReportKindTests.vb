@@ -42,12 +42,15 @@ Public Class XLReportKindTests
         Next
     End Sub
 
+    ' Every bucket column of the product reconciliation.
+    Private Shared ReadOnly ProductReconciliationColumns As String() = {"product.part|Part", "product.zerostock|Zero", "product.openval|Open|1", "@iegenval|Sales|1|", "@gigenval|Goods In|1|",
+        "@iedatedval|IE Dated|0|", "@iepriorval|IE Prior|0|", "@iefwdval|IE Fwd|0|", "@iezeroval|IE Zero|0|", "@gisuspendedval|GI Susp|0|", "@gizeroval|GI Zero|0|",
+        "@gidatedval|GI Dated|0|", "@gipriorval|GI Prior|0|", "@gifwdval|GI Fwd|0|", "@stgenval|ST|0|", "@scgenval|SC|0|", "@ktgenval|KT|0|", "@btval|BT|0|",
+        "product.instkval|Closing|1", "@varianceval|Variance|1|"}
+
     <Fact>
     Public Sub ProductReconciliation()
-        Dim t = Report("P|XK Product Reconciliation|", {"product.part|Part", "product.zerostock|Zero", "product.openval|Open|1", "@iegenval|Sales|1|", "@gigenval|Goods In|1|",
-                       "@iedatedval|IE Dated|0|", "@iepriorval|IE Prior|0|", "@iefwdval|IE Fwd|0|", "@iezeroval|IE Zero|0|", "@gisuspendedval|GI Susp|0|", "@gizeroval|GI Zero|0|",
-                       "@gidatedval|GI Dated|0|", "@gipriorval|GI Prior|0|", "@gifwdval|GI Fwd|0|", "@stgenval|ST|0|", "@scgenval|SC|0|", "@ktgenval|KT|0|", "@btval|BT|0|",
-                       "product.instkval|Closing|1", "@varianceval|Variance|1|"},
+        Dim t = Report("P|XK Product Reconciliation|", ProductReconciliationColumns,
                        "insert into BusInfo (LastMthUID) select 0 where not exists (select * from BusInfo); " &
                        "insert into Product (Part, Descr, OpenVal, InStkVal) values ('XKR-A', 'Recon A', 100, 88), ('XKR-B', 'Recon B', 50, 70); " &
                        "insert into Pbstrans (ID, TrnType, DueDate, Suspended) values ('XKRI1', 'IE', '2024-03-05 00:00:00', 0), ('XKRG1', 'GI', '2024-03-06 00:00:00', 0); " &
@@ -59,10 +62,7 @@ Public Class XLReportKindTests
     ' A part held in three areas gives three rows with one key; each later row gets its own dotted key.
     <Fact>
     Public Sub ProductReconciliationRepeatedPart()
-        Dim t = Report("P|XK Product Reconciliation Areas|", {"product.part|Part", "prodcsgn.area|Area", "product.zerostock|Zero", "product.openval|Open|1", "@iegenval|Sales|1|", "@gigenval|Goods In|1|",
-                       "@iedatedval|IE Dated|0|", "@iepriorval|IE Prior|0|", "@iefwdval|IE Fwd|0|", "@iezeroval|IE Zero|0|", "@gisuspendedval|GI Susp|0|", "@gizeroval|GI Zero|0|",
-                       "@gidatedval|GI Dated|0|", "@gipriorval|GI Prior|0|", "@gifwdval|GI Fwd|0|", "@stgenval|ST|0|", "@scgenval|SC|0|", "@ktgenval|KT|0|", "@btval|BT|0|",
-                       "product.instkval|Closing|1", "@varianceval|Variance|1|"},
+        Dim t = Report("P|XK Product Reconciliation Areas|", ProductReconciliationColumns.Concat({"prodcsgn.area|Area"}).ToArray(),
                        "insert into BusInfo (LastMthUID) select 0 where not exists (select * from BusInfo); insert into Product (Part, Descr, OpenVal, InStkVal) values ('XJR-A', 'Areas A', 20, 20); " &
                        "insert into ProdCsgn (Part, Area) values ('XJR-A', 'XJR1'), ('XJR-A', 'XJR2'), ('XJR-A', 'XJR3');",
                        "where product.part like 'XJR*'", order:="Part_|Ascending")
